@@ -190,16 +190,16 @@ Public Class frmASSISTENTE
         ElseIf Me.cboTIPO_DB.SelectedIndex = 1 Then
             dadosArquivo.SQLServerAutenticacaoWindows = False
             If Me.cboAUTENTICACAO.SelectedIndex = 0 Then
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.Microsoft_ODBC_Oracle
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMS
             Else
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.Oracle
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.NativeOracle10
             End If
         ElseIf Me.cboTIPO_DB.SelectedIndex = 2 Then
-            dadosArquivo.TipoBancoDados = TiposBancoDeDados.Firebird
+            dadosArquivo.TipoBancoDados = TiposBancoDeDados.FirebirdServer
         ElseIf Me.cboTIPO_DB.SelectedIndex = 3 Then
             ' For CE the file name is stored as the server name too.
             dadosArquivo.NomeServidor = dadosArquivo.NomeBanco
-            dadosArquivo.TipoBancoDados = TiposBancoDeDados.FirebirdCE
+            dadosArquivo.TipoBancoDados = TiposBancoDeDados.SQLServerCE
         End If
 
         ' The file is always written to conexao_db.ini in the application folder.
@@ -227,15 +227,15 @@ Public Class frmASSISTENTE
         ElseIf Me.cboTIPO_DB.SelectedIndex = 1 Then
             ' Index 0 of the provider list is "Microsoft".
             If Me.cboAUTENTICACAO.SelectedIndex = 0 Then
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.Microsoft_ODBC_Oracle
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMS
             Else
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.Oracle
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.NativeOracle10
             End If
         ElseIf Me.cboTIPO_DB.SelectedIndex = 2 Then
-            dadosArquivo.TipoBancoDados = TiposBancoDeDados.Firebird
+            dadosArquivo.TipoBancoDados = TiposBancoDeDados.FirebirdServer
         ElseIf Me.cboTIPO_DB.SelectedIndex = 3 Then
             dadosArquivo.NomeServidor = txtNOME_BANCO.Text
-            dadosArquivo.TipoBancoDados = TiposBancoDeDados.FirebirdCE
+            dadosArquivo.TipoBancoDados = TiposBancoDeDados.SQLServerCE
         End If
 
         Sessao.TipoBancoDeDados = dadosArquivo.TipoBancoDados

@@ -58,13 +58,17 @@ Public Class frmCONFIG
 
     End Sub
     Private Sub btnCONCLUIR_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCONCLUIR.Click
-        SalvarDados()
-        MsgBox(Sessao.TraduzPalavra("Dados foram salvos com êxito"), MsgBoxStyle.Information)
+        If SalvarDados() Then
+            MsgBox(Sessao.TraduzPalavra("Dados foram salvos com êxito"), MsgBoxStyle.Information)
+        Else
+            MsgBox(Sessao.TraduzPalavra("Erro ao salvar arquivo"), MsgBoxStyle.Critical)
+        End If
     End Sub
-    Private Sub SalvarDados()
-        SalvarDados(False)
-    End Sub
-    Private Sub SalvarDados(ByVal TestarConexao As Boolean)
+    Private Function SalvarDados() As Boolean
+        Return SalvarDados(False)
+    End Function
+    ''' <summary>Returns whether the settings file was written.</summary>
+    Private Function SalvarDados(ByVal TestarConexao As Boolean) As Boolean
 
         Dim teste_ok As Boolean
         Dim ObjConfigConexao As New ConexaoBancoDeDados(Sessao)
@@ -83,12 +87,12 @@ Public Class frmCONFIG
             ' For Oracle the authentication combo holds the provider: index 0 is Microsoft, index
             ' 1 is Oracle Client (ODP).
             If cboAUTENTICACAO.SelectedIndex = 0 Then
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMicrosoft
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMS
             Else
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleODP
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.NativeOracle10
             End If
         ElseIf cboTIPO_DB.SelectedIndex = 2 Then
-            dadosArquivo.TipoBancoDados = TiposBancoDeDados.Firebird
+            dadosArquivo.TipoBancoDados = TiposBancoDeDados.FirebirdServer
             dadosArquivo.CaminhoNBackup = txtCAMINHO_NBACKUP.Text
         ElseIf cboTIPO_DB.SelectedIndex = 3 Then
             ' For SQL Server CE the file name is stored in NomeServidor. CarregarArquivo reads it
@@ -99,7 +103,7 @@ Public Class frmCONFIG
 
         ' The file is written before any connection test, so the settings are kept even when the
         ' test fails.
-        ObjConfigConexao.SalvaArquivo(dadosArquivo, Sessao.CaminhoApp & ARQUIVO_CONFIG)
+        SalvarDados = ObjConfigConexao.SalvaArquivo(dadosArquivo, Sessao.CaminhoApp & ARQUIVO_CONFIG)
 
         'Verifica se deve criar o arquivo de config e grava as opções do tipo de oracle 
         Dim dba As IDBConnection = Nothing
@@ -139,7 +143,7 @@ Public Class frmCONFIG
 
         ' teste_ok is True only after the query above succeeded, so dba is set here. A blob read
         ' back as Byte() shows the provider returns binary data.
-        If teste_ok And Me.dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMicrosoft Then
+        If teste_ok And Me.dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMS Then
             'Para exibir um aviso, tenta-se ler uma coluna do tipo blob usando o provedor e, se for retornado
             'um byte e não string, significa que ele está utilizando o provedor correto
             teste_ok = False
@@ -153,7 +157,7 @@ Public Class frmCONFIG
             End If
         End If
 
-    End Sub
+    End Function
 
     Public Sub CarregarArquivo()
 
@@ -166,13 +170,13 @@ Public Class frmCONFIG
             Else
                 cboAUTENTICACAO.SelectedIndex = 1
             End If
-        ElseIf config.TipoBancoDados = TiposBancoDeDados.OracleODP Then
+        ElseIf config.TipoBancoDados = TiposBancoDeDados.NativeOracle10 Then
             cboTIPO_DB.SelectedIndex = 1
             cboAUTENTICACAO.SelectedIndex = 1
-        ElseIf config.TipoBancoDados = TiposBancoDeDados.OracleMicrosoft Then
+        ElseIf config.TipoBancoDados = TiposBancoDeDados.OracleMS Then
             cboTIPO_DB.SelectedIndex = 1
             cboAUTENTICACAO.SelectedIndex = 0
-        ElseIf config.TipoBancoDados = TiposBancoDeDados.Firebird Then
+        ElseIf config.TipoBancoDados = TiposBancoDeDados.FirebirdServer Then
             cboTIPO_DB.SelectedIndex = 2
         ElseIf config.TipoBancoDados = TiposBancoDeDados.SQLServerCE Then
             cboTIPO_DB.SelectedIndex = 3
@@ -216,12 +220,12 @@ Public Class frmCONFIG
             If cboAUTENTICACAO.SelectedIndex = 0 Then dadosArquivo.SQLServerAutenticacaoWindows = True
         ElseIf cboTIPO_DB.SelectedIndex = 1 Then 'Oracle
             If cboAUTENTICACAO.SelectedIndex = 0 Then
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMicrosoft
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleMS
             Else
-                dadosArquivo.TipoBancoDados = TiposBancoDeDados.OracleODP
+                dadosArquivo.TipoBancoDados = TiposBancoDeDados.NativeOracle10
             End If
         ElseIf cboTIPO_DB.SelectedIndex = 2 Then 'Firebird
-            dadosArquivo.TipoBancoDados = TiposBancoDeDados.Firebird
+            dadosArquivo.TipoBancoDados = TiposBancoDeDados.FirebirdServer
         ElseIf cboTIPO_DB.SelectedIndex = 3 Then 'SQL Server CE
             dadosArquivo.NomeServidor = txtNOME_BANCO.Text
             dadosArquivo.TipoBancoDados = TiposBancoDeDados.SQLServerCE
@@ -347,9 +351,9 @@ Public Class frmCONFIG
             ' CE stores a bare file name, while Firebird stores a full path under CaminhoApp.
             If EhSistemaPersonalizado() Then
                 If cboTIPO_DB.SelectedIndex = 3 Then
-                    Me.txtNOME_BANCO.Text = "SistemaDeFolha.sdf"
+                    Me.txtNOME_BANCO.Text = "SistemaDeMiniFolha.sdf"
                 Else
-                    Me.txtNOME_BANCO.Text = Sessao.CaminhoApp & "SistemaDeFolha.fdb"
+                    Me.txtNOME_BANCO.Text = Sessao.CaminhoApp & "SistemaDeMiniFolha.fdb"
                 End If
             Else
                 If cboTIPO_DB.SelectedIndex = 3 Then
@@ -489,6 +493,9 @@ Public Class frmCONFIG
         End If
 
         parametros(1) = CStr(txtNOME_BANCO.Text)
+        ' A new instance is made for each run, before the worker starts, so Cancelar always reaches
+        ' the running one. Assigning the WithEvents field connects Mensagem and RecebeTabela to it.
+        consultas = New Consultas(Sessao, False)
 
         Dim prc As New System.Threading.Thread(AddressOf ExecutaScriptPersonalizado)
         prc.Start(parametros)
@@ -509,9 +516,6 @@ Public Class frmCONFIG
     End Sub
 
     Private Sub ExecutaScriptPersonalizado(ByVal objeto As Object)
-        ' A new instance is made for each run. Assigning the WithEvents field connects Mensagem
-        ' and RecebeTabela to it.
-        consultas = New Consultas(Sessao)
         consultas.ExecutaScripts(CType(objeto, String())(0), CType(objeto, String())(1))
     End Sub
 
@@ -554,7 +558,8 @@ Public Class frmCONFIG
 
             For Each xRow As DataRow In xDT.Rows
                 For i As Integer = 0 To vcolumnsBINARY.Count - 1
-                    Dim String_Array() As Byte = System.Text.Encoding.ASCII.GetBytes(System.Text.Encoding.ASCII.GetString(CType(xRow(vcolumnsBINARY(i) & "_"), Byte())))
+                    Dim String_Array() As Byte = TryCast(xRow(vcolumnsBINARY(i) & "_"), Byte())
+                    If String_Array Is Nothing Then Continue For ' NULL fica vazio
                     conteudo_coluna_novo = "0x"
                     ' At most 100 bytes are shown, so a cell holds "0x" plus up to 200 hex digits.
                     ' PadLeft keeps two digits per byte: byte 10 gives "0A", not "A".
@@ -581,7 +586,7 @@ Public Class frmCONFIG
     End Sub
 
     Private Sub EscreveMensagem(ByVal comando As String, ByVal descricao As String, ByVal erro As Boolean)
-        txtRESULTADO.Text &= descricao & vbNewLine
+        txtRESULTADO.AppendText(descricao & vbNewLine)
         ' Search works only on the grid, so it is disabled once text output arrives.
         btnPESQUISAR.Enabled = False : btnSALVAR_RESULTADO.Enabled = True
         If erro Then
@@ -597,7 +602,7 @@ Public Class frmCONFIG
     End Sub
 
     Private Sub btnCANCELAR_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCANCELAR.Click
-        btnCANCELAR.Enabled = True
+        btnCANCELAR.Enabled = False
         consultas.CancelaExecucaoScript()
     End Sub
 

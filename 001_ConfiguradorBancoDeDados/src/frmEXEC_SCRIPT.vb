@@ -39,7 +39,7 @@ Public Class frmEXEC_SCRIPT
     Select Case conexao.TipoBancoDados
       Case Galnelia.Folha.TiposBancoDeDados.SQLSERVER : lblTipo.Text = "#SQL Server"
       Case Galnelia.Folha.TiposBancoDeDados.ADONET : lblTipo.Text = "#ADO.Net"
-      Case Galnelia.Folha.TiposBancoDeDados.FIREBIRD : lblTipo.Text = "#Firebird"
+      Case Galnelia.Folha.TiposBancoDeDados.FirebirdServer : lblTipo.Text = "#Firebird"
       Case Galnelia.Folha.TiposBancoDeDados.SQLSERVERCE : lblTipo.Text = "#SQL Server CE"
       Case Else : lblTipo.Text = "#Oracle"
     End Select
@@ -80,7 +80,8 @@ Public Class frmEXEC_SCRIPT
       ' translated "falha ao conectar" count.
       If (oper = TAcao.AtualizarBanco And Descricao.ToLower.Contains(mSessao.TraduzPalavra("falha ao conectar", False, False))) Or oper = TAcao.CriarBanco Or btnCANCELAR.Enabled = False Then
         ocorreu_erro_criacao = True
-        btnVER_RESULTADOS.Image = My.Resources.erro
+        ' This runs on the script worker; the button belongs to the UI thread.
+        If InvokeRequired Then Invoke(New CallFunction(Sub() btnVER_RESULTADOS.Image = My.Resources.erro)) Else btnVER_RESULTADOS.Image = My.Resources.erro
       End If
     End If
   End Sub
@@ -91,7 +92,7 @@ Public Class frmEXEC_SCRIPT
     Dim atualiza As Boolean
     Dim caminho As String = ""
 
-    ocorreu_erro_criacao = False
+    ocorreu_erro_criacao = False : ocorreu_erro = False
     btnVER_RESULTADOS.Image = My.Resources.iJUST
 
     objConsultas = New Consultas(mSessao, False)
@@ -107,7 +108,7 @@ Public Class frmEXEC_SCRIPT
       Select Case conexao.TipoBancoDados
         Case Galnelia.Folha.TiposBancoDeDados.SQLSERVER : caminho = CaminhoAPP & "scripts\SQL Server\1 - criacao SQL SERVER.sql"
         Case Galnelia.Folha.TiposBancoDeDados.SQLSERVERCE : caminho = CaminhoAPP & "scripts\SQL Server\1 - criacao SQL SERVER.sql"
-        Case Galnelia.Folha.TiposBancoDeDados.FIREBIRD : caminho = CaminhoAPP & "scripts\Firebird\1 - criacao FIREBIRD.sql"
+        Case Galnelia.Folha.TiposBancoDeDados.FirebirdServer : caminho = CaminhoAPP & "scripts\Firebird\1 - criacao FIREBIRD.sql"
         ' Any type not listed, ADONET included, takes the Oracle script.
         Case Else : caminho = CaminhoAPP & "scripts\Oracle\1 - criacao ORACLE.sql"
       End Select
@@ -118,7 +119,7 @@ Public Class frmEXEC_SCRIPT
       Select Case conexao.TipoBancoDados
         Case Galnelia.Folha.TiposBancoDeDados.SQLSERVER : caminho = CaminhoAPP & "scripts\SQL Server\2 - atualiza SQL SERVER.sql" : GoTo proximo
         Case Galnelia.Folha.TiposBancoDeDados.SQLSERVERCE : caminho = CaminhoAPP & "scripts\SQL Server\2 - atualiza SQL SERVER.sql" : GoTo proximo
-        Case Galnelia.Folha.TiposBancoDeDados.FIREBIRD : caminho = CaminhoAPP & "scripts\Firebird\2 - atualiza FIREBIRD.sql" : GoTo proximo
+        Case Galnelia.Folha.TiposBancoDeDados.FirebirdServer : caminho = CaminhoAPP & "scripts\Firebird\2 - atualiza FIREBIRD.sql" : GoTo proximo
         Case Else : caminho = CaminhoAPP & "scripts\Oracle\2 - atualiza ORACLE.sql"
       End Select
     End If
@@ -128,6 +129,7 @@ proximo:
     ' form and shows a message unless the run is silent.
     If Not File.Exists(caminho) Then
       If atualiza = False Then
+        ocorreu_erro_criacao = True
         If silencioso = False Then MsgBox(mSessao.TraduzPalavra("Arquivo de script não encontrado", False, False), MsgBoxStyle.Critical)
         Me.Close()
       End If
@@ -136,12 +138,12 @@ proximo:
       stSql = New StreamReader(caminho, Encoding.Default)
 
       parametros(0) = stSql.ReadToEnd()
-      ' For these two types the script gets the user name; for the rest it gets the database name
-      ' with the breaks inserted above removed.
+      ' For these two types the script gets the user name; for the rest it gets the database name.
+      ' They come from the connection data, not the labels, whose "#" only Load removes.
       If conexao.TipoBancoDados = CType(3, TiposBancoDeDados) Or conexao.TipoBancoDados = CType(2, TiposBancoDeDados) Then
-        parametros(1) = lblUsuario.Text
+        parametros(1) = conexao.Usuario
       Else
-        parametros(1) = lblNomeBanco.Text.Replace(vbLf, "").Replace(vbCr, "")
+        parametros(1) = conexao.NomeBanco
       End If
 
       stSql.Close()
@@ -231,7 +233,8 @@ proximo:
       ' run ends.
       btnINICIAR.PerformClick()
       Thread.Sleep(1000)
-      Me.Close()
+      ' After a failure the form stays open, so the error and its results can be seen.
+      If CriouBancoComSucesso Then Me.Close()
     End If
   End Sub
 

@@ -123,7 +123,8 @@ Public Class frmINSTALADOR_SQL
             If ((_operacao = Acao.AtualizarBanco) And (Descricao.ToLower.Contains(Sessao.TraduzPalavra("falha ao conectar")))) Or
                  _operacao = Acao.CriarBanco Or btnCANCELAR.Enabled = False Then
 
-                btnVER_RESULTADOS.Image = My.Resources.erro
+                ' This runs on the script worker; the button belongs to the UI thread.
+                Invoke(New CallFunction(Sub() btnVER_RESULTADOS.Image = My.Resources.erro))
             End If
         End If
 
@@ -154,6 +155,7 @@ Public Class frmINSTALADOR_SQL
         btnVER_RESULTADOS.Enabled = False
         btnCANCELAR.Enabled = True
         btnINICIAR.Enabled = False
+        _ocorreuErro = False : _criandoOBanco = False
         _telaResultados.LimparResultados()
 
         prbPROGRESSO.Style = ProgressBarStyle.Marquee
@@ -185,7 +187,8 @@ Public Class frmINSTALADOR_SQL
         Sessao.CaminhoApp = My.Application.Info.DirectoryPath + "\"
         Sessao.LerArquivoIdioma()
         Sessao.TipoBancoDeDados = TiposBancoDeDados.SQLServer
-        _consultas = New Consultas(Sessao)
+        ' Not connected yet: the default server is what is about to be installed.
+        _consultas = New Consultas(Sessao, False)
 
         AjustarTela()
         CarregarDadosPadroes()

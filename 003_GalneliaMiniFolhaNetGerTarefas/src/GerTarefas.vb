@@ -298,17 +298,17 @@ Public Class GerTarefas
                                 End Using
 
                                 Select Case servico_online.VerificaBackupRemoto(cnpj_codigo, servico_id_upload, id_servidor_ftp, host_contrato, usuario_contrato, senha_contrato)
-                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.AutenticacaoFalha
+                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ErroAutenticacao
                                         erro = DLLSessao.TraduzPalavra("Houve uma falha na autenticação com o servidor.")
-                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ContratoNaoEncontrado
+                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.EmpresaNaoEncontrada
                                         erro = DLLSessao.TraduzPalavra("O sistema não conseguiu localizar o contrato do serviço para a empresa.") & " " & DLLSessao.TraduzPalavra("Entre em contato com seu revendedor para maiores informações.")
-                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ConexaoFalha
+                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ErroRede
                                         erro = DLLSessao.TraduzPalavra("Não foi possível consultar o estado do serviço. Verifique sua conexão com a internet.")
-                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.FTPNaoEncontrado
+                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.FaltaConfigFTP
                                         erro = DLLSessao.TraduzPalavra("Não foi possível localizar as configurações do servidor FTP.")
-                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ContratoVencido
+                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ValidadeExcedida
                                         erro = DLLSessao.TraduzPalavra("A validade do contrato do serviço para a empresa foi excedida.") & " " & DLLSessao.TraduzPalavra("Entre em contato com seu revendedor para maiores informações.")
-                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.InstalacaoPrincipal
+                                    Case ServicosOnline.ResultadoVerificacaoBackupRemoto.OK
                                         executadaCorretamente = False
                                         inicio_upload = Now
 
@@ -363,15 +363,15 @@ Public Class GerTarefas
                                 servico_online.InformaVersao(info_miniFolha.ProductMajorPart.ToString, info_miniFolha.ProductMinorPart.ToString, info_miniFolha.ProductBuildPart.ToString)
 
                                 Select Case servico_online.VerificaAtualizacaoAutomatica(cnpj_cliente, servico_id_download, versao_download, ver_download)
-                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.AutenticacaoFalha
+                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.ErroAutenticacao
                                         erro_download = DLLSessao.TraduzPalavra("Houve uma falha na autenticação com o servidor.")
-                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.ConexaoFalha
+                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.ErroRede
                                         erro_download = DLLSessao.TraduzPalavra("Não foi possível consultar o estado do serviço. Verifique sua conexão com a internet.")
-                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.ContratoNaoEncontrado
+                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.EmpresaNaoEncontrada
                                         erro_download = DLLSessao.TraduzPalavra("O sistema não conseguiu localizar o contrato do serviço para a empresa.") & " " & DLLSessao.TraduzPalavra("Entre em contato com seu revendedor para maiores informações.")
-                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.ContratoVencido
+                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.ValidadeExcedida
                                         erro_download = DLLSessao.TraduzPalavra("A validade do contrato do serviço para a empresa foi excedida.") & " " & DLLSessao.TraduzPalavra("Entre em contato com seu revendedor para maiores informações.")
-                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.VersaoAtual
+                                    Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.SemAtualizacaoDisponivel
                                         erro_download = DLLSessao.TraduzPalavra("Você já possui a última versão do sistema.")
                                     Case ServicosOnline.ResultadoVerificacaoAtualizacaoAutomatica.Ok
                                         If versao_download IsNot Nothing AndAlso versao_download.IndexOfAny(IO.Path.GetInvalidFileNameChars()) <> -1 Then
@@ -478,10 +478,10 @@ Public Class GerTarefas
             GravaLog(texto_log)
 
             Select Case servico_online.SalvarLog(servico_id_download, inicio_download, Now, texto_log, ServicosOnline.TipoServicoOnline.AtualizacaoAutomatica)
-                Case ServicosOnline.ResultadoSalvarLogRemoto.AutenticacaoFalha
+                Case ServicosOnline.ResultadoSalvarLogRemoto.ErroAutenticacao
                     texto_log = DLLSessao.TraduzPalavra("Não foi possível salvar o log remoto da utilização do serviço devido à um erro na autenticação com o servidor.")
                     GravaErro(New Exception(texto_log))
-                Case ServicosOnline.ResultadoSalvarLogRemoto.ConexaoFalha
+                Case ServicosOnline.ResultadoSalvarLogRemoto.ErroRede
                     texto_log = DLLSessao.TraduzPalavra("Não foi possível conectar ao servidor para salvar o log remoto da utilização do serviço. Verifique sua conexão com a internet.")
                     GravaErro(New Exception(texto_log))
             End Select
@@ -529,10 +529,10 @@ Public Class GerTarefas
         GravaLog(texto_log)
 
         Select Case servico_online.SalvarLog(servico_id_upload, inicio_upload, Now, texto_log, ServicosOnline.TipoServicoOnline.BackupRemoto)
-            Case ServicosOnline.ResultadoSalvarLogRemoto.AutenticacaoFalha
+            Case ServicosOnline.ResultadoSalvarLogRemoto.ErroAutenticacao
                 texto_log = DLLSessao.TraduzPalavra("Não foi possível salvar o log remoto da utilização do serviço devido à um erro na autenticação com o servidor.")
                 GravaErro(New Exception(texto_log))
-            Case ServicosOnline.ResultadoSalvarLogRemoto.ConexaoFalha
+            Case ServicosOnline.ResultadoSalvarLogRemoto.ErroRede
                 texto_log = DLLSessao.TraduzPalavra("Não foi possível conectar ao servidor para salvar o log remoto da utilização do serviço. Verifique sua conexão com a internet.")
                 GravaErro(New Exception(texto_log))
         End Select

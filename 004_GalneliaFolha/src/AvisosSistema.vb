@@ -267,7 +267,7 @@ Public Class AvisosSistema
             sql.Append("select distinct f.funcionario_id from funcionarios_ferias f ")
             sql.Append("inner join funcionarios p on f.funcionario_id = p.id")
             sql.Append(" where f.tipo =")
-            sql.Append(CByte(eTipoLancamentoFeria.Descanso))
+            sql.Append(CByte(FuncionariosFerias.TipoLancamentoFerias.Gozo))
             sql.Append("and f.data2 <= ")
             sql.Append(cs.DataSQL(Now.AddDays(dadosAvisos.AvisarFeriasDiasAntecedencias)))
             sql.Append(" and p.invisivel = ")

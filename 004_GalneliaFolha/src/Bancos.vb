@@ -50,7 +50,7 @@ Public Class Bancos
             Return ResultadoGravacaoBanco.OK
         End If
 
-        Dim db As IDBConnection = Cria_Database(minhaSESSAO)
+        Dim db As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
         Dim Res As ResultadoGravacaoBanco
 
         ' ChecaDados takes Dados by reference. The trimmed and truncated description it produces
@@ -71,13 +71,13 @@ Public Class Bancos
         ' gravar
 
         db.Inicia_Insert("bancos")
-        db.Insere_Campo("descricao", Dados.Descricao, TiposCampos.Text)
-        db.Insere_Campo("numero", Dados.Numero, TiposCampos.Text)
+        db.Insere_Campo("descricao", Dados.Descricao, TiposCampos.Texto)
+        db.Insere_Campo("numero", Dados.Numero, TiposCampos.Texto)
 
         If db.Atualiza() > 0 Then
             ' The insert does not return the new ID, so it is looked up by the exact stored
             ' description.
-            GeraLog(minhaSESSAO, eventosInsercao.Bancos, "ID " & RetornaID(Dados.Descricao).ToString)
+            GeraLog(minhaSESSAO, TiposLogs.InclusaoBanco, "ID " & RetornaID(Dados.Descricao).ToString)
             Return ResultadoGravacaoBanco.OK
         Else
             ' When Atualiza reports no affected rows, this maps to RegistroNaoEncontrado even for
@@ -96,7 +96,7 @@ Public Class Bancos
             Return ResultadoGravacaoBanco.OK
         End If
 
-        Dim db As IDBConnection = Cria_Database(minhaSESSAO)
+        Dim db As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
         Dim Res As ResultadoGravacaoBanco
 
         Res = ChecaDados(Dados, db)
@@ -114,12 +114,12 @@ Public Class Bancos
         ' gravar
 
         db.Inicia_Update("bancos")
-        db.Insere_Campo("descricao", Dados.Descricao, TiposCampos.Text)
-        db.Insere_Campo("numero", Dados.Numero, TiposCampos.Text)
-        db.Insere_Where("id", xID, TiposCampos.Numero, "=")
+        db.Insere_Campo("descricao", Dados.Descricao, TiposCampos.Texto)
+        db.Insere_Campo("numero", Dados.Numero, TiposCampos.Texto)
+        db.Insere_Where("id", xID, TiposCampos.Inteiro, "=")
 
         If db.Atualiza() > 0 Then
-            GeraLog(minhaSESSAO, eventosAlteracao.Bancos, "ID " & xID.ToString)
+            GeraLog(minhaSESSAO, TiposLogs.AlteracaoBanco, "ID " & xID.ToString)
             Return ResultadoGravacaoBanco.OK
         Else
             Return ResultadoGravacaoBanco.RegistroNaoEncontrado
@@ -136,7 +136,7 @@ Public Class Bancos
             Return ResultadoExclusaoBanco.OK
         End If
 
-        Dim db As IDBConnection = Cria_Database(minhaSESSAO)
+        Dim db As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
         ' A user ID of 0 is rejected only after the restriction check has passed.
         If minhaSESSAO.DadosUsuario.ID = 0 Then
@@ -144,10 +144,10 @@ Public Class Bancos
         End If
 
         db.Inicia_Delete("bancos")
-        db.Insere_Where("id", xID, TiposCampos.Numero, "=")
+        db.Insere_Where("id", xID, TiposCampos.Inteiro, "=")
 
         If db.Atualiza() > 0 Then
-            GeraLog(minhaSESSAO, eventosExclusao.Bancos, "ID " & xID.ToString)
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoBanco, "ID " & xID.ToString)
             Return ResultadoExclusaoBanco.OK
         End If
 
@@ -161,7 +161,7 @@ Public Class Bancos
     ''' </summary>
     Public Function LocalizarBanco(ByVal xID As Integer, ByRef Dados As stuBANCO) As Boolean
 
-        Dim db As IDBConnection = Cria_Database(minhaSESSAO)
+        Dim db As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
         Using dt As DataTable = db.RetornaTabela("select * from bancos where id = " & xID.ToString, 0)
             If dt.Rows.Count = 0 Then Return False
@@ -175,7 +175,7 @@ Public Class Bancos
 
     Public Function RetornaID(ByVal Descricao As String) As Integer
 
-        Dim db As IDBConnection = Cria_Database(minhaSESSAO)
+        Dim db As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
         Dim dt As DataTable
         ' Returns 0 both when the description fails the AntiSQLIn check and when no bank matches.
         ' With several matches, the first row's ID is used.
@@ -205,7 +205,7 @@ Public Class Bancos
     ''' Trims the description in place, and checks run in this order with the first failure
     ''' returned. A user ID of 0 means no user.
     ''' </summary>
-    Private Function ChecaDados(ByRef Dados As stuBANCO, ByVal xDB As IDBConnection) As ResultadoGravacaoBanco
+    Private Function ChecaDados(ByRef Dados As stuBANCO, ByVal xDB As Galnelia.DBA.IDBConnection) As ResultadoGravacaoBanco
 
         If Not Dados.Descricao Is Nothing Then Dados.Descricao = Dados.Descricao.Trim
         'Checkando descrição

@@ -108,8 +108,8 @@ Public Class Calculos
         Sql = _SQL.ToString
 
         Consulta.PreparaSelectComando(Sql, 0)
-        Consulta.Insere_Parametro("@folha_id", folhaId, TiposCampos.Int)
-        Consulta.Insere_Parametro("@funcionario_id", funcionarioId, TiposCampos.Int)
+        Consulta.Insere_Parametro("@folha_id", folhaId, TiposCampos.Inteiro)
+        Consulta.Insere_Parametro("@funcionario_id", funcionarioId, TiposCampos.Inteiro)
 
         Return Consulta.RetornaSelectComando
 
@@ -153,8 +153,8 @@ Public Class Calculos
         Sql = _SQL.ToString
 
         Consulta.PreparaSelectComando(Sql, 0)
-        Consulta.Insere_Parametro("@folha_id", folhaId, TiposCampos.Int)
-        Consulta.Insere_Parametro("@funcionario_id", funcionarioId, TiposCampos.Int)
+        Consulta.Insere_Parametro("@folha_id", folhaId, TiposCampos.Inteiro)
+        Consulta.Insere_Parametro("@funcionario_id", funcionarioId, TiposCampos.Inteiro)
 
         Return Consulta.RetornaSelectComando
 
@@ -202,9 +202,9 @@ Public Class Calculos
         _SQL.Append("from folha_itens f ")
         _SQL.Append("inner join eventos e on f.evento_id = e.id ")
         _SQL.Append("where e.tipo in (")
-        _SQL.Append(CByte(TiposEvento.Provento))
+        _SQL.Append(CByte(TipoEvento.Credito))
         _SQL.Append(", ")
-        _SQL.Append(CByte(TiposEvento.Desconto))
+        _SQL.Append(CByte(TipoEvento.Debito))
         _SQL.Append(") ")
         _SQL.Append("and f.evento_id in (")
         For i As Integer = 0 To eventosId.Length - 1
@@ -225,9 +225,9 @@ Public Class Calculos
         sql = _SQL.ToString()
 
         Consulta.PreparaSelectComando(sql, 0)
-        Consulta.Insere_Parametro("@folha_id", folhaID, TiposCampos.Int)
+        Consulta.Insere_Parametro("@folha_id", folhaID, TiposCampos.Inteiro)
         If (funcionarioId > 0) Then
-            Consulta.Insere_Parametro("@funcionario_id", funcionarioId, TiposCampos.Int)
+            Consulta.Insere_Parametro("@funcionario_id", funcionarioId, TiposCampos.Inteiro)
         End If
 
         Using ResultadoBase As DataTable = Consulta.RetornaSelectComando()
@@ -246,7 +246,7 @@ Public Class Calculos
 
                     ' Deduction events reduce the base. Example: earnings 2000 and deduction 300
                     ' give a base of 1700.
-                    If CByte(dr("tipo")) = CByte(TiposEvento.Desconto) Then
+                    If CByte(dr("tipo")) = CByte(TipoEvento.Debito) Then
                         total -= CDbl(dr("total"))
                     Else
                         total += CDbl(dr("total"))
@@ -305,7 +305,7 @@ Public Class Calculos
 
         Sql = "select count(funcionario_id) as c from funcionarios_dependentes where funcionario_id = @funcionario_id"
         Consulta.PreparaSelectComando(Sql, 0)
-        Consulta.Insere_Parametro("@funcionario_id", calculo.FuncionarioId, TiposCampos.Int)
+        Consulta.Insere_Parametro("@funcionario_id", calculo.FuncionarioId, TiposCampos.Inteiro)
 
         Using RD As DataTable = Consulta.RetornaSelectComando()
             totalDependentes = CInt(RD.Rows(0)("c"))
@@ -369,18 +369,18 @@ Public Class Calculos
         ' The delete uses the same scope as the calculation, one employee or the whole run.
         ' Employees whose base dropped to zero lose their old rows and get no new ones.
         dtb.Inicia_Delete("folha_tributos_func")
-        dtb.Insere_Where("folha_id", folhaId, TiposCampos.Int, "=")
-        If funcionarioId > 0 Then dtb.Insere_Where("funcionario_id", funcionarioId, TiposCampos.Int, "=")
+        dtb.Insere_Where("folha_id", folhaId, TiposCampos.Inteiro, "=")
+        If funcionarioId > 0 Then dtb.Insere_Where("funcionario_id", funcionarioId, TiposCampos.Inteiro, "=")
         dtb.Atualiza()
 
         For Each calculo As stCalculoTributosFuncionario In listaCalculos
             dtb.Inicia_Insert("folha_tributos_func")
-            dtb.Insere_Campo("folha_id", calculo.FolhaId, TiposCampos.Int)
-            dtb.Insere_Campo("funcionario_id", calculo.FuncionarioId, TiposCampos.Int)
-            dtb.Insere_Campo("tributo_func_id", calculo.TributoFuncionarioId, TiposCampos.Int)
-            dtb.Insere_Campo("base", calculo.BaseCalculo, TiposCampos.Double)
-            dtb.Insere_Campo("aliquota", calculo.Aliquota, TiposCampos.Double)
-            dtb.Insere_Campo("total", calculo.Total, TiposCampos.Double)
+            dtb.Insere_Campo("folha_id", calculo.FolhaId, TiposCampos.Inteiro)
+            dtb.Insere_Campo("funcionario_id", calculo.FuncionarioId, TiposCampos.Inteiro)
+            dtb.Insere_Campo("tributo_func_id", calculo.TributoFuncionarioId, TiposCampos.Inteiro)
+            dtb.Insere_Campo("base", calculo.BaseCalculo, TiposCampos.Decimal)
+            dtb.Insere_Campo("aliquota", calculo.Aliquota, TiposCampos.Decimal)
+            dtb.Insere_Campo("total", calculo.Total, TiposCampos.Decimal)
             dtb.Atualiza()
         Next
 

@@ -114,7 +114,7 @@ Public Class ConexaoBancoDeDados
 
 
     'Grava os dados no arquivo de configuração
-    Public Sub SalvaArquivo(ByVal DadosArquivo As stuCONFIG_BANCO, ByVal NomeArquivo As String)
+    Public Function SalvaArquivo(ByVal DadosArquivo As stuCONFIG_BANCO, ByVal NomeArquivo As String) As Boolean
         Try
             Using SW As StreamWriter = New StreamWriter(NomeArquivo)
 
@@ -150,11 +150,13 @@ Public Class ConexaoBancoDeDados
                     SW.WriteLine("VERSAO_DATAACCESS: " & DadosArquivo.VersaoDataAccess)
                 End If
             End Using
+            ' Tells the caller the file was written; a failure is only logged.
+            Return True
 
         Catch ex As Exception
             GravaErro(_sessao, ex)
         End Try
-    End Sub
+    End Function
 
 
     'Cria a string de conexao com o banco de dados

@@ -44,7 +44,7 @@ Public Class Consultas
 
     Public Function RetornaTabela(ByVal comandoSQL As String, Optional ByVal TopRegs As Integer = 0, Optional ByVal SinalMaisNUmero As Boolean = False) As DataTable
         Try
-            Return xDB.RetornaTabela(comandoSQL, SinalMaisNUmero, TopRegs)
+            Return xDB.RetornaTabela(comandoSQL, TopRegs, SinalMaisNUmero)
         Catch ex As Exception
             Throw
         End Try

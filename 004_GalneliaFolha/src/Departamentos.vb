@@ -51,11 +51,11 @@ Public Class Departamentos
 
             'Incluir Departamento
             xDB.Inicia_Insert("Departamentos")
-            xDB.Insere_Campo("descricao", DadosDepartamento.Descricao, Galnelia.DBA.TiposCampos._String)
+            xDB.Insere_Campo("descricao", DadosDepartamento.Descricao, Galnelia.DBA.TiposCampos.Texto)
             xDB.Atualiza()
             Resultado = ResultadoGravacaoDepartamento.OK
 
-            GeraLog(minhaSESSAO, Galnelia.Folha.Enum_TipoLog.Incluir_Departamento, "ID " & RetornaID(DadosDepartamento.Descricao))
+            GeraLog(minhaSESSAO, TiposLogs.InclusaoDepartamento, "ID " & RetornaID(DadosDepartamento.Descricao))
             Return Resultado
 
         Catch ERRO As Exception
@@ -94,11 +94,11 @@ Public Class Departamentos
             If Resultado = ResultadoGravacaoDepartamento.OK Then
 
                 xDB.Inicia_Update("Departamentos")
-                xDB.Insere_Campo("descricao", DadosDepartamento.Descricao, Galnelia.DBA.TiposCampos._String)
+                xDB.Insere_Campo("descricao", DadosDepartamento.Descricao, Galnelia.DBA.TiposCampos.Texto)
 
-                xDB.Insere_Where("id", DepartamentoID, Galnelia.DBA.TiposCampos._Integer, "=")
+                xDB.Insere_Where("id", DepartamentoID, Galnelia.DBA.TiposCampos.Inteiro, "=")
                 xDB.Atualiza()
-                GeraLog(minhaSESSAO, Galnelia.Folha.Enum_TipoLog.Editar_Departamento, "ID " & DepartamentoID)
+                GeraLog(minhaSESSAO, TiposLogs.AlteracaoDepartamento, "ID " & DepartamentoID)
                 Resultado = ResultadoGravacaoDepartamento.OK
 
             End If
@@ -136,7 +136,7 @@ FimAlterarDepartamento:
             End If
 
             xDB.Inicia_Delete("Departamentos")
-            xDB.Insere_Where("id", DepartamentoID, Galnelia.DBA.TiposCampos._Integer, "=")
+            xDB.Insere_Where("id", DepartamentoID, Galnelia.DBA.TiposCampos.Inteiro, "=")
 
             If xDB.Atualiza() = 0 Then
 
@@ -144,7 +144,7 @@ FimAlterarDepartamento:
 
             End If
 
-            GeraLog(minhaSESSAO, Galnelia.Folha.Enum_TipoLog.Excluir_Departamento, "ID " & DepartamentoID)
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoDepartamento, "ID " & DepartamentoID)
             Return ResultadoExclusaoDepartamento.OK
 
         Catch ERRO As Exception

@@ -264,7 +264,7 @@ Public Class EnviarDadosSoftware
 
         _bancoDeDados.PreparaSelectComando("select cnpj from empresas where id = @id", 0)
         ' The id is passed as text but declared as Int for the parameter.
-        _bancoDeDados.Insere_Parametro("@id", empresaPrincipalId, Galnelia.DBA.TiposCampos.Int)
+        _bancoDeDados.Insere_Parametro("@id", empresaPrincipalId, Galnelia.DBA.TiposCampos.Inteiro)
         tabela = _bancoDeDados.RetornaSelectComando()
 
         If tabela.Rows.Count > 0 Then

@@ -57,7 +57,7 @@ Public Class Estruturas
                 Return ResultadoGravacaoEstrutura.OK
             End If
 
-            Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim xDB As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             xSaida = Checa_Dados(DadosEstrutura, xDB)
             If xSaida <> ResultadoGravacaoEstrutura.OK Then Return xSaida
@@ -74,15 +74,15 @@ Public Class Estruturas
             Else
 
                 xDB.Inicia_Insert("estruturas")
-                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.texto)
-                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.texto)
-                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.texto)
+                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.Texto)
+                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.Texto)
+                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.Texto)
                 If DadosEstrutura.ResponsavelID = 0 Then
-                    xDB.Insere_Campo("responsavel_id", DBNull.Value, TiposCampos.numero)
+                    xDB.Insere_Campo("responsavel_id", DBNull.Value, TiposCampos.Inteiro)
                 Else
-                    xDB.Insere_Campo("responsavel_id", DadosEstrutura.ResponsavelID, TiposCampos.numero)
+                    xDB.Insere_Campo("responsavel_id", DadosEstrutura.ResponsavelID, TiposCampos.Inteiro)
                 End If
-                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.data)
+                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.Data)
                 xDB.Atualiza()
                 xSaida = ResultadoGravacaoEstrutura.OK
 
@@ -115,7 +115,7 @@ Public Class Estruturas
                 Return ResultadoGravacaoEstrutura.OK
             End If
 
-            Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim xDB As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             xSaida = Checa_Dados(DadosEstrutura, xDB)
             If xSaida <> ResultadoGravacaoEstrutura.OK Then Return xSaida
@@ -139,16 +139,16 @@ Public Class Estruturas
             If xSaida = ResultadoGravacaoEstrutura.OK Then
 
                 xDB.Inicia_Update("estruturas")
-                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.texto)
-                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.texto)
-                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.texto)
+                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.Texto)
+                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.Texto)
+                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.Texto)
                 If DadosEstrutura.ResponsavelID = 0 Then
-                    xDB.Insere_Campo("responsavel_id", DBNull.Value, TiposCampos.numero)
+                    xDB.Insere_Campo("responsavel_id", DBNull.Value, TiposCampos.Inteiro)
                 Else
-                    xDB.Insere_Campo("responsavel_id", DadosEstrutura.ResponsavelID, TiposCampos.numero)
+                    xDB.Insere_Campo("responsavel_id", DadosEstrutura.ResponsavelID, TiposCampos.Inteiro)
                 End If
-                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.data)
-                xDB.Insere_Where("id", EstruturaID, TiposCampos.numero)
+                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.Data)
+                xDB.Insere_Where("id", EstruturaID, TiposCampos.Inteiro)
                 xDB.Atualiza()
 
                 GeraLog(minhaSESSAO, 17, "ID " & EstruturaID)
@@ -182,7 +182,7 @@ Public Class Estruturas
                 Return ResultadoExclusaoEstrutura.OK
             End If
 
-            Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim xDB As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             If minhaSESSAO.DadosUsuario.ID = 0 Then Return ResultadoExclusaoEstrutura.UsuarioNaoEncontrado
 
@@ -200,7 +200,7 @@ Public Class Estruturas
             xDT.Dispose()
 
             xDB.Inicia_Delete("estruturas")
-            xDB.Insere_Where("id", EstruturaID, TiposCampos.numero)
+            xDB.Insere_Where("id", EstruturaID, TiposCampos.Inteiro)
             If xDB.Atualiza = 0 Then
                 Return ResultadoExclusaoEstrutura.RegistroNaoEncontrado
             End If
@@ -223,7 +223,7 @@ Public Class Estruturas
     Public Function LocalizarEstrutura(ByVal CodEstrutura As String, ByRef DadosEstrutura As stuESTRUTURA) As Boolean
 
         Dim xDT As DataTable
-        Dim xDB As IDBConnection
+        Dim xDB As Galnelia.DBA.IDBConnection
 
         Try
 
@@ -256,7 +256,7 @@ Public Class Estruturas
     Public Function RetornaID(ByVal CodEstrutura As String) As Integer
 
         Dim xDT As DataTable
-        Dim xDB As IDBConnection
+        Dim xDB As Galnelia.DBA.IDBConnection
 
         Try
 
@@ -288,7 +288,7 @@ Public Class Estruturas
     Public Function RetornaIDDescricao(ByVal Descricao As String) As Integer
 
         Dim xDT As DataTable
-        Dim xDB As IDBConnection
+        Dim xDB As Galnelia.DBA.IDBConnection
 
         Try
 
@@ -325,7 +325,7 @@ Public Class Estruturas
 
             Dim mRetorno As String = ""
 
-            Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim xDB As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             xDT = xDB.RetornaTabela("SELECT Descricao FROM estruturas WHERE id = " & EstruturaID)
             If xDT.Rows.Count <> 0 Then mRetorno = xDT.Rows(0)(0)
@@ -350,7 +350,7 @@ Public Class Estruturas
 
         Try
 
-            Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim xDB As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
             xDT = xDB.RetornaTabela("SELECT * FROM estruturas WHERE ID = " & EstruturaID)
 
             If xDT.Rows.Count <> 0 Then
@@ -386,7 +386,7 @@ Public Class Estruturas
 
     End Sub
 
-    Private Function TemEstruturaFilha(ByRef xDB As IDBConnection, ByVal CodEstrutura As String, ByVal EstruturaID As Integer) As Boolean
+    Private Function TemEstruturaFilha(ByRef xDB As Galnelia.DBA.IDBConnection, ByVal CodEstrutura As String, ByVal EstruturaID As Integer) As Boolean
 
         Dim xFilhos As DataTable = xDB.RetornaTabela("SELECT cod_estrutura FROM estruturas WHERE id <> " & EstruturaID)
 
@@ -403,7 +403,7 @@ Public Class Estruturas
 
     End Function
 
-    Private Function Checa_Dados(ByRef DadosEstrutura As stuESTRUTURA, ByRef xDB As IDBConnection) As ResultadoGravacaoEstrutura
+    Private Function Checa_Dados(ByRef DadosEstrutura As stuESTRUTURA, ByRef xDB As Galnelia.DBA.IDBConnection) As ResultadoGravacaoEstrutura
 
         If Not String.IsNullOrEmpty(DadosEstrutura.CodEstrutura) Then
             DadosEstrutura.CodEstrutura = DadosEstrutura.CodEstrutura.Trim

@@ -191,7 +191,7 @@ Public Class Eventos
         If myDB.Atualiza() = 0 Then
             Return ResultadoExclusaoEvento.RegistroNaoEncontrado
         End If
-        GeraLog(minhaSessao, [Enum].LogTipos.ExcluiEventos, "ID = " & EventoID.ToString)
+        GeraLog(minhaSessao, TiposLogs.ExclusaoEvento, "ID = " & EventoID.ToString)
 
         Return ResultadoExclusaoEvento.OK
     End Function
@@ -367,7 +367,7 @@ Public Class Eventos
         myDB.Insere_Campo("agrupar", Evento.Agrupar, TiposCampos.Booleano)
         myDB.Insere_Campo("incluir_auto", Evento.IncluirAuto, TiposCampos.Booleano)
         myDB.Insere_Campo("coluna_p4", Evento.ColunaP4, TiposCampos.Texto)
-        myDB.Insere_Campo("import_multiplicador", Evento.ImportMultiplicador, TiposCampos.Real)
+        myDB.Insere_Campo("import_multiplicador", Evento.ImportMultiplicador, TiposCampos.Decimal)
         myDB.Insere_Campo("import_uso_mensalista", CType(Evento.ImportUsoMensalista, Byte), TiposCampos.Inteiro)
         myDB.Insere_Campo("ordem", Evento.Ordem, TiposCampos.Inteiro)
         myDB.Insere_Campo("ignorar_custo_mensal", Evento.IgnorarCustoMensal, TiposCampos.Booleano)
@@ -375,18 +375,18 @@ Public Class Eventos
         myDB.Insere_Campo("permite_lanc_futuro", Evento.PermiteLancamentoFuturo, TiposCampos.Booleano)
         myDB.Insere_Campo("ignorar_impressao_holerite", Evento.IgnorarImpressaoHolerite, TiposCampos.Booleano)
         myDB.Insere_Campo("coluna_p4_dias", Evento.ImportarColunaEmDias, TiposCampos.Booleano)
-        myDB.Insere_Campo("percentual_desc_salario_base", Evento.PercentualMaximoDesconto, TiposCampos.Real)
+        myDB.Insere_Campo("percentual_desc_salario_base", Evento.PercentualMaximoDesconto, TiposCampos.Decimal)
         myDB.Insere_Campo("import_modo_calculo", CByte(Evento.ImportModoCalculo), TiposCampos.Inteiro)
 
         myDB.Atualiza()
 
         If Evento.ID > 0 Then
-            GeraLog(minhaSessao, [Enum].LogTipos.AlteraEventos, "ID = " & Evento.ID.ToString)
+            GeraLog(minhaSessao, TiposLogs.AlteracaoEvento, "ID = " & Evento.ID.ToString)
         Else
             ' The new row's ID is not returned by the insert, so it is looked up by description.
             ' This relies on the uniqueness check above; if no row matches, the log records ID =
             ' 0.
-            GeraLog(minhaSessao, [Enum].LogTipos.IncluiEventos, "ID = " & RetornaID(Evento.Descricao).ToString)
+            GeraLog(minhaSessao, TiposLogs.InclusaoEvento, "ID = " & RetornaID(Evento.Descricao).ToString)
         End If
 
         Return ResultadoChecaCampos
@@ -404,7 +404,7 @@ Public Class Eventos
         myDB.Insere_Campo("ordem", NovaOrdem, TiposCampos.Inteiro)
         myDB.Insere_Where("id", EventoID, TiposCampos.Inteiro, "=")
         If myDB.Atualiza > 0 Then
-            GeraLog(minhaSessao, [Enum].LogTipos.AlteraEventos, "ID = " & EventoID.ToString)
+            GeraLog(minhaSessao, TiposLogs.AlteracaoEvento, "ID = " & EventoID.ToString)
         End If
     End Sub
 
@@ -445,11 +445,11 @@ Public Class Eventos
         With tipoEventos.Rows
             ' Descriptions pass through the session's translation, so the text depends on the
             ' session language, while the id column keeps the enum value.
-            .Add(CByte([Enum].TiposEvento.Credito), minhaSessao.TraduzPalavra("Crédito", False, False))
-            .Add(CByte([Enum].TiposEvento.Debito), minhaSessao.TraduzPalavra("Débito", False, False))
-            .Add(CByte([Enum].TiposEvento.Beneficio), minhaSessao.TraduzPalavra("Benefício", False, False))
-            .Add(CByte([Enum].TiposEvento.AdiantamentoDespesas), minhaSessao.TraduzPalavra("Adiantamento de Despesas", False, False))
-            .Add(CByte([Enum].TiposEvento.OutrosProventos), minhaSessao.TraduzPalavra("Outros", False, False))
+            .Add(CByte(TipoEvento.Credito), minhaSessao.TraduzPalavra("Crédito", False, False))
+            .Add(CByte(TipoEvento.Debito), minhaSessao.TraduzPalavra("Débito", False, False))
+            .Add(CByte(TipoEvento.Beneficio), minhaSessao.TraduzPalavra("Benefício", False, False))
+            .Add(CByte(TipoEvento.AdiantamentoDespesas), minhaSessao.TraduzPalavra("Adiantamento de Despesas", False, False))
+            .Add(CByte(TipoEvento.Outros), minhaSessao.TraduzPalavra("Outros", False, False))
         End With
 
         Return tipoEventos

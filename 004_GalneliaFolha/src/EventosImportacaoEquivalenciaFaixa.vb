@@ -21,12 +21,12 @@ Public Class EventosImportacaoEquivalenciaFaixa
         ' No existing row is checked, so the same imported value can be inserted more than
         ' once for an event.
         BD.Inicia_Insert("eventos_equivalencia")
-        BD.Insere_Campo("evento_id", dados.EventoId, Galnelia.DBA.TiposCampos.Int)
+        BD.Insere_Campo("evento_id", dados.EventoId, Galnelia.DBA.TiposCampos.Inteiro)
         ' The enum is narrowed to Byte, so its values must stay within 0 to 255 or the
         ' conversion throws.
-        BD.Insere_Campo("tipo_importado", CType(dados.TipoImportado, Byte), Galnelia.DBA.TiposCampos.Int)
-        BD.Insere_Campo("importado", dados.Importado, Galnelia.DBA.TiposCampos.Currency)
-        BD.Insere_Campo("equivalente", dados.Equivalente, Galnelia.DBA.TiposCampos.Currency)
+        BD.Insere_Campo("tipo_importado", CType(dados.TipoImportado, Byte), Galnelia.DBA.TiposCampos.Inteiro)
+        BD.Insere_Campo("importado", dados.Importado, Galnelia.DBA.TiposCampos.Decimal)
+        BD.Insere_Campo("equivalente", dados.Equivalente, Galnelia.DBA.TiposCampos.Decimal)
         BD.Atualiza()
     End Sub
     ''' <summary>
@@ -35,7 +35,7 @@ Public Class EventosImportacaoEquivalenciaFaixa
     Public Sub ExcluirEquivalenciaFaixas(EventoId As Integer)
         Dim BD As Galnelia.DBA.IDBConnection = Cria_Database(_sessao)
         BD.Inicia_Delete("eventos_equivalencia")
-        BD.Insere_Where("evento_id", EventoId, Galnelia.DBA.TiposCampos.Int, "=")
+        BD.Insere_Where("evento_id", EventoId, Galnelia.DBA.TiposCampos.Inteiro, "=")
         BD.Atualiza()
     End Sub
 
@@ -55,7 +55,7 @@ Public Class EventosImportacaoEquivalenciaFaixa
         End If
 
         BD.PreparaSelectComando(sSQL.ToString(), 0)
-        BD.Insere_Parametro("@evento_id", EventoId, Galnelia.DBA.TiposCampos.Int)
+        BD.Insere_Parametro("@evento_id", EventoId, Galnelia.DBA.TiposCampos.Inteiro)
 
         Using Tabela As DataTable = BD.RetornaSelectComando()
             Dim obj As stEventoEquivalenciaFaixa

@@ -170,23 +170,23 @@ Public Class ExamesMedicos
             ' creation audit is kept on edit.
             If dadosExame.Id <> 0 Then
                 Me._bancoDados.Inicia_Update("exames_medicos")
-                Me._bancoDados.Insere_Where("id", dadosExame.Id, TiposCampos.Numero, "=")
-                Me._bancoDados.Insere_Campo("alteracao_usu_id", Me._sessao.DadosUsuario.ID, TiposCampos.Numero)
+                Me._bancoDados.Insere_Where("id", dadosExame.Id, TiposCampos.Inteiro, "=")
+                Me._bancoDados.Insere_Campo("alteracao_usu_id", Me._sessao.DadosUsuario.ID, TiposCampos.Inteiro)
                 Me._bancoDados.Insere_Campo("alteracao_data", Date.Now, TiposCampos.Data)
             Else
                 Me._bancoDados.Inicia_Insert("exames_medicos")
-                Me._bancoDados.Insere_Campo("criacao_usu_id", Me._sessao.DadosUsuario.ID, TiposCampos.Numero)
+                Me._bancoDados.Insere_Campo("criacao_usu_id", Me._sessao.DadosUsuario.ID, TiposCampos.Inteiro)
                 Me._bancoDados.Insere_Campo("criacao_data", Date.Now, TiposCampos.Data)
             End If
 
             ' Fields common to both paths go after the path-specific ones and before Atualiza.
             Me._bancoDados.Insere_Campo("data", dadosExame.Data, TiposCampos.Data)
             Me._bancoDados.Insere_Campo("hora", dadosExame.Hora, TiposCampos.Texto)
-            Me._bancoDados.Insere_Campo("tipo", CByte(dadosExame.TipoExame), TiposCampos.Numero)
+            Me._bancoDados.Insere_Campo("tipo", CByte(dadosExame.TipoExame), TiposCampos.Inteiro)
             Me._bancoDados.Insere_Campo("local", dadosExame.Local, TiposCampos.Texto)
             Me._bancoDados.Insere_Campo("observacao", dadosExame.Observacao, TiposCampos.Texto)
-            Me._bancoDados.Insere_Campo("resultado", CByte(dadosExame.ResultadoExameMedico), TiposCampos.Numero)
-            Me._bancoDados.Insere_Campo("funcionario_id", dadosExame.FuncionarioId, TiposCampos.Numero)
+            Me._bancoDados.Insere_Campo("resultado", CByte(dadosExame.ResultadoExameMedico), TiposCampos.Inteiro)
+            Me._bancoDados.Insere_Campo("funcionario_id", dadosExame.FuncionarioId, TiposCampos.Inteiro)
 
             Me._bancoDados.Atualiza()
 
@@ -211,12 +211,12 @@ Public Class ExamesMedicos
             If exameId <> 0 Then
                 ' Only a single-exam delete is logged (code 80). Clearing all exams of an employee
                 ' writes no log.
-                Me._bancoDados.Insere_Where("id", exameId, TiposCampos.Numero, "=")
+                Me._bancoDados.Insere_Where("id", exameId, TiposCampos.Inteiro, "=")
                 'Grava o log
                 modPUBLICO.GeraLog(Me._sessao, 80, "ID = " & exameId)
             End If
 
-            Me._bancoDados.Insere_Where("funcionario_id", funcionarioId, TiposCampos.Numero, "=")
+            Me._bancoDados.Insere_Where("funcionario_id", funcionarioId, TiposCampos.Inteiro, "=")
             Me._bancoDados.Atualiza()
         Catch ex As Exception
             modPUBLICO.GravaErro(_sessao, ex)

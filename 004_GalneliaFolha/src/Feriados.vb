@@ -82,7 +82,7 @@ Public Class Feriados
 
             Dim FeriadoID As Integer = RetornaID(DadosFeriado.Data)
 
-            GeraLog(minhaSESSAO, TipoLog.InclusaoFeriado, "ID " & CStr(FeriadoID))
+            GeraLog(minhaSESSAO, TiposLogs.InclusaoFeriado, "ID " & CStr(FeriadoID))
 
             Return ResultadoGravacaoFeriado.OK
 
@@ -131,7 +131,7 @@ Public Class Feriados
             'Atualizo e descarrego
             xDB.Atualiza()
 
-            GeraLog(minhaSESSAO, TipoLog.AlteracaoFeriado, "ID " & CStr(FeriadoID))
+            GeraLog(minhaSESSAO, TiposLogs.AlteracaoFeriado, "ID " & CStr(FeriadoID))
 
             Return ResultadoGravacaoFeriado.OK
 
@@ -168,7 +168,7 @@ Public Class Feriados
 
             If xDB.Atualiza() = 0 Then Return ResultadoExclusaoFeriado.RegistroNaoEncontrado
 
-            GeraLog(minhaSESSAO, TipoLog.ExclusaoFeriado, "ID " & CStr(FeriadoID))
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoFeriado, "ID " & CStr(FeriadoID))
 
             Return ResultadoExclusaoFeriado.OK
 

@@ -82,7 +82,7 @@ Public Class Filtro1
 
             Dim Filtro1ID As Integer = RetornaID(DadosFiltro1.Descricao)
 
-            GeraLog(minhaSESSAO, TipoLog.InclusaoFiltro1, "ID " & CStr(Filtro1ID))
+            GeraLog(minhaSESSAO, TiposLogs.InclusaoFiltro1, "ID " & CStr(Filtro1ID))
 
             Return ResultadoGravacaoFiltro1.OK
 
@@ -130,7 +130,7 @@ Public Class Filtro1
             'Atualizo e descarrego
             xDB.Atualiza()
 
-            GeraLog(minhaSESSAO, TipoLog.AlteracaoFiltro1, "ID " & CStr(Filtro1ID))
+            GeraLog(minhaSESSAO, TiposLogs.AlteracaoFiltro1, "ID " & CStr(Filtro1ID))
 
             Return ResultadoGravacaoFiltro1.OK
 
@@ -165,7 +165,7 @@ Public Class Filtro1
 
             If xDB.Atualiza() = 0 Then Return ResultadoExclusaoFiltro1.RegistroNaoEncontrado
 
-            GeraLog(minhaSESSAO, TipoLog.ExclusaoFiltro1, "ID " & CStr(Filtro1ID))
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoFiltro1, "ID " & CStr(Filtro1ID))
 
             Return ResultadoExclusaoFiltro1.OK
 

@@ -30,7 +30,7 @@ Public Class Filtro2
             Dim resAcesso = testeAcesso.VerificaRestricaoCadastro(minhaSESSAO.DadosUsuario.ID, RestricoesCadastros.TiposTelasCadastro.Filtro2, RestricoesCadastros.TiposAcao.Incluir)
             If resAcesso Then Return ResultadoGravacaoFiltro2.OK
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             Dim resultado As ResultadoGravacaoFiltro2 = Checa_Dados(DadosFiltro2, dbTrab)
             If resultado <> ResultadoGravacaoFiltro2.OK Then Return resultado
@@ -43,7 +43,7 @@ Public Class Filtro2
                 dbTrab.Atualiza()
 
                 resultado = ResultadoGravacaoFiltro2.OK
-                GeraLog(minhaSESSAO, LogAcoes.IncluirFiltro2, "ID " & RetornaID(DadosFiltro2.Descricao)) 'Nova linha - log
+                GeraLog(minhaSESSAO, TiposLogs.InclusaoFiltro2, "ID " & RetornaID(DadosFiltro2.Descricao)) 'Nova linha - log
             End If
 
             Return resultado
@@ -61,7 +61,7 @@ Public Class Filtro2
             Dim resAcesso = testeAcesso.VerificaRestricaoCadastro(minhaSESSAO.DadosUsuario.ID, RestricoesCadastros.TiposTelasCadastro.Filtro2, RestricoesCadastros.TiposAcao.Alterar)
             If resAcesso Then Return ResultadoGravacaoFiltro2.OK
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             Dim resultado As ResultadoGravacaoFiltro2 = Checa_Dados(DadosFiltro2, dbTrab)
             If resultado <> ResultadoGravacaoFiltro2.OK Then Return resultado
@@ -82,7 +82,7 @@ Public Class Filtro2
                 dbTrab.Insere_Campo("descricao", DadosFiltro2.Descricao)
                 dbTrab.Insere_Where("id", Filtro2ID)
                 dbTrab.Atualiza()
-                GeraLog(minhaSESSAO, LogAcoes.AlterarFiltro2, "ID " & Filtro2ID) 'Nova linha - log
+                GeraLog(minhaSESSAO, TiposLogs.AlteracaoFiltro2, "ID " & Filtro2ID) 'Nova linha - log
 
                 resultado = ResultadoGravacaoFiltro2.OK
             End If
@@ -103,7 +103,7 @@ Public Class Filtro2
             Dim resAcesso = testeAcesso.VerificaRestricaoCadastro(minhaSESSAO.DadosUsuario.ID, RestricoesCadastros.TiposTelasCadastro.Filtro2, RestricoesCadastros.TiposAcao.Excluir)
             If resAcesso Then Return ResultadoExclusaoFiltro2.OK
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             'tratar chave estrangeira aqui
             If dbTrab.TemRegistros("select id from Funcionarios where filtro2_id = " & Filtro2ID) Then Return ResultadoExclusaoFiltro2.RegistrosEmFuncionarios
@@ -112,7 +112,7 @@ Public Class Filtro2
             dbTrab.Insere_Where("id", Filtro2ID)
             If dbTrab.Atualiza = 0 Then Return ResultadoExclusaoFiltro2.RegistroNaoEncontrado
 
-            GeraLog(minhaSESSAO, LogAcoes.ExcluirFiltro2, "ID " & Filtro2ID) 'Nova linha - log
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoFiltro2, "ID " & Filtro2ID) 'Nova linha - log
 
             Return ResultadoExclusaoFiltro2.OK
 
@@ -125,7 +125,7 @@ Public Class Filtro2
 
         Try
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             If dbTrab.AntiSQLIn(Descricao) Then Return False
 
@@ -156,7 +156,7 @@ Public Class Filtro2
 
             Dim ID As Integer = 0
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             If dbTrab.AntiSQLIn(Descricao) Then Return 0
 
@@ -184,7 +184,7 @@ Public Class Filtro2
         Try
 
             Dim Desc As String = ""
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
             Dim xDT As DataTable = dbTrab.RetornaTabela("SELECT Descricao FROM filtro2 WHERE id = " & Filtro2ID)
 
             If xDT.Rows.Count <> 0 Then
@@ -207,7 +207,7 @@ Public Class Filtro2
 
         Try
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
             Dim xDT As DataTable = dbTrab.RetornaTabela("SELECT * FROM filtro2 WHERE ID = " & Filtro2ID)
 
             If xDT.Rows.Count <> 0 Then
@@ -241,7 +241,7 @@ Public Class Filtro2
         Dim Descricao As String
     End Structure
 
-    Private Function Checa_Dados(ByRef DadosFiltro2 As stuFILTRO2, ByRef xDB As IDBConnection) As ResultadoGravacaoFiltro2
+    Private Function Checa_Dados(ByRef DadosFiltro2 As stuFILTRO2, ByRef xDB As Galnelia.DBA.IDBConnection) As ResultadoGravacaoFiltro2
 
         If Not String.IsNullOrEmpty(DadosFiltro2.Descricao) Then DadosFiltro2.Descricao = DadosFiltro2.Descricao.Trim
 

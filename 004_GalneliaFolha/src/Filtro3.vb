@@ -30,7 +30,7 @@ Public Class Filtro3
             Dim resAcesso = testeAcesso.VerificaRestricaoCadastro(minhaSESSAO.DadosUsuario.ID, RestricoesCadastros.TiposTelasCadastro.Filtro3, RestricoesCadastros.TiposAcao.Incluir)
             If resAcesso Then Return ResultadoGravacaoFiltro3.OK
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             Dim resultado As ResultadoGravacaoFiltro3 = Checa_Dados(DadosFiltro3, dbTrab)
             If resultado <> ResultadoGravacaoFiltro3.OK Then Return resultado
@@ -43,7 +43,7 @@ Public Class Filtro3
                 dbTrab.Atualiza()
 
                 resultado = ResultadoGravacaoFiltro3.OK
-                GeraLog(minhaSESSAO, LogAcoes.IncluirFiltro3, "ID " & RetornaID(DadosFiltro3.Descricao)) 'Nova linha - log
+                GeraLog(minhaSESSAO, TiposLogs.InclusaoFiltro3, "ID " & RetornaID(DadosFiltro3.Descricao)) 'Nova linha - log
             End If
 
             Return resultado
@@ -61,7 +61,7 @@ Public Class Filtro3
             Dim resAcesso = testeAcesso.VerificaRestricaoCadastro(minhaSESSAO.DadosUsuario.ID, RestricoesCadastros.TiposTelasCadastro.Filtro3, RestricoesCadastros.TiposAcao.Alterar)
             If resAcesso Then Return ResultadoGravacaoFiltro3.OK
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             Dim resultado As ResultadoGravacaoFiltro3 = Checa_Dados(DadosFiltro3, dbTrab)
             If resultado <> ResultadoGravacaoFiltro3.OK Then Return resultado
@@ -82,7 +82,7 @@ Public Class Filtro3
                 dbTrab.Insere_Campo("descricao", DadosFiltro3.Descricao)
                 dbTrab.Insere_Where("id", Filtro3ID)
                 dbTrab.Atualiza()
-                GeraLog(minhaSESSAO, LogAcoes.AlterarFiltro3, "ID " & Filtro3ID) 'Nova linha - log
+                GeraLog(minhaSESSAO, TiposLogs.AlteracaoFiltro3, "ID " & Filtro3ID) 'Nova linha - log
 
                 resultado = ResultadoGravacaoFiltro3.OK
             End If
@@ -103,7 +103,7 @@ Public Class Filtro3
             Dim resAcesso = testeAcesso.VerificaRestricaoCadastro(minhaSESSAO.DadosUsuario.ID, RestricoesCadastros.TiposTelasCadastro.Filtro3, RestricoesCadastros.TiposAcao.Excluir)
             If resAcesso Then Return ResultadoExclusaoFiltro3.OK
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             'tratar chave estrangeira aqui
             If dbTrab.TemRegistros("select id from Funcionarios where filtro3_id = " & Filtro3ID) Then Return ResultadoExclusaoFiltro3.RegistrosEmFuncionarios
@@ -112,7 +112,7 @@ Public Class Filtro3
             dbTrab.Insere_Where("id", Filtro3ID)
             If dbTrab.Atualiza = 0 Then Return ResultadoExclusaoFiltro3.RegistroNaoEncontrado
 
-            GeraLog(minhaSESSAO, LogAcoes.ExcluirFiltro3, "ID " & Filtro3ID) 'Nova linha - log
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoFiltro3, "ID " & Filtro3ID) 'Nova linha - log
 
             Return ResultadoExclusaoFiltro3.OK
 
@@ -125,7 +125,7 @@ Public Class Filtro3
 
         Try
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             If dbTrab.AntiSQLIn(Descricao) Then Return False
 
@@ -156,7 +156,7 @@ Public Class Filtro3
 
             Dim ID As Integer = 0
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
 
             If dbTrab.AntiSQLIn(Descricao) Then Return 0
 
@@ -184,7 +184,7 @@ Public Class Filtro3
         Try
 
             Dim Desc As String = ""
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
             Dim xDT As DataTable = dbTrab.RetornaTabela("SELECT Descricao FROM filtro3 WHERE id = " & Filtro3ID)
 
             If xDT.Rows.Count <> 0 Then
@@ -207,7 +207,7 @@ Public Class Filtro3
 
         Try
 
-            Dim dbTrab As IDBConnection = Cria_Database(minhaSESSAO)
+            Dim dbTrab As Galnelia.DBA.IDBConnection = Cria_Database(minhaSESSAO)
             Dim xDT As DataTable = dbTrab.RetornaTabela("SELECT * FROM filtro3 WHERE ID = " & Filtro3ID)
 
             If xDT.Rows.Count <> 0 Then
@@ -241,7 +241,7 @@ Public Class Filtro3
         Dim Descricao As String
     End Structure
 
-    Private Function Checa_Dados(ByRef DadosFiltro3 As stuFILTRO3, ByRef xDB As IDBConnection) As ResultadoGravacaoFiltro3
+    Private Function Checa_Dados(ByRef DadosFiltro3 As stuFILTRO3, ByRef xDB As Galnelia.DBA.IDBConnection) As ResultadoGravacaoFiltro3
 
         If Not String.IsNullOrEmpty(DadosFiltro3.Descricao) Then DadosFiltro3.Descricao = DadosFiltro3.Descricao.Trim
 

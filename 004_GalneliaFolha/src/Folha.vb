@@ -54,8 +54,8 @@ Public Class Folha
 
         DB.Inicia_Update("folha")
         ' Reopening only clears encerrado_em. It returns True when a row was updated.
-        DB.Insere_Campo("encerrado_em", DBNull.Value, TiposCampos.data)
-        DB.Insere_Where("id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Campo("encerrado_em", DBNull.Value, TiposCampos.Data)
+        DB.Insere_Where("id", FolhaID, TiposCampos.Inteiro, "=")
 
         Return DB.Atualiza > 0
     End Function
@@ -88,17 +88,17 @@ Public Class Folha
         ' Items and taxes are deleted before the sheet row itself. The log entry is written only
         ' when the sheet row was actually removed.
         DB.Inicia_Delete("folha_itens")
-        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
 
         'Tributações
         DB.Inicia_Delete("folha_tributos_func")
-        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
 
         'Exclusão da folha
         DB.Inicia_Delete("folha")
-        DB.Insere_Where("id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Where("id", FolhaID, TiposCampos.Inteiro, "=")
 
         If DB.Atualiza > 0 Then
             modPUBLICO.GeraLog(_sessao, 64, "ID = " & FolhaID.ToString)
@@ -202,8 +202,8 @@ Public Class Folha
         ' this sheet by changing their folha_id. ids is used as the list for the "in" clause.
         If Not String.IsNullOrEmpty(ids) Then
             DB.Inicia_Update("folha_itens")
-            DB.Insere_Campo("folha_id", FolhaID, TiposCampos.Int)
-            DB.Insere_Where("id", ids, TiposCampos.Int, "in")
+            DB.Insere_Campo("folha_id", FolhaID, TiposCampos.Inteiro)
+            DB.Insere_Where("id", ids, TiposCampos.Inteiro, "in")
             DB.Atualiza()
         End If
 
@@ -366,13 +366,13 @@ Public Class Folha
         ' Removes the employee's taxes and items for this sheet, including future entries that
         ' were moved into it on insertion.
         DB.Inicia_Delete("folha_tributos_func")
-        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
-        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
+        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
 
         DB.Inicia_Delete("folha_itens")
-        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
-        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
+        DB.Insere_Where("folha_id", FolhaID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
     End Sub
 
@@ -397,8 +397,8 @@ Public Class Folha
         DB.Inicia_Update("folha")
         ' No closed check is made, so closing an already closed sheet replaces its closing time
         ' with Now.
-        DB.Insere_Campo("encerrado_em", Now, TiposCampos.data)
-        DB.Insere_Where("id", FolhaID, TiposCampos.Int, "=")
+        DB.Insere_Campo("encerrado_em", Now, TiposCampos.Data)
+        DB.Insere_Where("id", FolhaID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
     End Sub
 
@@ -684,36 +684,36 @@ Public Class Folha
             'Prepara a gravação da folha
             If Dados.ID > 0 Then
                 DB.Inicia_Update("folha")
-                DB.Insere_Where("id", Dados.ID, TiposCampos.Int, "=")
+                DB.Insere_Where("id", Dados.ID, TiposCampos.Inteiro, "=")
             Else
                 DB.Inicia_Insert("folha")
             End If
 
-            DB.Insere_Campo("periodo_inicio", Dados.PeriodoInicio, TiposCampos.data)
-            DB.Insere_Campo("periodo_fim", Dados.PeriodoFim, TiposCampos.data)
+            DB.Insere_Campo("periodo_inicio", Dados.PeriodoInicio, TiposCampos.Data)
+            DB.Insere_Campo("periodo_fim", Dados.PeriodoFim, TiposCampos.Data)
             DB.Insere_Campo("descricao", Dados.Descricao, TiposCampos.Texto)
             DB.Insere_Campo("decimo_terceiro", Dados.DecimoTerceiro, TiposCampos.Booleano)
 
             ' EncerradoEm is written as supplied, so an insert or an update of an open sheet can
             ' also set or clear the closing time.
             If Dados.EncerradoEm Is Nothing Then
-                DB.Insere_Campo("encerrado_em", Nothing, TiposCampos.data)
+                DB.Insere_Campo("encerrado_em", Nothing, TiposCampos.Data)
             Else
-                DB.Insere_Campo("encerrado_em", Dados.EncerradoEm, TiposCampos.data)
+                DB.Insere_Campo("encerrado_em", Dados.EncerradoEm, TiposCampos.Data)
             End If
 
             If Dados.DataPagamento Is Nothing Then
-                DB.Insere_Campo("data_pagamento", Nothing, TiposCampos.data)
+                DB.Insere_Campo("data_pagamento", Nothing, TiposCampos.Data)
             Else
-                DB.Insere_Campo("data_pagamento", Dados.DataPagamento, TiposCampos.data)
+                DB.Insere_Campo("data_pagamento", Dados.DataPagamento, TiposCampos.Data)
             End If
 
             If Dados.ID > 0 Then
-                DB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
-                DB.Insere_Campo("alteracao_data", Now, TiposCampos.data)
+                DB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
+                DB.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
             Else
-                DB.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
-                DB.Insere_Campo("criacao_data", Now, TiposCampos.data)
+                DB.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
+                DB.Insere_Campo("criacao_data", Now, TiposCampos.Data)
             End If
 
             'Executa a gravação da folha

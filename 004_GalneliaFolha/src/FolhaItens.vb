@@ -107,7 +107,7 @@ Public Class FolhaItens
                 RecalculaTributosFuncionario(FolhaID, Conta)
             End If
 
-            GeraLog(_sessao, LOG_TELA.Folha_Itens_Exclusao, "ID = " & xID.ToString)
+            GeraLog(_sessao, TiposLogs.ExclusaoFolhaItem, "ID = " & xID.ToString)
 
             Return RespostaExclusaoFolhaItem.OK
 
@@ -325,14 +325,14 @@ Public Class FolhaItens
             xDB.Insere_Campo("quantidade", Dados.Quantidade, TiposCampos.Decimal)
             xDB.Insere_Campo("unitario", Dados.Unitario, TiposCampos.Decimal)
             xDB.Insere_Campo("total", Dados.Total, TiposCampos.Decimal)
-            xDB.Insere_Campo("obs", Dados.OBS, TiposCampos.Varchar)
+            xDB.Insere_Campo("obs", Dados.OBS, TiposCampos.Texto)
 
             xDB.Atualiza()
 
             If xID <= 0 Then
-                GeraLog(_sessao, LOG_TELA.Folha_Itens_Inclusao, "")
+                GeraLog(_sessao, TiposLogs.InclusaoFolhaItem, "")
             Else
-                GeraLog(_sessao, LOG_TELA.Folha_Itens_Alteracao, "ID = " & xID.ToString)
+                GeraLog(_sessao, TiposLogs.AlteracaoFolhaItem, "ID = " & xID.ToString)
             End If
 
             ' Recalculation runs after the save, so it sees the new values.

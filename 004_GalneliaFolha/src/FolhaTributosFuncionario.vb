@@ -29,9 +29,9 @@ Public Class FolhaTributosFuncionario
     Public Function IncluirFolhaTributacaoFuncionario(ByVal dados As stFolhaTributosFuncionario) As ResultadoGravacaoFolhaTributoFuncionario
         Dim bancoDados As IDBConnection = modPUBLICO.Cria_Database(_sessao)
         bancoDados.Inicia_Insert("folha_tributos_func")
-        bancoDados.Insere_Campo("folha_id", dados.FolhaId, TiposCampos.Numero)
-        bancoDados.Insere_Campo("funcionario_id", dados.FuncionarioId, TiposCampos.Numero)
-        bancoDados.Insere_Campo("tributo_func_id", dados.TributoFuncionarioId, TiposCampos.Numero)
+        bancoDados.Insere_Campo("folha_id", dados.FolhaId, TiposCampos.Inteiro)
+        bancoDados.Insere_Campo("funcionario_id", dados.FuncionarioId, TiposCampos.Inteiro)
+        bancoDados.Insere_Campo("tributo_func_id", dados.TributoFuncionarioId, TiposCampos.Inteiro)
         bancoDados.Insere_Campo("base", dados.Base, TiposCampos.Decimal)
         bancoDados.Insere_Campo("aliquota", dados.Aliquota, TiposCampos.Decimal)
         bancoDados.Insere_Campo("total", dados.Total, TiposCampos.Decimal)
@@ -47,7 +47,7 @@ Public Class FolhaTributosFuncionario
     Public Sub ExcluirFolhaTributacaoFuncionario(ByVal folhaId As Integer)
         Dim bancoDados As IDBConnection = modPUBLICO.Cria_Database(_sessao)
         bancoDados.Inicia_Delete("folha_tributos_func")
-        bancoDados.Insere_Where("folha_id", folhaId, TiposCampos.Numero, "=")
+        bancoDados.Insere_Where("folha_id", folhaId, TiposCampos.Inteiro, "=")
         bancoDados.Atualiza()
     End Sub
 

@@ -197,7 +197,7 @@ Public Class Funcionarios
         End If
 
         xDB.Inicia_Update("funcionarios")
-        xDB.Insere_Where("id", FuncionarioID, TiposCampos.Int, "=")
+        xDB.Insere_Where("id", FuncionarioID, TiposCampos.Inteiro, "=")
 
         If Email.Trim = "" Then
             xDB.Insere_Campo("email", DBNull.Value, TiposCampos.Texto)
@@ -223,8 +223,8 @@ Public Class Funcionarios
         xDB = Cria_Database(_sessao)
 
         xDB.Inicia_Update("funcionarios")
-        xDB.Insere_Where("id", FuncionarioID, TiposCampos.Int, "=")
-        xDB.Insere_Campo("calc_plano_saude_auto", CalcularPlanoSaudeAutomaticamente, TiposCampos.Boolean)
+        xDB.Insere_Where("id", FuncionarioID, TiposCampos.Inteiro, "=")
+        xDB.Insere_Campo("calc_plano_saude_auto", CalcularPlanoSaudeAutomaticamente, TiposCampos.Booleano)
 
         If xDB.Atualiza = 0 Then
             Return ResultadoGravacaoFuncionario.RegistroNaoEncontrado
@@ -251,15 +251,15 @@ Public Class Funcionarios
 
         xDB = Cria_Database(_sessao)
         xDB.Inicia_Insert("funcionarios_historico")
-        xDB.Insere_Campo("funcionario_id", dados.ID, TiposCampos.Int)
+        xDB.Insere_Campo("funcionario_id", dados.ID, TiposCampos.Inteiro)
         xDB.Insere_Campo("data_alteracao", dataAlteracao, TiposCampos.Data)
-        xDB.Insere_Campo("usuario_alteracao_id", usuarioId, TiposCampos.Int)
+        xDB.Insere_Campo("usuario_alteracao_id", usuarioId, TiposCampos.Inteiro)
         xDB.Insere_Campo("admissao", dados.Admissao, TiposCampos.Data)
         xDB.Insere_Campo("demissao", dados.Demissao, TiposCampos.Data)
-        xDB.Insere_Campo("empresa_id", dados.EmpresaID, TiposCampos.Int)
-        xDB.Insere_Campo("departamento_id", dados.DepartamentoID, TiposCampos.Int)
-        xDB.Insere_Campo("funcao_id", dados.FuncaoID, TiposCampos.Int)
-        xDB.Insere_Campo("tipo_contrato", CInt(dados.TipoContrato), TiposCampos.Int)
+        xDB.Insere_Campo("empresa_id", dados.EmpresaID, TiposCampos.Inteiro)
+        xDB.Insere_Campo("departamento_id", dados.DepartamentoID, TiposCampos.Inteiro)
+        xDB.Insere_Campo("funcao_id", dados.FuncaoID, TiposCampos.Inteiro)
+        xDB.Insere_Campo("tipo_contrato", CInt(dados.TipoContrato), TiposCampos.Inteiro)
         xDB.Insere_Campo("carga_horaria", dados.CargaHoraria, TiposCampos.Decimal)
         xDB.Insere_Campo("salario", dados.Salario, TiposCampos.Decimal)
 
@@ -273,7 +273,7 @@ Public Class Funcionarios
 
         xDB = Cria_Database(_sessao)
         xDB.Inicia_Delete("funcionarios_historico")
-        xDB.Insere_Where("funcionario_id", funcionarioId, TiposCampos.Int, "=")
+        xDB.Insere_Where("funcionario_id", funcionarioId, TiposCampos.Inteiro, "=")
 
         xDB.Atualiza()
 
@@ -331,7 +331,7 @@ Public Class Funcionarios
 
             xDB = Cria_Database(_sessao)
             xDB.PreparaSelectComando("SELECT calc_plano_saude_auto FROM funcionarios WHERE id = @id", 0)
-            xDB.Insere_Parametro("@id", FuncionarioID, TiposCampos.Int)
+            xDB.Insere_Parametro("@id", FuncionarioID, TiposCampos.Inteiro)
             xDT = xDB.RetornaSelectComando
 
             If xDT.Rows.Count = 0 OrElse IsDBNull(xDT.Rows(0).Item("calc_plano_saude_auto")) Then
@@ -405,27 +405,27 @@ Public Class Funcionarios
             ' no employee, the method returns RegistroNaoEncontrado even though these rows are
             ' already gone.
             xDB.Inicia_Delete("funcionarios_historico")
-            xDB.Insere_Where("Funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+            xDB.Insere_Where("Funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
             xDB.Atualiza()
 
             xDB.Inicia_Delete("funcionarios_eventos")
-            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
             xDB.Atualiza()
 
             xDB.Inicia_Delete("funcionarios_dependentes")
-            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
             xDB.Atualiza()
 
             xDB.Inicia_Delete("exames_medicos")
-            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
             xDB.Atualiza()
 
             xDB.Inicia_Delete("funcionarios_ferias")
-            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+            xDB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
             xDB.Atualiza()
 
             xDB.Inicia_Delete("Funcionarios")
-            xDB.Insere_Where("id", FuncionarioID, TiposCampos.Int, "=")
+            xDB.Insere_Where("id", FuncionarioID, TiposCampos.Inteiro, "=")
             If xDB.Atualiza = 0 Then
                 Return ResultadoExclusaoFuncionario.RegistroNaoEncontrado
             End If
@@ -456,7 +456,7 @@ Public Class Funcionarios
                 Next
             End If
 
-            GeraLog(_sessao, LogTipoInfo.ExclusaoRegistro, "ID " & FuncionarioID)
+            GeraLog(_sessao, TiposLogs.ExclusaoFuncionario, "ID " & FuncionarioID)
             Return ResultadoExclusaoFuncionario.OK
 
         Catch ex As Exception
@@ -938,14 +938,14 @@ Public Class Funcionarios
         If FuncionarioID > 0 Then
 
             xDB.Inicia_Update("Funcionarios")
-            xDB.Insere_Where("id", FuncionarioID, TiposCampos.Int, "=")
-            xDB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
+            xDB.Insere_Where("id", FuncionarioID, TiposCampos.Inteiro, "=")
+            xDB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             xDB.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
 
         Else
 
             xDB.Inicia_Insert("Funcionarios")
-            xDB.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
+            xDB.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             xDB.Insere_Campo("criacao_data", Now, TiposCampos.Data)
 
         End If
@@ -954,9 +954,9 @@ Public Class Funcionarios
         xDB.Insere_Campo("n_pis", DadosFuncionario.NPis, TiposCampos.Texto)
         xDB.Insere_Campo("nome", DadosFuncionario.Nome, TiposCampos.Texto)
         xDB.Insere_Campo("ctps", DadosFuncionario.CTPS, TiposCampos.Texto)
-        xDB.Insere_Campo("empresa_id", DadosFuncionario.EmpresaID, TiposCampos.Int)
-        xDB.Insere_Campo("funcao_id", DadosFuncionario.FuncaoID, TiposCampos.Int)
-        xDB.Insere_Campo("departamento_id", DadosFuncionario.DepartamentoID, TiposCampos.Int)
+        xDB.Insere_Campo("empresa_id", DadosFuncionario.EmpresaID, TiposCampos.Inteiro)
+        xDB.Insere_Campo("funcao_id", DadosFuncionario.FuncaoID, TiposCampos.Inteiro)
+        xDB.Insere_Campo("departamento_id", DadosFuncionario.DepartamentoID, TiposCampos.Inteiro)
 
         xDB.Insere_Campo("admissao", DadosFuncionario.Admissao, TiposCampos.Data)
 
@@ -969,23 +969,23 @@ Public Class Funcionarios
         End If
 
 
-        xDB.Insere_Campo("tipo_contrato", CByte(DadosFuncionario.TipoContrato), TiposCampos.Int)
+        xDB.Insere_Campo("tipo_contrato", CByte(DadosFuncionario.TipoContrato), TiposCampos.Inteiro)
         xDB.Insere_Campo("carga_horaria", DadosFuncionario.CargaHoraria, TiposCampos.Decimal)
         xDB.Insere_Campo("salario", DadosFuncionario.Salario, TiposCampos.Decimal)
-        xDB.Insere_Campo("especie_pagto", CByte(DadosFuncionario.EspeciePagto), TiposCampos.Int)
+        xDB.Insere_Campo("especie_pagto", CByte(DadosFuncionario.EspeciePagto), TiposCampos.Inteiro)
 
         ' A company account is kept only for bank transfer payment. Every other payment type
         ' clears it to NULL.
         If DadosFuncionario.EspeciePagto = TipoFormaPagto.TranferenciaBancaria AndAlso DadosFuncionario.ContaEmpresa <> 0 Then
-            xDB.Insere_Campo("conta_empresa_id", DadosFuncionario.ContaEmpresa, TiposCampos.Int)
+            xDB.Insere_Campo("conta_empresa_id", DadosFuncionario.ContaEmpresa, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("conta_empresa_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("conta_empresa_id", DBNull.Value, TiposCampos.Inteiro)
         End If
 
         If DadosFuncionario.BancoID > 0 Then
-            xDB.Insere_Campo("banco_id", DadosFuncionario.BancoID, TiposCampos.Int)
+            xDB.Insere_Campo("banco_id", DadosFuncionario.BancoID, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("banco_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("banco_id", DBNull.Value, TiposCampos.Inteiro)
         End If
 
         xDB.Insere_Campo("agencia", DadosFuncionario.Agencia, TiposCampos.Texto)
@@ -995,9 +995,9 @@ Public Class Funcionarios
         xDB.Insere_Campo("obs", DadosFuncionario.Obs, TiposCampos.Texto)
 
         If DadosFuncionario.EstruturaID > 0 Then
-            xDB.Insere_Campo("estrutura_id", DadosFuncionario.EstruturaID, TiposCampos.Int)
+            xDB.Insere_Campo("estrutura_id", DadosFuncionario.EstruturaID, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("estrutura_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("estrutura_id", DBNull.Value, TiposCampos.Inteiro)
         End If
 
         xDB.Insere_Campo("endereco", DadosFuncionario.Endereco, TiposCampos.Texto)
@@ -1018,41 +1018,41 @@ Public Class Funcionarios
         xDB.Insere_Campo("rg_exped", DadosFuncionario.RGExped, TiposCampos.Data)
         xDB.Insere_Campo("rg_ssp", DadosFuncionario.RGSSP, TiposCampos.Texto)
         xDB.Insere_Campo("naturalidade", DadosFuncionario.Naturalidade, TiposCampos.Texto)
-        xDB.Insere_Campo("estado_civil", CByte(DadosFuncionario.EstadoCivil), TiposCampos.Int)
-        xDB.Insere_Campo("sexo_masculino", DadosFuncionario.SexoMasculino, TiposCampos.Boolean)
+        xDB.Insere_Campo("estado_civil", CByte(DadosFuncionario.EstadoCivil), TiposCampos.Inteiro)
+        xDB.Insere_Campo("sexo_masculino", DadosFuncionario.SexoMasculino, TiposCampos.Booleano)
 
         ' A filter ID of 0 means none and is stored as NULL. LoadData maps NULL back to 0.
         If DadosFuncionario.Filtro1ID = 0 Then
-            xDB.Insere_Campo("filtro1_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("filtro1_id", DBNull.Value, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("filtro1_id", DadosFuncionario.Filtro1ID, TiposCampos.Int)
+            xDB.Insere_Campo("filtro1_id", DadosFuncionario.Filtro1ID, TiposCampos.Inteiro)
         End If
 
         If DadosFuncionario.Filtro2ID = 0 Then
-            xDB.Insere_Campo("filtro2_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("filtro2_id", DBNull.Value, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("filtro2_id", DadosFuncionario.Filtro2ID, TiposCampos.Int)
+            xDB.Insere_Campo("filtro2_id", DadosFuncionario.Filtro2ID, TiposCampos.Inteiro)
         End If
 
         If DadosFuncionario.Filtro3ID = 0 Then
-            xDB.Insere_Campo("filtro3_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("filtro3_id", DBNull.Value, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("filtro3_id", DadosFuncionario.Filtro3ID, TiposCampos.Int)
+            xDB.Insere_Campo("filtro3_id", DadosFuncionario.Filtro3ID, TiposCampos.Inteiro)
         End If
 
         If DadosFuncionario.Filtro4ID = 0 Then
-            xDB.Insere_Campo("filtro4_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("filtro4_id", DBNull.Value, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("filtro4_id", DadosFuncionario.Filtro4ID, TiposCampos.Int)
+            xDB.Insere_Campo("filtro4_id", DadosFuncionario.Filtro4ID, TiposCampos.Inteiro)
         End If
 
         If DadosFuncionario.Filtro5ID = 0 Then
-            xDB.Insere_Campo("filtro5_id", DBNull.Value, TiposCampos.Int)
+            xDB.Insere_Campo("filtro5_id", DBNull.Value, TiposCampos.Inteiro)
         Else
-            xDB.Insere_Campo("filtro5_id", DadosFuncionario.Filtro5ID, TiposCampos.Int)
+            xDB.Insere_Campo("filtro5_id", DadosFuncionario.Filtro5ID, TiposCampos.Inteiro)
         End If
 
-        xDB.Insere_Campo("invisivel", DadosFuncionario.Invisivel, TiposCampos.Boolean)
+        xDB.Insere_Campo("invisivel", DadosFuncionario.Invisivel, TiposCampos.Booleano)
 
         xDB.Atualiza()
 
@@ -1072,14 +1072,14 @@ Public Class Funcionarios
                     Next
                 End Using
                 xDB.Inicia_Update("funcionarios")
-                xDB.Insere_Where("id", DadosFuncionario.ID, TiposCampos.Int, "=")
+                xDB.Insere_Where("id", DadosFuncionario.ID, TiposCampos.Inteiro, "=")
                 xDB.Insere_Campo("n_folha", DadosFuncionario.NFolha, TiposCampos.Texto)
                 xDB.Atualiza()
             ElseIf CadastroViaImportacao = False AndAlso _usaNroFolhaMultiEmpresa AndAlso _usaNroFolhaMultiEmpresaPonto4 = False Then
                 DadosFuncionario.NFolha = GerarNumeroFolhaMultiEmpresa(DadosFuncionario.ID.ToString, DadosFuncionario.EmpresaID)
                 If TestaNumeroJaExiste(xDB, DadosFuncionario.NFolha) = False Then
                     xDB.Inicia_Update("funcionarios")
-                    xDB.Insere_Where("id", DadosFuncionario.ID, TiposCampos.Int, "=")
+                    xDB.Insere_Where("id", DadosFuncionario.ID, TiposCampos.Inteiro, "=")
                     xDB.Insere_Campo("n_folha", DadosFuncionario.NFolha, TiposCampos.Texto)
                     xDB.Atualiza()
                 End If
@@ -1142,9 +1142,9 @@ Public Class Funcionarios
         End If
 
         If FuncionarioID <= 0 Then
-            GeraLog(_sessao, LogTipoInfo.GravacaoNovoRegistro, "ID " & DadosFuncionario.ID)
+            GeraLog(_sessao, TiposLogs.InclusaoFuncionario, "ID " & DadosFuncionario.ID)
         Else
-            GeraLog(_sessao, LogTipoInfo.AlteracaoRegistro, "ID " & DadosFuncionario.ID)
+            GeraLog(_sessao, TiposLogs.AlteracaoFuncionario, "ID " & DadosFuncionario.ID)
         End If
 
         Return xRetorno
@@ -1200,12 +1200,12 @@ Public Class Funcionarios
 
             xDB.Inicia_Update("funcionarios")
             xDB.Insere_Campo("n_folha", NovoNumero, TiposCampos.Texto)
-            xDB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
+            xDB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             xDB.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
-            xDB.Insere_Where("id", FuncionarioId, TiposCampos.Int, "=")
+            xDB.Insere_Where("id", FuncionarioId, TiposCampos.Inteiro, "=")
             xDB.Atualiza()
 
-            GeraLog(_sessao, LogTipoInfo.AlteracaoRegistro, "ID " & FuncionarioId)
+            GeraLog(_sessao, TiposLogs.AlteracaoFuncionario, "ID " & FuncionarioId)
 
             Return ResultadoGravacaoFuncionario.OK
         Catch ex As Exception

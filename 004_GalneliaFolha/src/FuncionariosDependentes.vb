@@ -35,10 +35,10 @@ Public Class FuncionariosDependentes
         Dim DB As IDBConnection = Cria_Database(minhaSessao)
 
         DB.Inicia_Insert("funcionarios_dependentes")
-        DB.Insere_Campo("funcionario_id", Dados.FuncionarioID, TiposCampos.Int)
+        DB.Insere_Campo("funcionario_id", Dados.FuncionarioID, TiposCampos.Inteiro)
         DB.Insere_Campo("nascimento", Dados.Nascimento, TiposCampos.Data)
         ' The relationship is stored as its byte value: Esposo 0, Filho 1, Outro 2.
-        DB.Insere_Campo("grau_parentesco", CByte(Dados.GrauParentesco), TiposCampos.Int)
+        DB.Insere_Campo("grau_parentesco", CByte(Dados.GrauParentesco), TiposCampos.Inteiro)
         DB.Insere_Campo("nome", Dados.Nome, TiposCampos.Texto)
         ' Zero affected rows is reported as RegistroNaoEncontrado rather than raised.
         If (DB.Atualiza() = 0) Then Return ResultadoGravacaoDependente.RegistroNaoEncontrado
@@ -53,7 +53,7 @@ Public Class FuncionariosDependentes
         Dim DB As IDBConnection = Cria_Database(minhaSessao)
 
         DB.Inicia_Delete("funcionarios_dependentes")
-        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
     End Sub
     Public Function RetornaDependentes(FuncionarioID As Integer) As List(Of stuDependente)

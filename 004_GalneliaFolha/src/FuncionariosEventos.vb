@@ -32,17 +32,17 @@ Public Class FuncionariosEventos
         Dim DB As IDBConnection = Cria_Database(minhaSessao)
 
         DB.Inicia_Insert("funcionarios_eventos")
-        DB.Insere_Campo("funcionario_id", dados.FuncionarioID, TiposCampos.Int)
-        DB.Insere_Campo("evento_id", dados.EventoID, TiposCampos.Int)
-        DB.Insere_Campo("lancamento", CByte(dados.Lancamento), TiposCampos.Int)
+        DB.Insere_Campo("funcionario_id", dados.FuncionarioID, TiposCampos.Inteiro)
+        DB.Insere_Campo("evento_id", dados.EventoID, TiposCampos.Inteiro)
+        DB.Insere_Campo("lancamento", CByte(dados.Lancamento), TiposCampos.Inteiro)
         ' For payroll-filled events, any Valor or Dia the caller sent is stored as null. dados
         ' is a structure passed by value, so the caller's copy keeps its values.
         If dados.Lancamento = TipoFuncionarioEventoLancamento.PreenchidoFolhaPagamento Then
             dados.Valor = Nothing
             dados.Dia = Nothing
         End If
-        DB.Insere_Campo("valor", dados.Valor, TiposCampos.Real)
-        DB.Insere_Campo("dia", dados.Dia, TiposCampos.Int)
+        DB.Insere_Campo("valor", dados.Valor, TiposCampos.Decimal)
+        DB.Insere_Campo("dia", dados.Dia, TiposCampos.Inteiro)
         Return DB.Atualiza > 0
     End Function
     ''' <summary>
@@ -52,7 +52,7 @@ Public Class FuncionariosEventos
         Dim DB As IDBConnection = Cria_Database(minhaSessao)
 
         DB.Inicia_Delete("funcionarios_eventos")
-        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
+        DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
     End Sub
     ''' <summary>

@@ -63,17 +63,17 @@ Public Class FuncionariosFerias
 
             _banco.Inicia_Insert("funcionarios_ferias")
 
-            _banco.Insere_Campo("funcionario_id", dadosFerias.FuncionarioID, TiposCampos.Numero)
-            _banco.Insere_Campo("tipo", CType(dadosFerias.TipoLancamento, Byte), TiposCampos.Numero)
+            _banco.Insere_Campo("funcionario_id", dadosFerias.FuncionarioID, TiposCampos.Inteiro)
+            _banco.Insere_Campo("tipo", CType(dadosFerias.TipoLancamento, Byte), TiposCampos.Inteiro)
             _banco.Insere_Campo("data1", dadosFerias.Data1, TiposCampos.Data)
             _banco.Insere_Campo("data2", dadosFerias.Data2, TiposCampos.Data)
-            _banco.Insere_Campo("dias", dadosFerias.Dias, TiposCampos.Numero)
+            _banco.Insere_Campo("dias", dadosFerias.Dias, TiposCampos.Inteiro)
 
             ' Automatic entries are recorded with creator id 1 instead of the session user.
             If dadosFerias.GeracaoAutomatica Then
-                _banco.Insere_Campo("criacao_usu_id", 1, TiposCampos.Numero)
+                _banco.Insere_Campo("criacao_usu_id", 1, TiposCampos.Inteiro)
             Else
-                _banco.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Numero)
+                _banco.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             End If
             _banco.Insere_Campo("criacao_data", Now, TiposCampos.Data)
             _banco.Atualiza()
@@ -110,13 +110,13 @@ Public Class FuncionariosFerias
             ' was created for.
             _banco.Inicia_Update("funcionarios_ferias")
 
-            _banco.Insere_Campo("tipo", CType(dadosFerias.TipoLancamento, Byte), TiposCampos.Numero)
+            _banco.Insere_Campo("tipo", CType(dadosFerias.TipoLancamento, Byte), TiposCampos.Inteiro)
             _banco.Insere_Campo("data1", dadosFerias.Data1, TiposCampos.Data)
             _banco.Insere_Campo("data2", dadosFerias.Data2, TiposCampos.Data)
-            _banco.Insere_Campo("dias", dadosFerias.Dias, TiposCampos.Numero)
-            _banco.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Numero)
+            _banco.Insere_Campo("dias", dadosFerias.Dias, TiposCampos.Inteiro)
+            _banco.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             _banco.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
-            _banco.Insere_Where("id", dadosFerias.Id, TiposCampos.Numero, "=")
+            _banco.Insere_Where("id", dadosFerias.Id, TiposCampos.Inteiro, "=")
             _banco.Atualiza()
 
             If dadosFerias.TipoLancamento = TipoLancamentoFerias.Aquisicao Then
@@ -146,7 +146,7 @@ Public Class FuncionariosFerias
             If dt.Rows.Count < 1 Then Return ResultadoExclusaoFerias.RegistroNaoEncontrado
 
             _banco.Inicia_Delete("funcionarios_ferias")
-            _banco.Insere_Where("id", feriasId, TiposCampos.Numero, "=")
+            _banco.Insere_Where("id", feriasId, TiposCampos.Inteiro, "=")
             _banco.Atualiza()
 
             If CType(dt.Rows(0)("tipo"), Byte) = TipoLancamentoFerias.Aquisicao Then

@@ -60,8 +60,8 @@ Public Class FuncionariosRespostas
             If DB.TemRegistros("SELECT funcionario_id FROM funcionarios_respostas WHERE funcionario_id = " & DadosResposta.FuncionarioID & " AND pergunta_id = " & DadosResposta.PerguntaID, 0) Then Return ResultadoGravacaoResposta.RespostaJaExiste
 
             DB.Inicia_Insert("funcionarios_respostas")
-            DB.Insere_Campo("funcionario_id", DadosResposta.FuncionarioID, TiposCampos.Int)
-            DB.Insere_Campo("pergunta_id", DadosResposta.PerguntaID, TiposCampos.Int)
+            DB.Insere_Campo("funcionario_id", DadosResposta.FuncionarioID, TiposCampos.Inteiro)
+            DB.Insere_Campo("pergunta_id", DadosResposta.PerguntaID, TiposCampos.Inteiro)
             DB.Insere_Campo("resposta", DadosResposta.Resposta, TiposCampos.Texto)
             DB.Atualiza()
 
@@ -96,8 +96,8 @@ Public Class FuncionariosRespostas
             If ResGrav = ResultadoGravacaoResposta.OK Then
                 DB.Inicia_Update("funcionarios_respostas")
                 DB.Insere_Campo("resposta", DadosResposta.Resposta, TiposCampos.Texto)
-                DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
-                DB.Insere_Where("pergunta_id", PerguntaID, TiposCampos.Int, "=")
+                DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
+                DB.Insere_Where("pergunta_id", PerguntaID, TiposCampos.Inteiro, "=")
                 DB.Atualiza()
                 GeraLog(minhaSESSAO, 32, "PesID " & FuncionarioID & " - PergID " & PerguntaID)
 
@@ -123,8 +123,8 @@ Public Class FuncionariosRespostas
             If minhaSESSAO.DadosUsuario.ID = 0 Then Return ResultadoExclusaoResposta.UsuarioNaoEncontrado
 
             DB.Inicia_Delete("funcionarios_respostas")
-            DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Int, "=")
-            DB.Insere_Where("pergunta_id", PerguntaID, TiposCampos.Int, "=")
+            DB.Insere_Where("funcionario_id", FuncionarioID, TiposCampos.Inteiro, "=")
+            DB.Insere_Where("pergunta_id", PerguntaID, TiposCampos.Inteiro, "=")
 
             If DB.Atualiza = 0 Then Return ResultadoExclusaoResposta.RegistroNaoEncontrado
             ' Log code 33 is written only after at least one row was deleted.

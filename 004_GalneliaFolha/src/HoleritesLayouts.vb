@@ -157,20 +157,20 @@ Public Class HoleritesLayouts
 
         xDB.Inicia_Insert("holerites_layouts")
         xDB.Insere_Campo("nome", Dados.Nome, TiposCampos.Texto)
-        xDB.Insere_Campo("comando", CInt(Dados.Campo), TiposCampos.Numero)
-        xDB.Insere_Campo("linha", Dados.Linha, TiposCampos.Numero)
-        xDB.Insere_Campo("ordem", Dados.Ordem, TiposCampos.Numero)
+        xDB.Insere_Campo("comando", CInt(Dados.Campo), TiposCampos.Inteiro)
+        xDB.Insere_Campo("linha", Dados.Linha, TiposCampos.Inteiro)
+        xDB.Insere_Campo("ordem", Dados.Ordem, TiposCampos.Inteiro)
         xDB.Insere_Campo("formato", Dados.Formato, TiposCampos.Texto)
-        xDB.Insere_Campo("tamanho", Dados.Tamanho, TiposCampos.Numero)
-        xDB.Insere_Campo("secao", CByte(Dados.Secao), TiposCampos.Numero)
-        xDB.Insere_Campo("alinhamento", CByte(Dados.Alinhamento), TiposCampos.Numero)
-        xDB.Insere_Campo("textos_maiusculo", Dados.TextosEmMaiusculo, TiposCampos.Logico)
-        xDB.Insere_Campo("linhas", Dados.Linhas, TiposCampos.Numero)
+        xDB.Insere_Campo("tamanho", Dados.Tamanho, TiposCampos.Inteiro)
+        xDB.Insere_Campo("secao", CByte(Dados.Secao), TiposCampos.Inteiro)
+        xDB.Insere_Campo("alinhamento", CByte(Dados.Alinhamento), TiposCampos.Inteiro)
+        xDB.Insere_Campo("textos_maiusculo", Dados.TextosEmMaiusculo, TiposCampos.Booleano)
+        xDB.Insere_Campo("linhas", Dados.Linhas, TiposCampos.Inteiro)
         xDB.Atualiza()
 
         ' RetornaUltimoID is read on the same connection right after Atualiza, so the logged id is
         ' that of the row just inserted.
-        GeraLog(minhaSESSAO, TLogs.IncLayout, "ID: " & xDB.RetornaUltimoID("holerites_layouts", "").ToString)
+        GeraLog(minhaSESSAO, TiposLogs.InclusaoLayoutHolerite, "ID: " & xDB.RetornaUltimoID("holerites_layouts", "").ToString)
 
         Return result
     End Function
@@ -188,21 +188,21 @@ Public Class HoleritesLayouts
 
         xDB.Inicia_Update("holerites_layouts")
         xDB.Insere_Campo("nome", Dados.Nome, TiposCampos.Texto)
-        xDB.Insere_Campo("comando", CInt(Dados.Campo), TiposCampos.Numero)
-        xDB.Insere_Campo("linha", Dados.Linha, TiposCampos.Numero)
-        xDB.Insere_Campo("ordem", Dados.Ordem, TiposCampos.Numero)
+        xDB.Insere_Campo("comando", CInt(Dados.Campo), TiposCampos.Inteiro)
+        xDB.Insere_Campo("linha", Dados.Linha, TiposCampos.Inteiro)
+        xDB.Insere_Campo("ordem", Dados.Ordem, TiposCampos.Inteiro)
         xDB.Insere_Campo("formato", Dados.Formato, TiposCampos.Texto)
-        xDB.Insere_Campo("tamanho", Dados.Tamanho, TiposCampos.Numero)
-        xDB.Insere_Campo("secao", CByte(Dados.Secao), TiposCampos.Numero)
-        xDB.Insere_Campo("alinhamento", CByte(Dados.Alinhamento), TiposCampos.Numero)
-        xDB.Insere_Campo("textos_maiusculo", Dados.TextosEmMaiusculo, TiposCampos.Logico)
-        xDB.Insere_Campo("linhas", Dados.Linhas, TiposCampos.Numero)
-        xDB.Insere_Where("id", xID, TiposCampos.Numero, "=")
+        xDB.Insere_Campo("tamanho", Dados.Tamanho, TiposCampos.Inteiro)
+        xDB.Insere_Campo("secao", CByte(Dados.Secao), TiposCampos.Inteiro)
+        xDB.Insere_Campo("alinhamento", CByte(Dados.Alinhamento), TiposCampos.Inteiro)
+        xDB.Insere_Campo("textos_maiusculo", Dados.TextosEmMaiusculo, TiposCampos.Booleano)
+        xDB.Insere_Campo("linhas", Dados.Linhas, TiposCampos.Inteiro)
+        xDB.Insere_Where("id", xID, TiposCampos.Inteiro, "=")
 
         ' Zero affected rows means no row has that id. The log is written only when a row changed.
         If xDB.Atualiza() = 0 Then Return ResultadoGravacaoLayout.RegistroNaoEncontrado
 
-        GeraLog(minhaSESSAO, TLogs.AltLayout, "ID: " & xID.ToString)
+        GeraLog(minhaSESSAO, TiposLogs.AlteracaoLayoutHolerite, "ID: " & xID.ToString)
 
         Return retorno
     End Function
@@ -221,13 +221,13 @@ Public Class HoleritesLayouts
         If retorno = ResultadoExclusaoLayout.Ok Then
             Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
             xDB.Inicia_Delete("holerites_layouts")
-            xDB.Insere_Where("id", xID, TiposCampos.Numero, "=")
+            xDB.Insere_Where("id", xID, TiposCampos.Inteiro, "=")
 
             ' Returns at once when nothing was deleted, so no log entry is written for a missing
             ' id.
             If xDB.Atualiza() = 0 Then Return ResultadoExclusaoLayout.RegistroNaoEncontrado
 
-            GeraLog(minhaSESSAO, TLogs.ExcLayout, "ID: " & xID.ToString)
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoLayoutHolerite, "ID: " & xID.ToString)
         End If
 
         Return retorno
@@ -247,7 +247,7 @@ Public Class HoleritesLayouts
 
             If xDB.Atualiza() = 0 Then Return ResultadoExclusaoLayout.RegistroNaoEncontrado
 
-            GeraLog(minhaSESSAO, TLogs.ExcLayout, "Nome: " & Nome)
+            GeraLog(minhaSESSAO, TiposLogs.ExclusaoLayoutHolerite, "Nome: " & Nome)
         End If
 
         Return retorno
@@ -261,7 +261,7 @@ Public Class HoleritesLayouts
         Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
 
         xDB.Inicia_Update("holerites_layouts")
-        xDB.Insere_Campo("textos_maiusculo", TextosMaiusculo, TiposCampos.Logico)
+        xDB.Insere_Campo("textos_maiusculo", TextosMaiusculo, TiposCampos.Booleano)
 
         xDB.Insere_Where("nome", NomeLayout, TiposCampos.Texto, "=")
 

@@ -11,7 +11,7 @@ Public Class ImportacaoBanco
     Private _sessao As Sessao
     Private _dadosBancoExterno As BancoExternoImportacao
     Private _passoImportacao As PassosImportacao
-    Private _conexaoExterna As IDBConnection
+    Private _conexaoExterna As Galnelia.DBA.IDBConnection
     Private _cancelar As Boolean
     Private _mensagemProgresso As String
     Private _listaFuncionariosEstruturas As Dictionary(Of Integer, Integer)
@@ -202,11 +202,11 @@ Public Class ImportacaoBanco
 
             If caminhoNBackup = String.Empty Then
                 Dim conex As New ConexaoBancoDeDados(_sessao)
-                Dim configConexao As clsCONFIGDB = conex.CarregaArquivo(_sessao.CaminhoApp + "\conexao_db.ini")
+                Dim configConexao As ConexaoBancoDeDados.stuCONFIG_BANCO = conex.CarregaArquivo(_sessao.CaminhoApp + "\conexao_db.ini")
 
                 caminhoNBackup = configConexao.CaminhoNBackup
             Else
-                caminhoNBackup += "\nbackup.exe"
+                caminhoNBackup += "nbackup.exe"
             End If
 
             If IO.File.Exists(caminhoNBackup) Then
@@ -2604,7 +2604,7 @@ Public Class ImportacaoBanco
                     dadosPagamentoLayout.TextosEmMaiusculo = rw("textos_maiusculo")
                     dadosPagamentoLayout.Valor = rw("valor").ToString
 
-                    If layout.IncluirLayout(dadosPagamentoLayout) <> PagamentosLayouts.ResultadoGravacaoPagamentoLayout.OK Then
+                    If layout.IncluirLayout(dadosPagamentoLayout) <> PagamentosLayouts.ResultadoGravacaoLayout.OK Then
                         Throw New ImportacaoBancoTabelaException(_passoImportacao, ctr, "pagamentos_layouts")
                     End If
                 Next rw

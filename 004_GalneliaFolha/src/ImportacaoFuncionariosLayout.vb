@@ -102,7 +102,7 @@ Public Class ImportacaoFuncionariosLayout
 
         If itemLayoutId <> 0 Then
 
-            _bancoDeDados.Insere_Where("id", itemLayoutId, DBA.TiposCampos.Int32, "=")
+            _bancoDeDados.Insere_Where("id", itemLayoutId, DBA.TiposCampos.Inteiro, "=")
 
         End If
 
@@ -177,7 +177,7 @@ Public Class ImportacaoFuncionariosLayout
         If dadosLayout.LayoutId <> Nothing Then
 
             _bancoDeDados.Inicia_Update("importacao_func_layout")
-            _bancoDeDados.Insere_Where("id", dadosLayout.LayoutId, DBA.TiposCampos.Int32, "=")
+            _bancoDeDados.Insere_Where("id", dadosLayout.LayoutId, DBA.TiposCampos.Inteiro, "=")
 
         Else
 
@@ -186,9 +186,9 @@ Public Class ImportacaoFuncionariosLayout
         End If
 
         ' The field code is its Byte enum value, and it is read back into the enum when loaded.
-        _bancoDeDados.Insere_Campo("campo", CByte(dadosLayout.Campo), DBA.TiposCampos.Int32)
-        _bancoDeDados.Insere_Campo("posicao", dadosLayout.Posicao, DBA.TiposCampos.Int32)
-        _bancoDeDados.Insere_Campo("tamanho", dadosLayout.Tamanho, DBA.TiposCampos.Int32)
+        _bancoDeDados.Insere_Campo("campo", CByte(dadosLayout.Campo), DBA.TiposCampos.Inteiro)
+        _bancoDeDados.Insere_Campo("posicao", dadosLayout.Posicao, DBA.TiposCampos.Inteiro)
+        _bancoDeDados.Insere_Campo("tamanho", dadosLayout.Tamanho, DBA.TiposCampos.Inteiro)
 
         ' A zero from Atualiza is reported as RegistroNaoEncontrado, for both update and insert.
         If _bancoDeDados.Atualiza = 0 Then

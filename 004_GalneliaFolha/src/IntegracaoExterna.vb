@@ -33,7 +33,7 @@ Public Class IntegracaoExterna
         End With
 
         Database.PreparaSelectComando(INTEX.ToString, 0)
-        Database.Insere_Parametro("@status", False, TiposCampos.Boolean)
+        Database.Insere_Parametro("@status", False, TiposCampos.Booleano)
 
         Using Registros As DataTable = Database.RetornaSelectComando
             For Each RegistrosRow As DataRow In Registros.Rows
@@ -43,13 +43,13 @@ Public Class IntegracaoExterna
                 Else
                     Resposta = ImportarFuncionario(RegistrosRow)
                 End If
-                Database.Insere_Campo("leitura_status", True, TiposCampos.Boolean)
-                Database.Insere_Campo("leitura_data", Now, TiposCampos.Date)
-                Database.Insere_Campo("leitura_resposta", Resposta, TiposCampos.String)
+                Database.Insere_Campo("leitura_status", True, TiposCampos.Booleano)
+                Database.Insere_Campo("leitura_data", Now, TiposCampos.Data)
+                Database.Insere_Campo("leitura_resposta", Resposta, TiposCampos.Texto)
                 ' The update matches on n_folha, not on a row key. Several pending rows with the
                 ' same n_folha are all marked by each pass, so they end up holding the message
                 ' from the last one processed.
-                Database.Insere_Where("n_folha", RegistrosRow("n_folha").ToString.Replace("'", "''"), TiposCampos.String, "=")
+                Database.Insere_Where("n_folha", RegistrosRow("n_folha").ToString.Replace("'", "''"), TiposCampos.Texto, "=")
                 Database.Atualiza()
             Next
         End Using
@@ -514,7 +514,7 @@ Public Class IntegracaoExterna
         Dim FuncaoStu As New Funcoes.stuFuncao
 
         Database.PreparaSelectComando("select id from funcoes where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", FuncaoNome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", FuncaoNome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -538,7 +538,7 @@ Public Class IntegracaoExterna
         ' In Portuguese the last character is replaced with "o", so "Casada" becomes "Casado" and
         ' "Viúva" becomes "Viúvo" (then "viuvo" once accents are removed). The input is not
         ' trimmed before this step: "Casada " becomes "Casadao" and falls to Outros.
-        If minhaSessao.Idioma = TipoIdioma.Portugues Then
+        If minhaSessao.Idioma = Idiomas.Portugues Then
             Descricao = Descricao.Substring(0, Descricao.Length - 1)
             Descricao = Descricao + "o"
         Else
@@ -569,7 +569,7 @@ Public Class IntegracaoExterna
         Dim DeptStu As New Departamentos.stuDepartamento
 
         Database.PreparaSelectComando("select id from departamentos where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", DeptoNome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", DeptoNome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -595,7 +595,7 @@ Public Class IntegracaoExterna
 
         Dim res As Integer = 0
         Database.PreparaSelectComando("select id from estruturas where codigo = @codigo", 0)
-        Database.Insere_Parametro("@codigo", EstruturaCodigo, TiposCampos.String)
+        Database.Insere_Parametro("@codigo", EstruturaCodigo, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 res = CInt(Dt.Rows(0).Item("id"))
@@ -614,7 +614,7 @@ Public Class IntegracaoExterna
         Dim FiltroStu As New Filtro1.stuFILTRO1
 
         Database.PreparaSelectComando("select id from filtro1 where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", Filtro1Nome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", Filtro1Nome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -631,7 +631,7 @@ Public Class IntegracaoExterna
         Dim FiltroStu As New Filtro2.stuFILTRO2
 
         Database.PreparaSelectComando("select id from filtro2 where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", Filtro2Nome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", Filtro2Nome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -648,7 +648,7 @@ Public Class IntegracaoExterna
         Dim FiltroStu As New Filtro3.stuFILTRO3
 
         Database.PreparaSelectComando("select id from filtro3 where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", Filtro3Nome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", Filtro3Nome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -665,7 +665,7 @@ Public Class IntegracaoExterna
         Dim FiltroStu As New Filtro4.stuFILTRO4
 
         Database.PreparaSelectComando("select id from filtro4 where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", Filtro4Nome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", Filtro4Nome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -682,7 +682,7 @@ Public Class IntegracaoExterna
         Dim FiltroStu As New Filtro5.stuFILTRO5
 
         Database.PreparaSelectComando("select id from filtro5 where descricao = @descricao", 0)
-        Database.Insere_Parametro("@descricao", Filtro5Nome, TiposCampos.String)
+        Database.Insere_Parametro("@descricao", Filtro5Nome, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
             If Dt.Rows.Count > 0 Then
                 Return CInt(Dt.Rows(0).Item("id"))
@@ -704,7 +704,7 @@ Public Class IntegracaoExterna
         Dim Resposta As String = ""
 
         Database.PreparaSelectComando("select id from Funcionarios where n_folha = @n_folha", 0)
-        Database.Insere_Parametro("@n_folha", N_Folha, TiposCampos.String)
+        Database.Insere_Parametro("@n_folha", N_Folha, TiposCampos.Texto)
         Using Dt As DataTable = Database.RetornaSelectComando
 
             If Dt.Rows.Count > 0 Then

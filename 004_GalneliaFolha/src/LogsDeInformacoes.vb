@@ -25,8 +25,8 @@ Public Class LogsDeInformacoes
 
             DB.Inicia_Delete("logs")
             ' Deletes every log up to and including DataLimite; UsuarioID 0 means all users.
-            DB.Insere_Where("data_hora", DataLimite, TiposCampos.TC_Data, "<=")
-            If UsuarioID <> 0 Then DB.Insere_Where("usuario_id", UsuarioID, TiposCampos.TC_Inteiro, "=")
+            DB.Insere_Where("data_hora", DataLimite, TiposCampos.Data, "<=")
+            If UsuarioID <> 0 Then DB.Insere_Where("usuario_id", UsuarioID, TiposCampos.Inteiro, "=")
 
             ' False also when no row matched, so it does not tell a refusal apart from an empty
             ' deletion.

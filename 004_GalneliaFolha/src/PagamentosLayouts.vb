@@ -252,7 +252,7 @@ Public Class PagamentosLayouts
         End If
 
         _bancoDeDados.Inicia_Delete("pagamentos_layouts")
-        _bancoDeDados.Insere_Where("id", layoutId, TiposCampos.Int, "=")
+        _bancoDeDados.Insere_Where("id", layoutId, TiposCampos.Inteiro, "=")
         Dim retornoExcluir = _bancoDeDados.Atualiza
 
         If retornoExcluir = 0 Then
@@ -272,7 +272,7 @@ Public Class PagamentosLayouts
         ' all rows with the name are updated together. RetornarDescricaoLayout lists one entry per
         ' distinct name and flag pair, so mixed flags would show a name twice.
         _bancoDeDados.Inicia_Update("pagamentos_layouts")
-        _bancoDeDados.Insere_Campo("textos_maiusculo", textoMaiusculo, TiposCampos.Boolean)
+        _bancoDeDados.Insere_Campo("textos_maiusculo", textoMaiusculo, TiposCampos.Booleano)
         _bancoDeDados.Insere_Where("nome", layoutNome, TiposCampos.Texto, "=")
         _bancoDeDados.Atualiza()
     End Sub
@@ -804,15 +804,15 @@ Public Class PagamentosLayouts
             _bancoDeDados.Inicia_Insert("pagamentos_layouts")
         Else
             _bancoDeDados.Inicia_Update("pagamentos_layouts")
-            _bancoDeDados.Insere_Where("id", dadosLayout.LayoutId, TiposCampos.Int, "=")
+            _bancoDeDados.Insere_Where("id", dadosLayout.LayoutId, TiposCampos.Inteiro, "=")
         End If
 
         _bancoDeDados.Insere_Campo("nome", dadosLayout.Nome, TiposCampos.Texto)
-        _bancoDeDados.Insere_Campo("comando", CByte(dadosLayout.Campo), TiposCampos.Int)
+        _bancoDeDados.Insere_Campo("comando", CByte(dadosLayout.Campo), TiposCampos.Inteiro)
         _bancoDeDados.Insere_Campo("valor", dadosLayout.Valor, TiposCampos.Texto)
-        _bancoDeDados.Insere_Campo("ordem", dadosLayout.Ordem, TiposCampos.Int)
-        _bancoDeDados.Insere_Campo("secao", CByte(dadosLayout.Secao), TiposCampos.Int)
-        _bancoDeDados.Insere_Campo("textos_maiusculo", dadosLayout.TextosEmMaiusculo, TiposCampos.Boolean)
+        _bancoDeDados.Insere_Campo("ordem", dadosLayout.Ordem, TiposCampos.Inteiro)
+        _bancoDeDados.Insere_Campo("secao", CByte(dadosLayout.Secao), TiposCampos.Inteiro)
+        _bancoDeDados.Insere_Campo("textos_maiusculo", dadosLayout.TextosEmMaiusculo, TiposCampos.Booleano)
 
         Dim retornoAtualizacao As Integer
         retornoAtualizacao = _bancoDeDados.Atualiza

@@ -86,11 +86,11 @@ Public Class PerguntasAdicionais
                 Resultado = ResultadoGravacaoPergunta.DescricaoJaExiste
             Else
                 xDB.Inicia_Insert("perguntas_adicionais")
-                xDB.Insere_Campo("descricao", DadosPergunta.Descricao, TiposCampos.String)
-                xDB.Insere_Campo("grupo", DadosPergunta.Grupo, TiposCampos.String)
-                xDB.Insere_Campo("ordem", DadosPergunta.Ordem, TiposCampos.Numerico)
-                xDB.Insere_Campo("tamanho", DadosPergunta.Tamanho, TiposCampos.Numerico)
-                xDB.Insere_Campo("nao_imprimir", DadosPergunta.NaoImprimir, TiposCampos.Boleano)
+                xDB.Insere_Campo("descricao", DadosPergunta.Descricao, TiposCampos.Texto)
+                xDB.Insere_Campo("grupo", DadosPergunta.Grupo, TiposCampos.Texto)
+                xDB.Insere_Campo("ordem", DadosPergunta.Ordem, TiposCampos.Inteiro)
+                xDB.Insere_Campo("tamanho", DadosPergunta.Tamanho, TiposCampos.Inteiro)
+                xDB.Insere_Campo("nao_imprimir", DadosPergunta.NaoImprimir, TiposCampos.Booleano)
                 xDB.Atualiza()
 
                 Resultado = ResultadoGravacaoPergunta.OK
@@ -138,12 +138,12 @@ Public Class PerguntasAdicionais
             If Resultado = ResultadoGravacaoPergunta.OK Then
 
                 xDB.Inicia_Update("perguntas_adicionais")
-                xDB.Insere_Campo("descricao", DadosPergunta.Descricao, TiposCampos.String)
-                xDB.Insere_Campo("grupo", DadosPergunta.Grupo, TiposCampos.String)
-                xDB.Insere_Campo("ordem", DadosPergunta.Ordem, TiposCampos.Numerico)
-                xDB.Insere_Campo("tamanho", DadosPergunta.Tamanho, TiposCampos.Numerico)
-                xDB.Insere_Campo("nao_imprimir", DadosPergunta.NaoImprimir, TiposCampos.Boleano)
-                xDB.Insere_Where("id", PerguntaID, TiposCampos.Numerico)
+                xDB.Insere_Campo("descricao", DadosPergunta.Descricao, TiposCampos.Texto)
+                xDB.Insere_Campo("grupo", DadosPergunta.Grupo, TiposCampos.Texto)
+                xDB.Insere_Campo("ordem", DadosPergunta.Ordem, TiposCampos.Inteiro)
+                xDB.Insere_Campo("tamanho", DadosPergunta.Tamanho, TiposCampos.Inteiro)
+                xDB.Insere_Campo("nao_imprimir", DadosPergunta.NaoImprimir, TiposCampos.Booleano)
+                xDB.Insere_Where("id", PerguntaID, TiposCampos.Inteiro)
                 xDB.Atualiza()
 
                 Call GeraLog(minhaSESSAO, 29, "ID " & PerguntaID)
@@ -181,7 +181,7 @@ Public Class PerguntasAdicionais
             End If
 
             xDB.Inicia_Delete("perguntas_adicionais")
-            xDB.Insere_Where("id", PerguntaID, TiposCampos.Numerico)
+            xDB.Insere_Where("id", PerguntaID, TiposCampos.Inteiro)
             If xDB.Atualiza() = 0 Then
                 Return ResultadoExclusaoPergunta.RegistroNaoEncontrado
             End If
@@ -258,8 +258,8 @@ Public Class PerguntasAdicionais
             End If
 
             xDB.Inicia_Update("perguntas_adicionais")
-            xDB.Insere_Campo("ordem", NovaOrdem, TiposCampos.Numerico)
-            xDB.Insere_Where("id", PerguntaID, TiposCampos.Numerico)
+            xDB.Insere_Campo("ordem", NovaOrdem, TiposCampos.Inteiro)
+            xDB.Insere_Where("id", PerguntaID, TiposCampos.Inteiro)
             xDB.Atualiza()
 
             Call GeraLog(minhaSESSAO, 29, "ID " & PerguntaID)

@@ -60,9 +60,9 @@ Public Class PlanoSaude
             Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
 
             xDB.Inicia_Insert("plano_saude_faixas")
-            xDB.Insere_Campo("evento_id", Faixa.EventoID, TiposCampos.Numerico)
-            xDB.Insere_Campo("idade", Faixa.Idade, TiposCampos.Numerico)
-            xDB.Insere_Campo("custo", Faixa.Custo, TiposCampos.Moeda)
+            xDB.Insere_Campo("evento_id", Faixa.EventoID, TiposCampos.Inteiro)
+            xDB.Insere_Campo("idade", Faixa.Idade, TiposCampos.Inteiro)
+            xDB.Insere_Campo("custo", Faixa.Custo, TiposCampos.Decimal)
             xDB.Atualiza()
 
             If Not gerouLog Then
@@ -197,9 +197,9 @@ Public Class PlanoSaude
             Dim xDB As IDBConnection = Cria_Database(minhaSESSAO)
 
             xDB.Inicia_Insert("des_cond_plano_saude")
-            xDB.Insere_Campo("evento_id", Dados.EventoID, TiposCampos.Numerico)
-            xDB.Insere_Campo("limite_faltas", Dados.LimiteFaltas, TiposCampos.Moeda)
-            xDB.Insere_Campo("percentual_desconto", Dados.PercentualDesconto, TiposCampos.Moeda)
+            xDB.Insere_Campo("evento_id", Dados.EventoID, TiposCampos.Inteiro)
+            xDB.Insere_Campo("limite_faltas", Dados.LimiteFaltas, TiposCampos.Decimal)
+            xDB.Insere_Campo("percentual_desconto", Dados.PercentualDesconto, TiposCampos.Decimal)
             xDB.Atualiza()
         Catch ex As Exception
             Throw

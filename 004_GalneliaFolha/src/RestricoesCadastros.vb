@@ -142,7 +142,7 @@ Public Class RestricoesCadastros
     Private Sub GeraLogRestricoes(ByVal UsuarioID As Integer)
 
         If Not ja_gerou_log Then
-            GeraLog(minhaSESSAO, TiposLog.RestricoesUsuarios, minhaSESSAO.TraduzPalavra("Usuário", False, False) & " ID: " & UsuarioID.ToString)
+            GeraLog(minhaSESSAO, TiposLogs.RestricoesCadastros, minhaSESSAO.TraduzPalavra("Usuário", False, False) & " ID: " & UsuarioID.ToString)
             ja_gerou_log = True
         End If
 

@@ -406,8 +406,8 @@ Public Class Sessao
                     proc.WaitForExit()
 
                     ' nbackup -L freezes the Firebird main file so it can be copied as it is. A
-                    ' failed copy is only recorded, so the -U unlock below always runs. Keep the
-                    ' copy between the lock and the unlock.
+                    ' failed copy is only recorded, so the -N unlock below always runs (-U is the
+                    ' user switch). Keep the copy between the lock and the unlock.
                     Try
                         FileCopy(ConfigBanco.NomeBanco, Caminho)
                     Catch ex As Exception
@@ -417,7 +417,7 @@ Public Class Sessao
 
                     ' Reuses the same Process instance. The unlock must run even after a copy
                     ' error, or the database stays locked.
-                    proc.StartInfo = New ProcessStartInfo(ConfigBanco.CaminhoNBackup, cols & "-u " & ConfigBanco.NomeBanco)
+                    proc.StartInfo = New ProcessStartInfo(ConfigBanco.CaminhoNBackup, cols & "-N " & ConfigBanco.NomeBanco)
                     proc.Start()
                     proc.WaitForExit()
                     proc.Dispose()
@@ -453,9 +453,10 @@ Public Class Sessao
     End Function
 
     Public Sub IniciaEspeciais()
-        ' The flag is set when Config_Especial contains MILLENIUM_PHD in any case. An empty or
+        ' Each flag is set when Config_Especial contains its name in any case. An empty or
         ' missing setting leaves it False.
         ESPECIAL_MILLENIUM_PHD = LerConfig("Config_Especial").ToUpper.Contains("MILLENIUM_PHD")
+        ESPECIAL_WELLELIX_PHD = LerConfig("Config_Especial").ToUpper.Contains("WELLELIX_PHD")
 
     End Sub
 
@@ -513,7 +514,7 @@ Public Class Sessao
         If Not DB.TemRegistros("select id from usuarios where id = 2 or ucase(nome) = 'ADMINISTRADOR'") Then
             DB.Inicia_Insert("usuarios")
             DB.Insere_Campo("nome", "Administrador", TiposCampos.Texto)
-            DB.Insere_Campo("administrador", True, TiposCampos.Logico)
+            DB.Insere_Campo("administrador", True, TiposCampos.Booleano)
             DB.Insere_Campo("criacao_usu_id", 1, TiposCampos.Inteiro)
             DB.Insere_Campo("criacao_data", Now, TiposCampos.DataHora)
             DB.Atualiza()
@@ -687,6 +688,38 @@ Public Class Sessao
         If dvLogs.Count = 0 Then InsereLogAcoes(DB, 72, _Alterado & " " & TraduzPalavra("Layout de Holerite"))
         dvLogs.RowFilter = "id = 73"
         If dvLogs.Count = 0 Then InsereLogAcoes(DB, 73, _Excluido & " " & TraduzPalavra("Layout de Holerite"))
+        dvLogs.RowFilter = "id = 74"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 74, _Alterado & " " & TraduzPalavra("Plano de Saúde"))
+        dvLogs.RowFilter = "id = 75"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 75, _Adicionado & " " & _nova & " " & TraduzPalavra("conta corrente"))
+        dvLogs.RowFilter = "id = 76"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 76, _Alterado & " " & TraduzPalavra("conta corrente"))
+        dvLogs.RowFilter = "id = 77"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 77, _Excluido & " " & TraduzPalavra("conta corrente"))
+        dvLogs.RowFilter = "id = 78"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 78, _Adicionado & " " & _novo & " " & TraduzPalavra("exame médico"))
+        dvLogs.RowFilter = "id = 79"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 79, _Alterado & " " & TraduzPalavra("exame médico"))
+        dvLogs.RowFilter = "id = 80"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 80, _Excluido & " " & TraduzPalavra("exame médico"))
+        dvLogs.RowFilter = "id = 81"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 81, _Adicionado & " " & _nova & " " & TraduzPalavra("aquisição de férias"))
+        dvLogs.RowFilter = "id = 82"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 82, _Alterado & " " & TraduzPalavra("aquisição de férias"))
+        dvLogs.RowFilter = "id = 83"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 83, _Excluido & " " & TraduzPalavra("aquisição de férias"))
+        dvLogs.RowFilter = "id = 84"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 84, _Adicionado & " " & _novo & " " & TraduzPalavra("gozo de férias"))
+        dvLogs.RowFilter = "id = 85"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 85, _Alterado & " " & TraduzPalavra("gozo de férias"))
+        dvLogs.RowFilter = "id = 86"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 86, _Excluido & " " & TraduzPalavra("gozo de férias"))
+        dvLogs.RowFilter = "id = 87"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 87, _Adicionado & " " & _novo & " " & TraduzPalavra("Layout de Pagamento"))
+        dvLogs.RowFilter = "id = 88"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 88, _Alterado & " " & TraduzPalavra("Layout de Pagamento"))
+        dvLogs.RowFilter = "id = 89"
+        If dvLogs.Count = 0 Then InsereLogAcoes(DB, 89, _Excluido & " " & TraduzPalavra("Layout de Pagamento"))
 
         dvLogs = Nothing
 
@@ -745,7 +778,7 @@ Public Class Sessao
 
         ' SIMPLES NACIONAL  
         oTributacao.Descricao = TraduzPalavra("Simples Nacional")
-        If tribcontroller.IncluiTributacao(oTributacao) = Erros.SemErro Then
+        If tribcontroller.IncluiTributacao(oTributacao) = Tributacoes.ResultadoGravacaoTributacao.OK Then
             oTributacaoItens.Aliquota = 8
             oTributacaoItens.Base = 100
             oTributacaoItens.Nome = "FGTS"
@@ -762,7 +795,7 @@ Public Class Sessao
 
         ' LUCRO PRESUMIDO/REAL
         oTributacao.Descricao = TraduzPalavra("Lucro Presumido/Real")
-        If tribcontroller.IncluiTributacao(oTributacao) = Erros.SemErro Then
+        If tribcontroller.IncluiTributacao(oTributacao) = Tributacoes.ResultadoGravacaoTributacao.OK Then
             oTributacaoItens.Aliquota = 8
             oTributacaoItens.Base = 100
             oTributacaoItens.Nome = "FGTS"
@@ -963,7 +996,7 @@ Public Class Sessao
         oTributacaoFunc.TributacoesDescontos = Nothing
 
         ' Cadastra INSS
-        If cntTributacoes.IncluirTributacaoFuncionario(oTributacaoFunc) = Erros.SemErro Then
+        If cntTributacoes.IncluirTributacaoFuncionario(oTributacaoFunc) = TributacoesFuncionarios.ResultadoGravacaoTributacaoFuncionario.OK Then
 
             oFaixas = New TributacoesFuncionariosFaixas.stTributacoesFuncionariosFaixas
             ' The same band struct is reused for every band, so TributacaoId is set once and each
@@ -1003,7 +1036,7 @@ Public Class Sessao
         oTributacaoFunc.TributacoesDescontos = {cntTributacoes.RetornaId(TraduzPalavra("INSS"))}
 
         ' Cadastra IR
-        If cntTributacoes.IncluirTributacaoFuncionario(oTributacaoFunc) = Erros.SemErro Then
+        If cntTributacoes.IncluirTributacaoFuncionario(oTributacaoFunc) = TributacoesFuncionarios.ResultadoGravacaoTributacaoFuncionario.OK Then
 
             oFaixas = New TributacoesFuncionariosFaixas.stTributacoesFuncionariosFaixas
             oFaixas.TributacaoId = cntTributacoes.RetornaId(TraduzPalavra("Imposto de Renda"))
@@ -1158,7 +1191,7 @@ Public Class Sessao
         Return meuTradutor.TraduzPalavra(xPALAVRA, PrimeiraLetraMaiuscula, xCASE)
     End Function
 
-    Public Sub TraduzTela(ByRef Form As System.Windows.Forms.Form, ByRef ToolTip As System.Windows.Forms.ToolTip, Optional PrimeiraLetraMaiuscula As Boolean = False, Optional xCASE As Boolean = False)
+    Public Sub TraduzTela(ByRef Form As System.Windows.Forms.Form, Optional ByRef ToolTip As System.Windows.Forms.ToolTip = Nothing, Optional PrimeiraLetraMaiuscula As Boolean = False, Optional xCASE As Boolean = False)
         meuTradutor.TraduzTela(Form, ToolTip, PrimeiraLetraMaiuscula, xCASE)
     End Sub
     Public Sub TraduzGrid(dgv As System.Windows.Forms.DataGridView, Optional PrimeiraLetraMaiuscula As Boolean = False)

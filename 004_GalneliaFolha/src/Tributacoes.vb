@@ -77,19 +77,19 @@ Public Class Tributacoes
 
             'Exclui registro de ITENS de tributacao_ITENS do banco de dados.
             DBX.Inicia_Delete("tributacao_itens")
-            DBX.Insere_Where("tributacao_id", ID, TiposCampos.ftInteger, "=")
+            DBX.Insere_Where("tributacao_id", ID, TiposCampos.Inteiro, "=")
 
             DBX.Atualiza()
 
             'Exclui registro de tributacao do banco de dados.
             DBX.Inicia_Delete("tributacao")
-            DBX.Insere_Where("id", ID, TiposCampos.ftInteger, "=")
+            DBX.Insere_Where("id", ID, TiposCampos.Inteiro, "=")
 
             If DBX.Atualiza() = 0 Then
                 Return ResultadoExclusaoTributacao.RegistroNaoEncontrado
             Else
                 ' A log entry is written only when a category row was actually deleted.
-                GeraLog(minhaSessao, EnumTelas.TributacoesExcluir, "ID " & ID)
+                GeraLog(minhaSessao, TiposLogs.ExclusaoTributacao, "ID " & ID)
                 Return ResultadoExclusaoTributacao.OK
             End If
         Catch Ex As Exception
@@ -233,25 +233,25 @@ Public Class Tributacoes
             If ID > 0 Then
                 'Altera dados de tributacao no banco de dados.                
                 xDB.Inicia_Update("tributacao")
-                xDB.Insere_Campo("alteracao_usu_id", minhaSessao.DadosUsuario.ID, TiposCampos.ftInteger)
-                xDB.Insere_Campo("alteracao_data", Now, TiposCampos.ftDateTime)
-                xDB.Insere_Where("id", ID, TiposCampos.ftInteger, "=")
+                xDB.Insere_Campo("alteracao_usu_id", minhaSessao.DadosUsuario.ID, TiposCampos.Inteiro)
+                xDB.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
+                xDB.Insere_Where("id", ID, TiposCampos.Inteiro, "=")
             Else
                 'Insere registro de nova tributacao no banco de dados.
                 xDB.Inicia_Insert("tributacao")
-                xDB.Insere_Campo("criacao_usu_id", minhaSessao.DadosUsuario.ID, TiposCampos.ftInteger)
-                xDB.Insere_Campo("criacao_data", Now, TiposCampos.ftDateTime)
+                xDB.Insere_Campo("criacao_usu_id", minhaSessao.DadosUsuario.ID, TiposCampos.Inteiro)
+                xDB.Insere_Campo("criacao_data", Now, TiposCampos.Data)
             End If
 
-            xDB.Insere_Campo("descricao", DadosTributacao.Descricao, TiposCampos.ftString)
+            xDB.Insere_Campo("descricao", DadosTributacao.Descricao, TiposCampos.Texto)
             xDB.Atualiza()
 
             If ID > 0 Then
                 ' The logged ID is looked up afterwards by the saved description through
                 ' RetornaID. It is 0 if no row matches that exact text.
-                GeraLog(minhaSessao, EnumTelas.TributacoesAlterar, "ID " & RetornaID(DadosTributacao.Descricao))
+                GeraLog(minhaSessao, TiposLogs.AlteracaoTributacao, "ID " & RetornaID(DadosTributacao.Descricao))
             Else
-                GeraLog(minhaSessao, EnumTelas.TributacoesIncluir, "ID " & RetornaID(DadosTributacao.Descricao))
+                GeraLog(minhaSessao, TiposLogs.InclusaoTributacao, "ID " & RetornaID(DadosTributacao.Descricao))
             End If
 
             Return ResultadoGravacaoTributacao.OK

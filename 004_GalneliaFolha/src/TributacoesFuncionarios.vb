@@ -109,15 +109,15 @@ Public Class TributacoesFuncionarios
         ' Child rows are removed before the tax itself: first the taxes it deducts, then its
         ' brackets.
         banco.Inicia_Delete("tributacoes_func_desc")
-        banco.Insere_Where("tributacao_func_id", id, TiposCampos.Int)
+        banco.Insere_Where("tributacao_func_id", id, TiposCampos.Inteiro)
         banco.Atualiza()
 
         banco.Inicia_Delete("tributacoes_func_faixa")
-        banco.Insere_Where("tributacao_func_id", id, TiposCampos.Int)
+        banco.Insere_Where("tributacao_func_id", id, TiposCampos.Inteiro)
         banco.Atualiza()
 
         banco.Inicia_Delete("tributacoes_func")
-        banco.Insere_Where("id", id, TiposCampos.Int)
+        banco.Insere_Where("id", id, TiposCampos.Inteiro)
 
         ' Only the main row's count decides whether the record existed. The earlier deletes simply
         ' affect nothing for an unknown id.
@@ -231,19 +231,19 @@ Public Class TributacoesFuncionarios
 
         If dados.Id = 0 Then
             banco.Inicia_Insert("tributacoes_func")
-            banco.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
+            banco.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             banco.Insere_Campo("criacao_data", Now, TiposCampos.Data)
         Else
             banco.Inicia_Update("tributacoes_func")
-            banco.Insere_Where("id", dados.Id, TiposCampos.Int)
-            banco.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Int)
+            banco.Insere_Where("id", dados.Id, TiposCampos.Inteiro)
+            banco.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
             banco.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
         End If
 
-        banco.Insere_Campo("nome", dados.Nome, TiposCampos.Str)
-        banco.Insere_Campo("piso", dados.Piso, TiposCampos.Num2)
-        banco.Insere_Campo("teto", dados.Teto, TiposCampos.Num2)
-        banco.Insere_Campo("desconto_dependentes", dados.DescontoDependentes, TiposCampos.Num2)
+        banco.Insere_Campo("nome", dados.Nome, TiposCampos.Texto)
+        banco.Insere_Campo("piso", dados.Piso, TiposCampos.Decimal)
+        banco.Insere_Campo("teto", dados.Teto, TiposCampos.Decimal)
+        banco.Insere_Campo("desconto_dependentes", dados.DescontoDependentes, TiposCampos.Decimal)
 
         ' An update whose id matches no row ends here, before any log or deduction change.
         If banco.Atualiza = 0 Then Return ResultadoGravacaoTributacaoFuncionario.RegistroNaoEncontrado
@@ -260,7 +260,7 @@ Public Class TributacoesFuncionarios
         ' The deduction list is fully replaced. A Nothing or empty array leaves the tax deducting
         ' nothing.
         banco.Inicia_Delete("tributacoes_func_desc")
-        banco.Insere_Where("tributacao_func_id", dados.Id, TiposCampos.Int)
+        banco.Insere_Where("tributacao_func_id", dados.Id, TiposCampos.Inteiro)
         banco.Atualiza()
 
         If dados.TributacoesDescontos IsNot Nothing Then
@@ -269,8 +269,8 @@ Public Class TributacoesFuncionarios
 
             For Each desc In dados.TributacoesDescontos
                 banco.Inicia_Insert("tributacoes_func_desc")
-                banco.Insere_Campo("tributacao_func_id", dados.Id, TiposCampos.Int)
-                banco.Insere_Campo("tributacao_func_id_desc", desc, TiposCampos.Int)
+                banco.Insere_Campo("tributacao_func_id", dados.Id, TiposCampos.Inteiro)
+                banco.Insere_Campo("tributacao_func_id_desc", desc, TiposCampos.Inteiro)
                 banco.Atualiza()
             Next
 

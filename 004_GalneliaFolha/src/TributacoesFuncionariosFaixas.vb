@@ -29,10 +29,10 @@ Public Class TributacoesFuncionariosFaixas
         Dim banco As IDBConnection = Cria_Database(minhaSessao)
 
         banco.Inicia_Insert("tributacoes_func_faixa")
-        banco.Insere_Campo("tributacao_func_id", dados.TributacaoId, TiposCampos.Int)
-        banco.Insere_Campo("base_acima_de", dados.BaseAcimaDe, TiposCampos.Num2)
-        banco.Insere_Campo("aliquota", dados.Aliquota, TiposCampos.Num2)
-        banco.Insere_Campo("desconto", dados.Desconto, TiposCampos.Num2)
+        banco.Insere_Campo("tributacao_func_id", dados.TributacaoId, TiposCampos.Inteiro)
+        banco.Insere_Campo("base_acima_de", dados.BaseAcimaDe, TiposCampos.Decimal)
+        banco.Insere_Campo("aliquota", dados.Aliquota, TiposCampos.Decimal)
+        banco.Insere_Campo("desconto", dados.Desconto, TiposCampos.Decimal)
         banco.Atualiza()
 
     End Sub
@@ -42,7 +42,7 @@ Public Class TributacoesFuncionariosFaixas
         Dim banco As IDBConnection = Cria_Database(minhaSessao)
 
         banco.Inicia_Delete("tributacoes_func_faixa")
-        banco.Insere_Where("tributacao_func_id", tributacaoFuncionarioId, TiposCampos.Int)
+        banco.Insere_Where("tributacao_func_id", tributacaoFuncionarioId, TiposCampos.Inteiro)
         banco.Atualiza()
 
     End Sub
@@ -67,7 +67,7 @@ Public Class TributacoesFuncionariosFaixas
         End If
 
         banco.PreparaSelectComando(sql.ToString)
-        banco.Insere_Parametro("@tributacao_func_id", tributacaoFuncionarioId, TiposCampos.Int)
+        banco.Insere_Parametro("@tributacao_func_id", tributacaoFuncionarioId, TiposCampos.Inteiro)
 
         Using tabela As DataTable = banco.RetornaSelectComando()
             For Each dr As DataRow In tabela.Rows

@@ -72,7 +72,7 @@ Public Class TributacoesItens
             DBX.Inicia_Delete("tributacao_itens")
             ' Deletes every item of category xID. RegistroNaoEncontrado here means the category
             ' had no items, not that the category is missing.
-            DBX.Insere_Where("tributacao_id", xID, TiposCampos.ftInteger, "=")
+            DBX.Insere_Where("tributacao_id", xID, TiposCampos.Inteiro, "=")
 
             If DBX.Atualiza() <> 0 Then
                 Return TributacoesItens.ResultadoExclusaoTributacaoItens.OK
@@ -98,7 +98,7 @@ Public Class TributacoesItens
             'Exclui registro de tributacao_itens do banco de dados.
             DBX.Inicia_Delete("tributacao_itens")
             ' Deletes a single item by its own id. Any nonzero count from Atualiza counts as OK.
-            DBX.Insere_Where("id", ItemTributacaoID, TiposCampos.ftInteger, "=")
+            DBX.Insere_Where("id", ItemTributacaoID, TiposCampos.Inteiro, "=")
 
             If DBX.Atualiza() <> 0 Then
                 Return TributacoesItens.ResultadoExclusaoTributacaoItens.OK
@@ -126,7 +126,7 @@ Public Class TributacoesItens
                 If ID > 0 Then
                     'Altera dados de Tributacao no banco de dados.                
                     DBX.Inicia_Update("tributacao_itens")
-                    DBX.Insere_Where("id", ID, TiposCampos.ftInteger, "=")
+                    DBX.Insere_Where("id", ID, TiposCampos.Inteiro, "=")
                 Else
                     ' Duplicate names are checked only on insert, and only within the same
                     ' TributacaoID, ignoring case and edge spaces: " ir" and "IR" clash in one
@@ -139,12 +139,12 @@ Public Class TributacoesItens
                     DBX.Inicia_Insert("tributacao_itens")
                 End If
 
-                DBX.Insere_Campo("tributacao_id", DadosTributacao.TributacaoID, TiposCampos.ftInteger)
+                DBX.Insere_Campo("tributacao_id", DadosTributacao.TributacaoID, TiposCampos.Inteiro)
                 ' The name is stored trimmed, so it matches the trimmed form used in the duplicate
                 ' check.
-                DBX.Insere_Campo("nome", DadosTributacao.Nome.Trim(), TiposCampos.ftString)
-                DBX.Insere_Campo("base", DadosTributacao.Base, TiposCampos.ftFloat)
-                DBX.Insere_Campo("aliquota", DadosTributacao.Aliquota, TiposCampos.ftFloat)
+                DBX.Insere_Campo("nome", DadosTributacao.Nome.Trim(), TiposCampos.Texto)
+                DBX.Insere_Campo("base", DadosTributacao.Base, TiposCampos.Decimal)
+                DBX.Insere_Campo("aliquota", DadosTributacao.Aliquota, TiposCampos.Decimal)
                 DBX.Atualiza()
 
                 RetornoChecagem = TributacoesItens.ResultadoGravacaoTributacaoItens.OK

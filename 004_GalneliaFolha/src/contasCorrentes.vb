@@ -108,7 +108,7 @@ Public Class ContasCorrentes
         If _banco.Atualiza = 0 Then Return ResultadoGravacaoContaCorrente.RegistroNaoEncontrado
 
         'gera log
-        GeraLog(_sessao, enumTipoLog.InclusaoContaCorrente, "ID " & (RetornaId(dados.Descricao).ToString))
+        GeraLog(_sessao, TiposLogs.InclusaoContaCorrente, "ID " & (RetornaId(dados.Descricao).ToString))
         Return ResultadoGravacaoContaCorrente.OK
     End Function
 
@@ -159,7 +159,7 @@ Public Class ContasCorrentes
         If _banco.Atualiza = 0 Then Return ResultadoGravacaoContaCorrente.RegistroNaoEncontrado
 
         'gera log
-        GeraLog(_sessao, enumTipoLog.AlteracaoContaCorrente, "ID " & contaId.ToString)
+        GeraLog(_sessao, TiposLogs.AlteracaoContaCorrente, "ID " & contaId.ToString)
         Return ResultadoGravacaoContaCorrente.OK
     End Function
 
@@ -180,7 +180,7 @@ Public Class ContasCorrentes
         If _banco.Atualiza() = 0 Then Return ResultadoExclusaoContaCorrente.RegistroNaoEncontrado
 
         'gera log
-        GeraLog(_sessao, enumTipoLog.ExclusaoContaCorrente, "ID " & contaId.ToString)
+        GeraLog(_sessao, TiposLogs.ExclusaoContaCorrente, "ID " & contaId.ToString)
         Return ResultadoExclusaoContaCorrente.OK
     End Function
 

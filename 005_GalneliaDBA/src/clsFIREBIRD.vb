@@ -1,0 +1,43 @@
+Imports FirebirdSql.Data.FirebirdClient
+
+Public Class clsFIREBIRD
+    Inherits clsBASE_DBA
+
+    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = True)
+        MyBase.New(ConnectionString, AbrirConexao)
+    End Sub
+
+    Protected Overrides Function CriaConexao() As DbConnection
+        Return New FbConnection(ConnectionString)
+    End Function
+
+    Protected Overrides Function CriaAdaptador() As DbDataAdapter
+        Return New FbDataAdapter()
+    End Function
+
+    Public Overrides Sub LimparPoolDeConexoes()
+        FbConnection.ClearAllPools()
+    End Sub
+
+    Protected Overrides Function FuncoesSQL() As Dictionary(Of String, String)
+        Return Mapa("ucase", "UPPER(", "len", "CHAR_LENGTH(", "day", "EXTRACT(DAY FROM ", "month", "EXTRACT(MONTH FROM ")
+    End Function
+
+    Protected Overrides Function LimitaRegistros(ByVal ComandoSQL As String, ByVal TopRegs As Integer) As String
+        Return New Regex("^\s*select\s+", RegexOptions.IgnoreCase).Replace(ComandoSQL, "$0FIRST " & TopRegs & " ", 1)
+    End Function
+
+    ' As colunas lógicas do Firebird 3 são BOOLEAN.
+    Public Overrides Function BooleanSQL(ByVal Valor As Boolean) As String
+        Return If(Valor, "TRUE", "FALSE")
+    End Function
+
+    ' Na criação, o arquivo do banco (WIN1252) é criado quando ainda não existe.
+    Protected Overrides Function CriaBancoDeDados(ByVal Nome As String) As Boolean
+        If IO.File.Exists(Nome) Then Return False
+        Dim csb As New FbConnectionStringBuilder(ConnectionString) With {.Database = Nome, .Charset = "WIN1252"}
+        FbConnection.CreateDatabase(csb.ToString())
+        Return True
+    End Function
+
+End Class

@@ -1,0 +1,3 @@
+Public Class secBOTAO
+    Inherits Button
+End Class

@@ -1,0 +1,3 @@
+Public Class secCOMBOBOX
+    Inherits ComboBox
+End Class

@@ -1,0 +1,3 @@
+Public Class secFLATBOTAO
+    Inherits Button
+End Class

@@ -1,0 +1,3 @@
+Public Class secPANEL
+    Inherits Panel
+End Class

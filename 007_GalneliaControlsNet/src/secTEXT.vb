@@ -1,0 +1,3 @@
+Public Class secTEXT
+    Inherits TextBox
+End Class
