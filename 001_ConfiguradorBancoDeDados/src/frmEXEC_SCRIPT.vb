@@ -30,7 +30,8 @@ Public Class frmEXEC_SCRIPT
 
 
   Public Sub InformaAcao(ByVal DLLSessao As Sessao, ByVal TipoOperacao As TAcao, ByVal DadosConexao As stuCONFIG_BANCO)
-    CaminhoAPP = Application.StartupPath & "\"
+    ' The scripts folder is beside the program, in the session's application folder.
+    CaminhoAPP = DLLSessao.CaminhoApp
 
     oper = TipoOperacao
     conexao = DadosConexao

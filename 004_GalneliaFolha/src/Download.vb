@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 ''' <summary>
@@ -127,26 +128,21 @@ Public Class Download
         Dim usado As Long = 0
 
         Try
-            ' Arquivos remotos da pasta, com data e tamanho, exceto o que será substituído
-            Dim nomes As New List(Of String)
-            Using resposta = Pedir(pasta, WebRequestMethods.Ftp.ListDirectory), lista As New StreamReader(resposta.GetResponseStream())
-                Do While lista.Peek() >= 0
-                    nomes.Add(Path.GetFileName(lista.ReadLine()))
-                Loop
+            ' Arquivos da pasta remota, com tamanho (listagem no formato Unix, o comando SIZE é recusado
+            ' em modo texto) e data, exceto o que será substituído
+            Dim listagem As String
+            Using resposta = Pedir(pasta, WebRequestMethods.Ftp.ListDirectoryDetails), leitor As New StreamReader(resposta.GetResponseStream())
+                listagem = leitor.ReadToEnd()
             End Using
-            For Each arquivo In nomes
-                If arquivo = nome Then
+            For Each arquivo As Match In Regex.Matches(listagem, "^-\S*\s+\d+\s+\S+\s+\S+\s+(\d+)\s+\S+\s+\S+\s+\S+\s(.+?)\r?$", RegexOptions.Multiline)
+                Dim nomeRemoto As String = arquivo.Groups(2).Value
+                If nomeRemoto = nome Then
                     If acaoArquivoExiste = TipoAcaoArquivoExiste.Cancelar Then Return RespostaUploadArquivo.Cancelado
-                ElseIf arquivo <> "" Then
-                    Dim data As Date, tam As Long
-                    Using resposta = Pedir(pasta & arquivo, WebRequestMethods.Ftp.GetDateTimestamp)
-                        data = resposta.LastModified
+                Else
+                    Using resposta = Pedir(pasta & nomeRemoto, WebRequestMethods.Ftp.GetDateTimestamp)
+                        remotos.Add((resposta.LastModified, nomeRemoto, CLng(arquivo.Groups(1).Value)))
                     End Using
-                    Using resposta = Pedir(pasta & arquivo, WebRequestMethods.Ftp.GetFileSize)
-                        tam = resposta.ContentLength
-                    End Using
-                    remotos.Add((data, arquivo, tam))
-                    usado += tam
+                    usado += CLng(arquivo.Groups(1).Value)
                 End If
             Next
         Catch ex As Exception

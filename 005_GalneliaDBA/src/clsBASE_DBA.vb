@@ -302,15 +302,16 @@ Public MustInherit Class clsBASE_DBA
                 Try
                     Using cmd As DbCommand = NovoComando(conn, lista(i), Nothing)
                         comandoAtual = cmd
-                        Dim linhas As Integer
+                        Dim linhas As Integer, dt As DataTable = Nothing
                         If Regex.IsMatch(lista(i), "^\s*(select|with)\b", RegexOptions.IgnoreCase) Then
-                            Dim dt As DataTable = Preenche(cmd)
+                            dt = Preenche(cmd)
                             linhas = dt.Rows.Count
-                            RaiseEvent RecebeTabela(dt)
                         Else
                             linhas = cmd.ExecuteNonQuery()
                         End If
                         RaiseEvent Mensagem(lista(i), TEXTODBA_Comando_executado_com_exito & If(linhas >= 0, " (" & linhas & " " & TEXTODBA_linhas_afetadas & ")", ""), False)
+                        ' A tabela vem depois da mensagem: no configurador a grade é o que fica na tela.
+                        If dt IsNot Nothing Then RaiseEvent RecebeTabela(dt)
                     End Using
                 Catch ex As Exception
                     RaiseEvent Mensagem(lista(i), ex.Message, True)

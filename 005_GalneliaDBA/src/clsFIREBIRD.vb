@@ -4,8 +4,17 @@ Public Class clsFIREBIRD
     Inherits clsBASE_DBA
 
     Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = True)
-        MyBase.New(ConnectionString, AbrirConexao)
+        MyBase.New(CaminhoNoServidor(ConnectionString), AbrirConexao)
     End Sub
+
+    ' Os programas montam o caminho do banco com "\" (pasta do programa); num cliente Unix ele vai
+    ' ao servidor com "/".
+    Private Shared Function CaminhoNoServidor(ByVal ConnectionString As String) As String
+        If IO.Path.DirectorySeparatorChar = "\"c Then Return ConnectionString
+        Dim csb As New FbConnectionStringBuilder(ConnectionString)
+        csb.Database = csb.Database.Replace("\"c, "/"c)
+        Return csb.ToString()
+    End Function
 
     Protected Overrides Function CriaConexao() As DbConnection
         Return New FbConnection(ConnectionString)
@@ -34,6 +43,7 @@ Public Class clsFIREBIRD
 
     ' Na criação, o arquivo do banco (WIN1252) é criado quando ainda não existe.
     Protected Overrides Function CriaBancoDeDados(ByVal Nome As String) As Boolean
+        If IO.Path.DirectorySeparatorChar = "/"c Then Nome = Nome.Replace("\"c, "/"c)
         If IO.File.Exists(Nome) Then Return False
         Dim csb As New FbConnectionStringBuilder(ConnectionString) With {.Database = Nome, .Charset = "WIN1252"}
         FbConnection.CreateDatabase(csb.ToString())

@@ -72,6 +72,7 @@ Module Servidor
                 resp.StatusCode = 404
                 resposta = ""
         End Select
+        resp.ContentType = "text/plain; charset=utf-8"
         Return Encoding.UTF8.GetBytes(resposta)
     End Function
 

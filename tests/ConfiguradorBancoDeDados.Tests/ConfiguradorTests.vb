@@ -40,7 +40,8 @@ Public Class ConfiguradorTests
             caixa.Close()
         ElseIf respostas.Count > 0 Then
             Dim tela As Form = abertas.Find(Function(f) f.Visible AndAlso f.GetType() Is respostas.Peek().Key)
-            If tela IsNot Nothing Then respostas.Dequeue().Value(tela)
+            ' Depois do Tick, para que o timer siga respondendo às janelas que a ação abrir.
+            If tela IsNot Nothing Then tela.BeginInvoke(respostas.Dequeue().Value, tela)
         End If
     End Sub
 
@@ -48,8 +49,9 @@ Public Class ConfiguradorTests
         respostas.Enqueue(New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(f) acao(DirectCast(f, T))))
     End Sub
 
-    Private Shared Sub IniciaComBanco()
-        Sessao = BancoDeTeste.NovaSessao()
+    ' A sessão global na pasta dos testes, onde ficam os scripts (a do testhost é outra).
+    Private Shared Sub IniciaSessao(Optional comBanco As Boolean = False)
+        Sessao = If(comBanco, BancoDeTeste.NovaSessao(), New Sessao With {.CaminhoApp = AppDomain.CurrentDomain.BaseDirectory})
         caminhoApp = Sessao.CaminhoApp
     End Sub
 
@@ -106,7 +108,7 @@ Public Class ConfiguradorTests
     <Fact>
     Public Sub Config_salva_recarrega_e_testa_a_conexao()
         NaTela(Sub()
-                   IniciaComBanco()
+                   IniciaSessao(True)
                    Dim banco As String = New ConexaoBancoDeDados(Sessao).CarregaArquivo(caminhoApp & "conexao_db.ini").NomeBanco
                    Dim testar As MethodInfo = GetType(frmCONFIG).GetMethod("lnkTESTAR_CONEXAO_LinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance)
                    Dim frm As New frmCONFIG
@@ -133,23 +135,33 @@ Public Class ConfiguradorTests
     <Fact>
     Public Sub Senha_tecnica_libera_o_console_SQL_que_mostra_a_grade()
         NaTela(Sub()
-                   IniciaComBanco()
+                   IniciaSessao(True)
                    Dim frm As New frmCONFIG
                    frm.Show()
-                   Responder(Of frmSENHA_TECNICA)(Sub(s) s.txtSENHA.Text = "1234" : s.btnOK.PerformClick())
+                   Responder(Of frmSENHA_TECNICA)(Sub(s)
+                       s.txtSENHA.Text = "1234"
+                       s.btnOK.PerformClick()
+                   End Sub)
                    Responder(Of frmSENHA_TECNICA)(Sub(s) s.btnCANCELAR.PerformClick())
                    frm.SecFLATBOTAO1.PerformClick()
                    Assert.False(frm.pnlCONSULTAS.Visible)
-                   Responder(Of frmSENHA_TECNICA)(Sub(s) s.txtSENHA.Text = "43690" : s.btnOK.PerformClick())
+                   Responder(Of frmSENHA_TECNICA)(Sub(s)
+                       s.txtSENHA.Text = "43690"
+                       s.btnOK.PerformClick()
+                   End Sub)
                    frm.SecFLATBOTAO1.PerformClick()
                    Assert.True(frm.pnlCONSULTAS.Visible)
 
-                   frm.txtSCRIPT.Text = "select x'FF80' as b, 'abc' as t from rdb$database union all select null, 'xyz' from rdb$database"
+                   frm.txtSCRIPT.Text = "select cast(x'FF80' as blob) as b, 'abc' as t from rdb$database union all select null, 'xyz' from rdb$database"
                    frm.btnEXECUTAR.PerformClick()
                    Dim dt As DataTable = CType(frm.dgvRESULTADO.DataSource, DataTable)
                    Assert.Equal("0xFF80", dt.Rows(0)("B"))
                    Assert.True(IsDBNull(dt.Rows(1)("B")))
-                   Responder(Of frmPROCURA)(Sub(p) p.txtPROCURA.Text = "XYZ" : p.btnPROCURAR.PerformClick() : p.Close())
+                   Responder(Of frmPROCURA)(Sub(p)
+                       p.txtPROCURA.Text = "XYZ"
+                       p.btnPROCURAR.PerformClick()
+                       p.Close()
+                   End Sub)
                    frm.btnPESQUISAR.PerformClick()
                    Assert.Equal("xyz", frm.dgvRESULTADO.CurrentCell.Value)
 

@@ -61,6 +61,7 @@ Public Class DownloadTests
     Private Function ServidorFtp() As String
         Dim porta As Integer = PortaLivre()
         _ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {porta} -w -d {_pasta} -u u -P s") With {.UseShellExecute = False, .RedirectStandardError = True})
+        _ftp.BeginErrorReadLine()
         For i As Integer = 1 To 50
             Try
                 Using New TcpClient("127.0.0.1", porta)

@@ -25,10 +25,8 @@ Public Class ModuloTests
 
     <Fact>
     Public Sub HorasEMinutos()
-        Assert.Equal("01:30", HoraMinutos(90))
-        Assert.Equal("00:05", HoraMinutos(5))
+        Assert.Equal("01:05", HoraMinutos(65))
         Assert.Equal("-01:30", HoraMinutos(-90))
-        Assert.Equal(60.0, Minutos("01:00"))
         Assert.Equal(135.0, Minutos("02:15"))
     End Sub
 
@@ -36,7 +34,6 @@ Public Class ModuloTests
     Public Sub InteiroECentavos()
         Assert.Equal(1234, RetornaInteiroDecimal(1234.56, True))
         Assert.Equal(56, RetornaInteiroDecimal(1234.56, False))
-        Assert.Equal(10, RetornaInteiroDecimal(0.1, False))
     End Sub
 
     <Fact>

@@ -150,9 +150,9 @@ CREATE TABLE folha_itens (
   evento_id INTEGER,
   funcionario_id INTEGER,
   data DATE,
-  quantidade NUMERIC(15,2),
-  unitario NUMERIC(15,2),
-  total NUMERIC(15,2),
+  quantidade DOUBLE PRECISION,
+  unitario DOUBLE PRECISION,
+  total DOUBLE PRECISION,
   obs VARCHAR(255),
   alteracao_usu_id INTEGER,
   alteracao_data TIMESTAMP);

@@ -152,9 +152,9 @@ CREATE TABLE folha_itens (
   evento_id NUMBER(10),
   funcionario_id NUMBER(10),
   data DATE,
-  quantidade NUMBER(15,2),
-  unitario NUMBER(15,2),
-  total NUMBER(15,2),
+  quantidade BINARY_DOUBLE,
+  unitario BINARY_DOUBLE,
+  total BINARY_DOUBLE,
   obs VARCHAR2(255),
   alteracao_usu_id NUMBER(10),
   alteracao_data TIMESTAMP);

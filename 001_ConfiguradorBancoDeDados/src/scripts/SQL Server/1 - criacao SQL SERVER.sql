@@ -152,9 +152,9 @@ CREATE TABLE folha_itens (
   evento_id INT,
   funcionario_id INT,
   data DATETIME,
-  quantidade NUMERIC(15,2),
-  unitario NUMERIC(15,2),
-  total NUMERIC(15,2),
+  quantidade FLOAT,
+  unitario FLOAT,
+  total FLOAT,
   obs NVARCHAR(255),
   alteracao_usu_id INT,
   alteracao_data DATETIME);
