@@ -164,12 +164,14 @@ Public Class AvisosSistema
 
             ' Birthdays are compared as month times 100 plus day, ignoring the year. For example,
             ' 5 March becomes 305, so a ten-day window starting that day matches values 305
-            ' through 315.
-            sql.Append(" AND DAY(p.nascimento) + (100 * MONTH(p.nascimento)) >= ")
+            ' through 315. A window that runs into the next year takes from today to 31 December or
+            ' from 1 January to its last day.
+            sql.Append(" AND (DAY(p.nascimento) + (100 * MONTH(p.nascimento)) >= ")
             sql.Append(dataAtual.Day + (100 * dataAtual.Month))
 
-            sql.Append(" AND DAY(p.nascimento) + (100 * MONTH(p.nascimento)) <= ")
+            sql.Append(If(dataFinal.Year > dataAtual.Year, " OR ", " AND ") & "DAY(p.nascimento) + (100 * MONTH(p.nascimento)) <= ")
             sql.Append(dataFinal.Day + (100 * dataFinal.Month))
+            sql.Append(")")
 
             Using cnt As DataTable = cs.RetornaTabela(sql.ToString, 0, True)
                 ' The day count is set only when at least one employee matched, so a zero count

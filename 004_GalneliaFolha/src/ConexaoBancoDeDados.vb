@@ -302,8 +302,8 @@ Public Class ConexaoBancoDeDados
 
             Dim encontrado = False
             For Each node As XmlNode In nodo.ChildNodes
-                If node.ChildNodes.Item(0).Attributes.Item("name").Value = "Oracle.DataAccess" Then
-                    node.ChildNodes.Item(1).Attributes.Item("newVersion").Value = versao
+                If node.ChildNodes.Item(0).Attributes("name").Value = "Oracle.DataAccess" Then
+                    node.ChildNodes.Item(1).Attributes("newVersion").Value = versao
                     encontrado = True
                 End If
             Next
@@ -350,7 +350,7 @@ Public Class ConexaoBancoDeDados
         End If
 
         For Each node As XmlNode In runtime.FirstChild.ChildNodes
-            If node.ChildNodes.Item(0).Attributes.Item("name").Value = "Oracle.DataAccess" Then
+            If node.ChildNodes.Item(0).Attributes("name").Value = "Oracle.DataAccess" Then
                 runtime.FirstChild.RemoveChild(node)
             End If
         Next

@@ -257,6 +257,7 @@ Public Class ExamesMedicos
             If (.Rows(0)("local") IsNot DBNull.Value) Then dadosExames.Local = .Rows(0)("local")
             If (.Rows(0)("observacao") IsNot DBNull.Value) Then dadosExames.Observacao = .Rows(0)("observacao")
             dadosExames.ResultadoExameMedico = .Rows(0)("resultado")
+            dadosExames.FuncionarioId = .Rows(0)("funcionario_id")
             If (.Rows(0)("criacao_usu_id") IsNot DBNull.Value) Then dadosExames.ControleRegistroUsuario.CriacaoIDUsuario = .Rows(0)("criacao_usu_id")
             If (.Rows(0)("criacao_data") IsNot DBNull.Value) Then dadosExames.ControleRegistroUsuario.CriacaoData = .Rows(0)("criacao_data")
             If (.Rows(0)("alteracao_usu_id") IsNot DBNull.Value) Then dadosExames.ControleRegistroUsuario.AlteracaoIDUsuario = .Rows(0)("alteracao_usu_id")

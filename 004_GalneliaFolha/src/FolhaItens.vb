@@ -90,7 +90,8 @@ Public Class FolhaItens
                 Using dtRecorrencia As DataTable = xDB.RetornaTabela("select folha_id, funcionario_id from folha_itens where id = " & xID, 0)
                     If dtRecorrencia.Rows.Count > 0 Then
                         Conta = dtRecorrencia.Rows(0).Item("funcionario_id")
-                        FolhaID = dtRecorrencia.Rows(0).Item("folha_id")
+                        ' A future entry has no sheet (NULL) and keeps FolhaID 0.
+                        If dtRecorrencia.Rows(0).Item("folha_id") IsNot DBNull.Value Then FolhaID = dtRecorrencia.Rows(0).Item("folha_id")
                     End If
                 End Using
             End If

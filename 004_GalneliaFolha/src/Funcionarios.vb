@@ -720,7 +720,11 @@ Public Class Funcionarios
                 End If
 
                 If Not IsNothing(Foto) Then
-                    Foto.Save(xPasta, Imaging.ImageFormat.Jpeg)
+                    ' Saved through a stream: under Mono, GDI+ takes the path as given and does not
+                    ' map the backslashes the way file streams do with MONO_IOMAP.
+                    Using arquivoFoto As FileStream = File.Create(xPasta)
+                        Foto.Save(arquivoFoto, Imaging.ImageFormat.Jpeg)
+                    End Using
                 End If
 
             End If

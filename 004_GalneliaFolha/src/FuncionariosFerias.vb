@@ -362,7 +362,8 @@ Public Class FuncionariosFerias
         sql.Append(dadosFerias.Id)
 
         ' A leave entry conflicts only with other leave entries that have an endpoint inside
-        ' the new range. Existing 10/01–20/01 against new 05/01–15/01 matches on data1.
+        ' the new range, or that hold the new start. Existing 10/01–20/01 against new 05/01–15/01
+        ' matches on data1; against new 12/01–14/01, on the new start.
         If dadosFerias.TipoLancamento = TipoLancamentoFerias.Gozo Then
             sql.Append(" and ((data2 between ")
             sql.Append(_banco.DataSQL(dadosFerias.Data1))
@@ -375,7 +376,7 @@ Public Class FuncionariosFerias
             sql.Append(_banco.DataSQL(dadosFerias.Data1))
             sql.Append(" and ")
             sql.Append(_banco.DataSQL(dadosFerias.Data2))
-            sql.Append(" ))")
+            sql.Append(" ) or " & _banco.DataSQL(dadosFerias.Data1) & " between data1 and data2)")
 
             sql.Append(" and tipo = ")
             sql.Append(CType(TipoLancamentoFerias.Gozo, Byte))

@@ -113,8 +113,8 @@ Public Class Holerites
             ImprimirSecao(TSecaoLayout.Rodape, Nothing)
 
             ' Each slip is padded with blank lines to the layout's line count, so every slip
-            ' takes the same height. If the slip already reached that count, nothing is added.
-            While _linha < _quantidadeLinhas
+            ' takes the same height and the next one starts on a line of its own.
+            While _linha <= _quantidadeLinhas
                 _linha += 1
                 _textoHolerite.AppendLine()
             End While

@@ -611,6 +611,8 @@ Public Class HoleritesLayouts
                 sw.Close()
                 sw.Dispose()
             End Using
+            ' True once the file is written; an error is logged and gives False.
+            Return True
         Catch ex As Exception
             GravaErro(minhaSESSAO, ex)
         End Try

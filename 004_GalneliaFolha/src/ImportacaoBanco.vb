@@ -20,7 +20,8 @@ Public Class ImportacaoBanco
     Private _funcionarios As Funcionarios
     Private _usaNroFolhaAutomatico As Boolean
 
-    Private Const CHAVE As String = "CHAVE_CRIPTOGRAFIA"
+    ' Same key Usuarios encrypts the passwords with, so the source passwords can be read.
+    Private Const CHAVE As String = "SecAcesso"
 
 #End Region
 
@@ -206,7 +207,8 @@ Public Class ImportacaoBanco
 
                 caminhoNBackup = configConexao.CaminhoNBackup
             Else
-                caminhoNBackup += "nbackup.exe"
+                ' nbackup.exe on Windows, nbackup on Linux.
+                caminhoNBackup += If(IO.File.Exists(caminhoNBackup & "nbackup.exe"), "nbackup.exe", "nbackup")
             End If
 
             If IO.File.Exists(caminhoNBackup) Then
@@ -1428,16 +1430,17 @@ Public Class ImportacaoBanco
         If linhaFuncionario("departamento_id") IsNot DBNull.Value Then
             dadosFuncionario.DepartamentoID = BuscarDepartamentoExterno(linhaFuncionario("departamento_id"))
         End If
+        ' Filter ids are mapped by description like the other links (they were copied as the source's ids).
         dadosFuncionario.Filtro1ID = Integer.MinValue
-        If linhaFuncionario("filtro1_id") IsNot DBNull.Value Then dadosFuncionario.Filtro1ID = linhaFuncionario("filtro1_id")
+        If linhaFuncionario("filtro1_id") IsNot DBNull.Value Then dadosFuncionario.Filtro1ID = BuscarFiltro1Externo(linhaFuncionario("filtro1_id"))
         dadosFuncionario.Filtro2ID = Integer.MinValue
-        If linhaFuncionario("filtro2_id") IsNot DBNull.Value Then dadosFuncionario.Filtro2ID = linhaFuncionario("filtro2_id")
+        If linhaFuncionario("filtro2_id") IsNot DBNull.Value Then dadosFuncionario.Filtro2ID = BuscarFiltro2Externo(linhaFuncionario("filtro2_id"))
         dadosFuncionario.Filtro3ID = Integer.MinValue
-        If linhaFuncionario("filtro3_id") IsNot DBNull.Value Then dadosFuncionario.Filtro3ID = linhaFuncionario("filtro3_id")
+        If linhaFuncionario("filtro3_id") IsNot DBNull.Value Then dadosFuncionario.Filtro3ID = BuscarFiltro3Externo(linhaFuncionario("filtro3_id"))
         dadosFuncionario.Filtro4ID = Integer.MinValue
-        If linhaFuncionario("filtro4_id") IsNot DBNull.Value Then dadosFuncionario.Filtro4ID = linhaFuncionario("filtro4_id")
+        If linhaFuncionario("filtro4_id") IsNot DBNull.Value Then dadosFuncionario.Filtro4ID = BuscarFiltro4Externo(linhaFuncionario("filtro4_id"))
         dadosFuncionario.Filtro5ID = Integer.MinValue
-        If linhaFuncionario("filtro5_id") IsNot DBNull.Value Then dadosFuncionario.Filtro5ID = linhaFuncionario("filtro5_id")
+        If linhaFuncionario("filtro5_id") IsNot DBNull.Value Then dadosFuncionario.Filtro5ID = BuscarFiltro5Externo(linhaFuncionario("filtro5_id"))
         dadosFuncionario.EstruturaID = Integer.MinValue
     End Sub
 
@@ -1532,7 +1535,7 @@ Public Class ImportacaoBanco
     End Function
 
     Private Function BuscarFiltro1Externo(IdExterno As Integer) As Integer
-        Dim filtro1 As New Departamentos(_sessao)
+        Dim filtro1 As New Filtro1(_sessao)
         Dim temID As Integer
         Dim tbl As DataTable
 
@@ -1550,7 +1553,7 @@ Public Class ImportacaoBanco
     End Function
 
     Private Function BuscarFiltro2Externo(IdExterno As Integer) As Integer
-        Dim filtro2 As New Departamentos(_sessao)
+        Dim filtro2 As New Filtro2(_sessao)
         Dim temID As Integer
         Dim tbl As DataTable
 
@@ -1568,7 +1571,7 @@ Public Class ImportacaoBanco
     End Function
 
     Private Function BuscarFiltro3Externo(IdExterno As Integer) As Integer
-        Dim filtro3 As New Departamentos(_sessao)
+        Dim filtro3 As New Filtro3(_sessao)
         Dim temID As Integer
         Dim tbl As DataTable
 
@@ -1586,7 +1589,7 @@ Public Class ImportacaoBanco
     End Function
 
     Private Function BuscarFiltro4Externo(IdExterno As Integer) As Integer
-        Dim filtro4 As New Departamentos(_sessao)
+        Dim filtro4 As New Filtro4(_sessao)
         Dim temID As Integer
         Dim tbl As DataTable
 
@@ -1604,7 +1607,7 @@ Public Class ImportacaoBanco
     End Function
 
     Private Function BuscarFiltro5Externo(IdExterno As Integer) As Integer
-        Dim filtro5 As New Departamentos(_sessao)
+        Dim filtro5 As New Filtro5(_sessao)
         Dim temID As Integer
         Dim tbl As DataTable
 
@@ -1736,8 +1739,9 @@ Public Class ImportacaoBanco
                 dadosFuncionarioEvento.FuncionarioID = funcionarioIdInterno
                 dadosFuncionarioEvento.Lancamento = rw("lancamento")
 
-                If rw("dia") IsNot DBNull.Value Then dadosFuncionarioEvento.Dia = rw("dia")
-                If rw("valor") IsNot DBNull.Value Then dadosFuncionarioEvento.Valor = rw("valor")
+                ' Dia and Valor are Byte? and Double?: the SMALLINT and NUMERIC columns are converted, not unboxed.
+                If rw("dia") IsNot DBNull.Value Then dadosFuncionarioEvento.Dia = CByte(rw("dia"))
+                If rw("valor") IsNot DBNull.Value Then dadosFuncionarioEvento.Valor = CDbl(rw("valor"))
                 funcionarioEventos.IncluirFuncionariosEventos(dadosFuncionarioEvento)
 
                 dadosFuncionarioEvento = New FuncionariosEventos.stFuncionariosEventos

@@ -575,6 +575,8 @@ Public Class ImportacaoFuncionarios
                 If tabela.Rows.Count > 0 Then Return tabela.Rows(0)("id")
                 empresa.Nome = "<" & _sessao.TraduzPalavra("Nome", False, False) & " " & _sessao.TraduzPalavra("da", False, False) & " " & _sessao.TraduzPalavra("empresa", False, False).ToLower & ">"
                 empresa.CNPJ = "1"
+                ' Empresas refuses a company without a valid tributação; same one as an unknown CNPJ below.
+                empresa.TributacaoID = 1
                 empresas.IncluirEmpresa(empresa)
                 Using tabela2 As DataTable = _bancoDeDados.RetornaTabela("select id from empresas order by id", 1)
                     If tabela2.Rows.Count > 0 Then resultado = tabela2.Rows(0)("id")

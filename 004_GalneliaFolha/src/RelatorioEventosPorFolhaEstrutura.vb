@@ -176,6 +176,9 @@ Public Class RelatorioEventosPorFolhaEstrutura
         sbSQL.Append("WHERE (f.invisivel = ")
         sbSQL.Append(conBanco.BooleanSQL(False))
         sbSQL.Append(" or f.invisivel is null) ")
+        ' The filters below are moved into the item sums before ORDER BY, so a unit counts only the
+        ' chosen employees' items and parent units keep their row for the roll-up.
+        Dim inicioFiltros As Integer = sbSQL.Length
 
         If EmpresaID > 0 Then
             sbsubtitulo.Append(minhaSessao.TraduzPalavra("Empresa", False, False))
@@ -306,6 +309,8 @@ Public Class RelatorioEventosPorFolhaEstrutura
             sbSQL.Append(Filtro5ID.ToString)
         End If
 
+        Dim filtros As String = sbSQL.ToString(inicioFiltros, sbSQL.Length - inicioFiltros)
+        sbSQL.Remove(inicioFiltros, filtros.Length).Replace(" GROUP BY est.id", filtros & " GROUP BY est.id")
         ' Sorting by cod_estrutura keeps each unit's rows together, which TrataDataTable needs
         ' to build one row per unit. It also puts a parent code before its longer child codes,
         ' which the bottom-up roll-up relies on. Ordering by ordem decides which items claim
@@ -315,7 +320,7 @@ Public Class RelatorioEventosPorFolhaEstrutura
         TrataDataTable(conBanco.RetornaTabela(sbSQL.ToString, 0, False))
         FormataTabulacaoNomeEstrutura()
 
-        If SomarEstruturas Then
+        If SomarEstruturas AndAlso tabelaRelatorio.Rows.Count > 0 Then
             CalculaValoresEstruturasSuperiores()
         End If
 
@@ -407,6 +412,8 @@ Public Class RelatorioEventosPorFolhaEstrutura
         Me.idEmpresa = 1
         Me.eventosDescricao = {"", "", "", ""}
         Me.eventosQuantidadeTotal = New Double(3) {}
+        Me.eventosTotal = New Double(3) {}
+        Me.totalFinalTodasEstruturas = 0
         Me.eventosTipoValor = New Eventos.TipoValor(3) {}
 
         Me.quantColunasEventos = 0

@@ -148,7 +148,7 @@ Public Class Sessao
         ' is built as text rather than with parameters.
         If DB.TemRegistros("SELECT valor FROM configs WHERE ucase(nome) = '" & ConfigNome.ToUpper.Replace("'", "''") & "'") Then
             DB.Inicia_Update("configs")
-            DB.Insere_Where("nome", ConfigNome, TiposCampos.Texto)
+            DB.Insere_Where("ucase(nome)", ConfigNome.ToUpper, TiposCampos.Texto)
         Else
             DB.Inicia_Insert("configs")
             DB.Insere_Campo("nome", ConfigNome, TiposCampos.Texto)
@@ -341,10 +341,10 @@ Public Class Sessao
         Dim msg As String = ""
         Dim Pasta As String = ""
         Try
-            ' A path without a backslash gives -1 and leaves Pasta as Substring(0, 0), which is
-            ' empty. A path that starts with a backslash gives 0 and leaves Pasta empty too. Both
-            ' are rejected below as a missing folder.
-            Dim pos As Integer = Caminho.LastIndexOf("\")
+            ' A path without a separator (backslash, or slash on Linux) gives -1 and leaves Pasta
+            ' as Substring(0, 0), which is empty. A path that starts with one gives 0 and leaves
+            ' Pasta empty too. Both are rejected below as a missing folder.
+            Dim pos As Integer = Caminho.LastIndexOfAny({"\"c, "/"c})
             If Not pos = 0 Then
                 Pasta = Caminho.Substring(0, pos + 1)
             End If
@@ -388,9 +388,9 @@ Public Class Sessao
             ElseIf Me.TipoBancoDeDados = TiposBancoDeDados.FirebirdServer Then
                 ' Local da app, na pasta do sistema
                 If String.IsNullOrEmpty(ConfigBanco.CaminhoNBackup) Then
-                    ' When no nbackup path is configured, nbackup.exe is looked for in the folder
-                    ' returned by RetornaCaminhoFB.
-                    ConfigBanco.CaminhoNBackup = RetornaCaminhoFB() & "nbackup.exe"
+                    ' When no nbackup path is configured, nbackup.exe (nbackup on Linux) is looked
+                    ' for in the folder returned by RetornaCaminhoFB.
+                    ConfigBanco.CaminhoNBackup = RetornaCaminhoFB() & If(IO.File.Exists(RetornaCaminhoFB() & "nbackup.exe"), "nbackup.exe", "nbackup")
                 End If
 
                 If IO.File.Exists(ConfigBanco.CaminhoNBackup) Then

@@ -266,7 +266,8 @@ Public Module modPUBLICO
     ''' </summary>
     Public Function AbrirImagem(Caminho As String) As Bitmap
         If Not File.Exists(Caminho) Then Return Nothing
-        Using img As Image = Image.FromFile(Caminho)
+        ' Lida por stream: sob o Mono o GDI+ não aplica o MONO_IOMAP aos caminhos com "\"
+        Using arq As FileStream = File.OpenRead(Caminho), img As Image = Image.FromStream(arq)
             Return New Bitmap(img)
         End Using
     End Function

@@ -49,6 +49,11 @@ Public MustInherit Class clsBASE_DBA
         Return "@" & Nome
     End Function
 
+    ' Marcador de um parâmetro Decimal, que o motor pode converter no servidor.
+    Protected Overridable Function MarcaDecimal(ByVal Marca As String) As String
+        Return Marca
+    End Function
+
     Protected Overridable Function ValorBooleano(ByVal Valor As Boolean) As Object
         Return Valor
     End Function
@@ -232,7 +237,7 @@ Public MustInherit Class clsBASE_DBA
                 If Parametros Is Nothing OrElse Not Parametros.TryGetValue(m.Value, p) Then Return m.Value
                 Dim marca As String = MarcaParametro(m.Value.Substring(1)), nome As String = marca.TrimStart(":"c)
                 If marca = "?" OrElse Not cmd.Parameters.Contains(nome) Then cmd.Parameters.Add(CriaParametro(cmd, nome, p))
-                Return marca
+                Return If(p.Tipo = TiposCampos.Decimal, MarcaDecimal(marca), marca)
             End Function)
         Return cmd
     End Function

@@ -3,7 +3,7 @@ Imports FirebirdSql.Data.FirebirdClient
 Public Class clsFIREBIRD
     Inherits clsBASE_DBA
 
-    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = True)
+    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = False)
         MyBase.New(CaminhoNoServidor(ConnectionString), AbrirConexao)
     End Sub
 
@@ -34,6 +34,12 @@ Public Class clsFIREBIRD
 
     Protected Overrides Function LimitaRegistros(ByVal ComandoSQL As String, ByVal TopRegs As Integer) As String
         Return New Regex("^\s*select\s+", RegexOptions.IgnoreCase).Replace(ComandoSQL, "$0FIRST " & TopRegs & " ", 1)
+    End Function
+
+    ' O cliente .NET corta um Decimal na escala da coluna NUMERIC (95,9395 grava 95,93); convertido
+    ' no servidor ele é arredondado (95,94), como nos outros motores.
+    Protected Overrides Function MarcaDecimal(ByVal Marca As String) As String
+        Return "CAST(" & Marca & " AS DOUBLE PRECISION)"
     End Function
 
     ' As colunas lógicas do Firebird 3 são BOOLEAN.

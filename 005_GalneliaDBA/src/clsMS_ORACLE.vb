@@ -4,7 +4,7 @@ Imports System.Data.OracleClient
 Public Class clsMS_ORACLE
     Inherits clsBASE_DBA
 
-    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = True)
+    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = False)
         MyBase.New(ConnectionString, AbrirConexao)
     End Sub
 

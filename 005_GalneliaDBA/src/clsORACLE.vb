@@ -4,7 +4,7 @@ Imports Oracle.DataAccess.Client
 Public Class clsORACLE
     Inherits clsMS_ORACLE
 
-    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = True)
+    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = False)
         MyBase.New(ConnectionString, AbrirConexao)
     End Sub
 

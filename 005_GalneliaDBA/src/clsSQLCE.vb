@@ -3,7 +3,7 @@ Imports System.Data.SqlServerCe
 Public Class clsSQLCE
     Inherits clsSQLSERVER
 
-    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = True)
+    Public Sub New(ByVal ConnectionString As String, Optional ByVal AbrirConexao As Boolean = False)
         MyBase.New(ConnectionString, AbrirConexao)
     End Sub
 

@@ -9,6 +9,9 @@ Namespace Global.Galnelia.Testes
     ''' </summary>
     Public Module BancoDeTeste
 
+        ' conexao_db.ini is shared by the test classes of a project, which xunit runs in parallel.
+        Private ReadOnly trava As New Object
+
         Public Function NovaSessao() As Sessao
             Dim s As New Sessao
             s.CaminhoApp = AppDomain.CurrentDomain.BaseDirectory
@@ -19,8 +22,10 @@ Namespace Global.Galnelia.Testes
                 .TipoBancoDados = TiposBancoDeDados.FirebirdServer, .NomeServidor = "localhost",
                 .Usuario = "SYSDBA", .Senha = "masterkey",
                 .NomeBanco = Path.Combine(Path.GetTempPath(), "galnelia_" & Guid.NewGuid().ToString("N") & ".fdb")}
-            cb.SalvaArquivo(cfg, s.CaminhoApp & "conexao_db.ini")
-            cfg = cb.CarregaArquivo(s.CaminhoApp & "conexao_db.ini")
+            SyncLock trava
+                cb.SalvaArquivo(cfg, s.CaminhoApp & "conexao_db.ini")
+                cfg = cb.CarregaArquivo(s.CaminhoApp & "conexao_db.ini")
+            End SyncLock
             s.TipoBancoDeDados = cfg.TipoBancoDados
             s.ConexaoBancoDeDados = cb.RetornaStringConexao(cfg)
 
