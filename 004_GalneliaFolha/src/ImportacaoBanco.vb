@@ -1885,7 +1885,8 @@ Public Class ImportacaoBanco
                 dadosPerguntas.NaoImprimir = rw("nao_imprimir")
 
                 'verifica se a ordem já existe, se existir incrementa uma unidade
-                Do While _conexaoExterna.TemRegistros("select id from perguntas_adicionais where ordem = " + dadosPerguntas.Ordem.ToString, 0)
+                ' (no banco interno, como nos tipos de fotos; o externo sempre tem a própria pergunta)
+                Do While _consultas.TemRegistros("select id from perguntas_adicionais where ordem = " + dadosPerguntas.Ordem.ToString, 0)
                     dadosPerguntas.Ordem += 1
                 Loop
 

@@ -36,7 +36,6 @@ Public Class ImportacaoTests
     Public Sub ImportaPessoasDeArquivoComLayoutDeLargurasFixas()
         Dim s As Sessao = NovaSessao()
         s.SalvarConfig("Nome_Filtro1", "Turno")
-        s.SalvarConfig("SalvarImagensNoBancoDeDados", "True")
         Dim layout As New ImportacaoFuncionariosLayout(s)
         Dim posicao As Integer = 1
         For Each c In {(Campo.NumeroFolha, 5), (Campo.Nome, 20), (Campo.Empresa, 18), (Campo.Departamento, 10), (Campo.Admissao, 10), (Campo.Filtro1, 8), (Campo.Foto, 60)}
@@ -48,6 +47,7 @@ Public Class ImportacaoTests
         Assert.Equal(35, layout.RetornarListaCampos().Rows.Count) ' Filtro2 a 5 sem nome ficam fora
 
         Dim foto As String = Jpeg(Path.GetTempFileName())
+        File.Delete(s.CaminhoApp & "fotos\1-1.jpg") ' de uma execução anterior
         Dim imp As New ImportacaoFuncionarios(s)
         Dim passos As New List(Of Integer)
         AddHandler imp.Processo, Sub(p, t, m) passos.Add(p)
@@ -188,6 +188,7 @@ Public Class ImportacaoTests
         est.IncluirEstrutura(New Estruturas.stuESTRUTURA With {.Codigo = "A", .Descricao = "Matriz", .CodEstrutura = "001", .ResponsavelID = Integer.MinValue})
         est.IncluirEstrutura(New Estruturas.stuESTRUTURA With {.Codigo = "B", .Descricao = "Obra 1", .CodEstrutura = "001001", .ResponsavelID = Integer.MinValue})
         Call New Filtro1(o).IncluirFiltro1(New Filtro1.stuFILTRO1 With {.Descricao = "Noite"})
+        Call New PerguntasAdicionais(o).IncluirPergunta(New PerguntasAdicionais.stuPERGUNTA With {.Descricao = "Time?", .Ordem = 1, .Tamanho = 20})
         Call New Usuarios(o).IncluirUsuario(New Usuarios.stuUSUARIOS With {.Nome = "Carla", .SenhaEntrada = "abc123"})
         Dim f As New Funcionarios(o)
         f.IncluirFuncionario(New Funcionarios.stuFuncionario With {.Nome = "José", .NFolha = "7", .RG = "123", .Admissao = New Date(2020, 1, 2), .Salario = 1500,
@@ -227,6 +228,7 @@ Public Class ImportacaoTests
         Assert.Equal({"7", "Construtora Sul", "001001", "Noite"}, f.ItemArray.Skip(1).Select(Function(x) CStr(x)))
         Dim ev As DataRow = Assert.Single(Consulta(s, "select e.descricao, fe.valor, fe.dia from funcionarios_eventos fe join eventos e on e.id = fe.evento_id where fe.lancamento = 1"))
         Assert.Equal({"Comissões", "50,5", "5"}, ev.ItemArray.Select(Function(x) CStr(x)))
+        Assert.Equal("Time?;1", Assert.Single(Consulta(s, "select descricao, ordem from perguntas_adicionais")).ItemArray.Aggregate(Function(x, y) x & ";" & y))
         Assert.Equal("True", s.LerConfig("SalvarImagensNoBancoDeDados"))
         Assert.NotNull(New Funcionarios(s).AbreFoto(CInt(f("id")), 1))
         Dim u As New Usuarios.stuUSUARIOS

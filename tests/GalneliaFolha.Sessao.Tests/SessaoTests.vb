@@ -68,6 +68,7 @@ Public Class SessaoTests
         cfg.CaminhoNBackup = "/nao/existe/nbackup"
         cb.SalvaArquivo(cfg, s.CaminhoApp & "conexao_db.ini")
         Assert.Equal("Arquivo não encontrado - nbackup.exe", s.ExecutaBackup(Path.Combine(pasta, "b.fdb")))
+        Directory.Delete(pasta, True)
     End Sub
 
     <Fact>
