@@ -474,7 +474,10 @@ Public Class Empresas
                 Else
                     If System.IO.File.Exists(xFOTO_PATH) Then System.IO.File.Delete(xFOTO_PATH)
                     If Not IsNothing(xPHOTO) Then
-                        xPHOTO.Save(xFOTO_PATH, System.Drawing.Imaging.ImageFormat.Jpeg)
+                        ' Saved through a stream: under Mono, Image.Save(path) ignores MONO_IOMAP.
+                        Using arquivoLogo As FileStream = File.Create(xFOTO_PATH)
+                            xPHOTO.Save(arquivoLogo, System.Drawing.Imaging.ImageFormat.Jpeg)
+                        End Using
                     End If
                 End If
 
