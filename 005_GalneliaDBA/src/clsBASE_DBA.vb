@@ -336,7 +336,7 @@ Public MustInherit Class clsBASE_DBA
     End Sub
 
     ' Separa os comandos no ";" fora de literais e comentários; comentários são descartados.
-    Private Shared Function SeparaComandos(ByVal Script As String) As List(Of String)
+    Protected Overridable Function SeparaComandos(ByVal Script As String) As List(Of String)
         Dim lista As New List(Of String), atual As New StringBuilder, i As Integer = 0
         While i < Script.Length
             Dim c As Char = Script(i)

@@ -63,6 +63,10 @@ Namespace System.Data.SqlServerCe
         Public Sub New(ByVal ConnectionString As String)
         End Sub
 
+        Public Sub CreateDatabase()
+            Throw Erro()
+        End Sub
+
         Public Sub Compact(ByVal ConnectionString As String)
             Throw Erro()
         End Sub
