@@ -242,13 +242,15 @@ Public MustInherit Class clsBASE_DBA
         Return cmd
     End Function
 
-    ' Date.MinValue, Nothing e DBNull gravam NULL; Byte() vai como binário qualquer que seja o
-    ' tipo; Booleano com valor não Boolean (um Byte numa coluna SMALLINT) vai como veio.
+    ' Date.MinValue, Integer.MinValue (o "nenhum" das classes), Nothing e DBNull gravam NULL;
+    ' Byte() vai como binário qualquer que seja o tipo; Booleano com valor não Boolean (um Byte
+    ' numa coluna SMALLINT) vai como veio.
     Private Function CriaParametro(ByVal cmd As DbCommand, ByVal Nome As String, ByVal p As Parametro) As DbParameter
         Dim par As DbParameter = cmd.CreateParameter()
         par.ParameterName = Nome
         Dim v As Object = p.Valor
-        If v Is Nothing OrElse IsDBNull(v) OrElse (TypeOf v Is Date AndAlso CDate(v) = Date.MinValue) Then
+        If v Is Nothing OrElse IsDBNull(v) OrElse (TypeOf v Is Date AndAlso CDate(v) = Date.MinValue) OrElse
+           (TypeOf v Is Integer AndAlso CInt(v) = Integer.MinValue) Then
             par.Value = DBNull.Value
         ElseIf TypeOf v Is Byte() Then
             par.DbType = DbType.Binary

@@ -47,11 +47,19 @@ Public Class clsFIREBIRD
         Return If(Valor, "TRUE", "FALSE")
     End Function
 
-    ' Na criação, o arquivo do banco (WIN1252) é criado quando ainda não existe.
+    ' Na criação, o arquivo do banco (WIN1252) é criado quando ainda não existe: nem nesta máquina
+    ' nem no servidor (um banco remoto ou um apelido só se vê abrindo a conexão).
     Protected Overrides Function CriaBancoDeDados(ByVal Nome As String) As Boolean
         If IO.Path.DirectorySeparatorChar = "/"c Then Nome = Nome.Replace("\"c, "/"c)
         If IO.File.Exists(Nome) Then Return False
         Dim csb As New FbConnectionStringBuilder(ConnectionString) With {.Database = Nome, .Charset = "WIN1252"}
+        Try
+            Using conn As New FbConnection(csb.ToString())
+                conn.Open()
+            End Using
+            Return False
+        Catch ex As FbException
+        End Try
         FbConnection.CreateDatabase(csb.ToString())
         Return True
     End Function
