@@ -57,9 +57,12 @@ pasv_max_port=40100
 secure_chroot_dir=/var/run/vsftpd/empty
 CONF
 mkdir -p /var/run/vsftpd/empty
-pgrep -x vsftpd >/dev/null || vsftpd /etc/vsftpd-servicos-online.conf
+if ! pgrep -f vsftpd-servicos-online.conf >/dev/null; then
+  pkill -x vsftpd || true   # a daemon the package may have started with its own configuration
+  vsftpd /etc/vsftpd-servicos-online.conf
+fi
 
-if ! (exec 3<>/dev/tcp/127.0.0.1/25) 2>/dev/null; then
+if ! pgrep -f "aiosmtpd -n -l 127.0.0.1:25" >/dev/null; then
   mkdir -p /var/mail/servicos-online/{tmp,new,cur}
   (setsid /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox /var/mail/servicos-online \
     >/var/log/smtp-servicos-online.log 2>&1 &)

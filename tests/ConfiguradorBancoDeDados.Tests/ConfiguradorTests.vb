@@ -28,7 +28,7 @@ Public Class ConfiguradorTests
                             End Sub)
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
-        t.Join()
+        If Not t.Join(TimeSpan.FromMinutes(3)) Then Throw New TimeoutException(String.Join(vbLf, mensagens))
         If erro IsNot Nothing Then Throw New Exception(erro.Message & vbLf & String.Join(vbLf, mensagens), erro)
     End Sub
 

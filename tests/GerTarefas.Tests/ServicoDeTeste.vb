@@ -26,7 +26,7 @@ Public Class ServicoDeTeste
 
     ''' <summary>A hora "HH:mm" de agora, que não vira antes da primeira volta do agendador.</summary>
     Public Shared Function Agora() As String
-        If Now.Second > 45 Then Thread.Sleep((62 - Now.Second) * 1000)
+        If Now.Second > 30 Then Thread.Sleep((62 - Now.Second) * 1000)
         Return Now.ToString("HH:mm")
     End Function
 

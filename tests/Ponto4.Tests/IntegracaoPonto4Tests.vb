@@ -65,7 +65,7 @@ Public Class IntegracaoPonto4Tests
     <Fact>
     Public Sub SemPonto4OuComIntegracaoDesligadaNadaRetornaEAbortaImportacao()
         Dim abortar As Boolean, funcID As Integer, folhaID As Integer = FolhaComFuncionario("78", funcID)
-        Configura(True, Path.GetTempPath())   ' pasta sem os dados do Ponto4: Inicializar falha
+        Configura(True, Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"))).FullName & "/")   ' pasta sem os dados do Ponto4: Inicializar falha
         Dim integra As New IntegracaoSistemas(Sessao)
         Assert.Null(integra.RetornaColunasP4())
         Assert.Equal("Não foi possível abrir o Ponto Galnelia 4.", integra.ImportaEventosPonto4(folhaID, funcID, abortar))

@@ -148,10 +148,13 @@ Public Class ServicosOnlineTests
         Assert.True(svc.Rodar(Function() sub_.Recebidos().Contains("GravaServicoLog")))
 
         Dim remoto = "/srv/backup-remoto/empresa1/" & nome
-        Assert.True(Esperar(Function() File.Exists(remoto)))
-        Assert.Equal(New FileInfo(copia.Replace("\", "/")).Length, New FileInfo(remoto).Length)
-        Assert.Contains("Obs=Backup Remoto - OK", sub_.Recebidos())
-        File.Delete(remoto)
+        Try
+            Assert.True(Esperar(Function() File.Exists(remoto)))
+            Assert.Equal(New FileInfo(copia.Replace("\", "/")).Length, New FileInfo(remoto).Length)
+            Assert.Contains("Obs=Backup Remoto - OK", sub_.Recebidos())
+        Finally
+            File.Delete(remoto)
+        End Try
     End Sub
 
     <Fact>
