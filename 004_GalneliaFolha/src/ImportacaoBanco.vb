@@ -1243,7 +1243,7 @@ Public Class ImportacaoBanco
         If linhaEvento("tipo_coluna_p4") IsNot DBNull.Value Then dadosEvento.TipoColunaP4 = linhaEvento("tipo_coluna_p4")
         dadosEvento.ImportarColunaEmDias = linhaEvento("coluna_p4_dias")
         If linhaEvento("percentual_desc_salario_base") IsNot DBNull.Value Then dadosEvento.PercentualMaximoDesconto = linhaEvento("percentual_desc_salario_base")
-        dadosEvento.ImportModoCalculo = linhaEvento("tipo_valor")
+        If linhaEvento("import_modo_calculo") IsNot DBNull.Value Then dadosEvento.ImportModoCalculo = linhaEvento("import_modo_calculo")
         If linhaEvento("import_multiplicador") IsNot DBNull.Value Then dadosEvento.ImportMultiplicador = CInt(linhaEvento("import_multiplicador"))
     End Sub
 

@@ -228,6 +228,7 @@ Public Class ImportacaoTests
         Assert.Equal({"7", "Construtora Sul", "001001", "Noite"}, f.ItemArray.Skip(1).Select(Function(x) CStr(x)))
         Dim ev As DataRow = Assert.Single(Consulta(s, "select e.descricao, fe.valor, fe.dia from funcionarios_eventos fe join eventos e on e.id = fe.evento_id where fe.lancamento = 1"))
         Assert.Equal({"Comissões", "50,5", "5"}, ev.ItemArray.Select(Function(x) CStr(x)))
+        Assert.Equal("0", CStr(Assert.Single(Consulta(s, "select import_modo_calculo from eventos where descricao = 'Horas Normais'"))(0))) ' ValorExato, como na origem
         Assert.Equal("Time?;1", Assert.Single(Consulta(s, "select descricao, ordem from perguntas_adicionais")).ItemArray.Aggregate(Function(x, y) x & ";" & y))
         Assert.Equal("True", s.LerConfig("SalvarImagensNoBancoDeDados"))
         Assert.NotNull(New Funcionarios(s).AbreFoto(CInt(f("id")), 1))
