@@ -482,7 +482,7 @@ Public Class frmCONFIG
 
         CarregaVariavelConexao(False)
         txtRESULTADO.Text = ""
-        ' In VB this declares two elements: 0 holds the script and 1 holds the database name.
+        ' In VB this declares two elements: 0 holds the script and 1 no database name (a name creates it).
         Dim parametros(1) As String
 
         ' When text is selected, only the selection is run.
@@ -492,7 +492,7 @@ Public Class frmCONFIG
             parametros(0) = txtSCRIPT.Text
         End If
 
-        parametros(1) = CStr(txtNOME_BANCO.Text)
+        parametros(1) = ""
         ' A new instance is made for each run, before the worker starts, so Cancelar always reaches
         ' the running one. Assigning the WithEvents field connects Mensagem and RecebeTabela to it.
         consultas = New Consultas(Sessao, False)

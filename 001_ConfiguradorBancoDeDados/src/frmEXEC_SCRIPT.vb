@@ -139,12 +139,12 @@ proximo:
       stSql = New StreamReader(caminho, Encoding.Default)
 
       parametros(0) = stSql.ReadToEnd()
-      ' For these two types the script gets the user name; for the rest it gets the database name.
+      ' For these two types the script gets the user name; the rest get the database name only to create it.
       ' They come from the connection data, not the labels, whose "#" only Load removes.
       If conexao.TipoBancoDados = CType(3, TiposBancoDeDados) Or conexao.TipoBancoDados = CType(2, TiposBancoDeDados) Then
         parametros(1) = conexao.Usuario
       Else
-        parametros(1) = conexao.NomeBanco
+        parametros(1) = If(atualiza, "", conexao.NomeBanco)
       End If
 
       stSql.Close()

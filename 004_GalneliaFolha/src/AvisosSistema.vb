@@ -248,7 +248,7 @@ Public Class AvisosSistema
     End Function
 
     ''' <summary>
-    ''' Counts distinct visible employees with a Descanso entry whose data2 is on or before now plus
+    ''' Counts distinct visible employees with an Aquisicao entry whose data2 is on or before now plus
     ''' the configured days. Only those whose CalcularSaldo is above zero are kept.
     ''' </summary>
     Public Function VerificarFerias() As Ferias
@@ -269,7 +269,7 @@ Public Class AvisosSistema
             sql.Append("select distinct f.funcionario_id from funcionarios_ferias f ")
             sql.Append("inner join funcionarios p on f.funcionario_id = p.id")
             sql.Append(" where f.tipo =")
-            sql.Append(CByte(FuncionariosFerias.TipoLancamentoFerias.Gozo))
+            sql.Append(CByte(FuncionariosFerias.TipoLancamentoFerias.Aquisicao))
             sql.Append("and f.data2 <= ")
             sql.Append(cs.DataSQL(Now.AddDays(dadosAvisos.AvisarFeriasDiasAntecedencias)))
             sql.Append(" and p.invisivel = ")

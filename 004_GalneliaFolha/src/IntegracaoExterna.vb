@@ -49,7 +49,7 @@ Public Class IntegracaoExterna
                 ' The update matches on n_folha, not on a row key. Several pending rows with the
                 ' same n_folha are all marked by each pass, so they end up holding the message
                 ' from the last one processed.
-                Database.Insere_Where("n_folha", RegistrosRow("n_folha").ToString.Replace("'", "''"), TiposCampos.Texto, "=")
+                Database.Insere_Where("n_folha", RegistrosRow("n_folha").ToString, TiposCampos.Texto, "=")
                 Database.Atualiza()
             Next
         End Using

@@ -124,7 +124,8 @@ Public Class RegistroSistema
 
     ''' <summary>
     ''' Checks the stored keys of each company in id order through the component and fills
-    ''' dtREGISTROS with the records it reports. Returns the first non-OK status, or OK.
+    ''' dtREGISTROS with the records it reports. Returns the first non-OK status, or OK; with no
+    ''' company, RegistroNaoConfigurado.
     ''' </summary>
     Public Function RetornaRegistrosPendentes(dtREGISTROS As DataTable) As SituacoesRegistro
         Dim Situacao As vhc.SituacoesRegistro
@@ -159,6 +160,7 @@ Public Class RegistroSistema
         configDLL = RetornaConfigsDLL()
 
         dtEmpresas = bd.RetornaTabela("select id,cnpj, nome from empresas order by id", 0, False)
+        If dtEmpresas.Rows.Count = 0 Then Return SituacoesRegistro.RegistroNaoConfigurado
         For p = 0 To dtEmpresas.Rows.Count - 1
 
             ' Cleared on each pass so that a null CNPJ or name does not carry over the

@@ -337,7 +337,7 @@ Public Class RelatorioEventosPorFolhaEstrutura
         'A função será chamada no final, após os totalizadores serem adicionados às tabelas
 
         retornoStu.DT = tabelaRelatorio
-        retornoStu.Logo = bEmpresa.RetornaLogo(EmpresaID)
+        retornoStu.Logo = bEmpresa.RetornaLogo(If(EmpresaID > 0, EmpresaID, Me.idEmpresa))
         retornoStu.Subtitulo = sbsubtitulo.ToString
 
         Return retornoStu

@@ -59,6 +59,7 @@ Public MustInherit Class clsBASE_DBA
     End Function
 
     Public Overridable Function DataSQL(ByVal Data As Date) As String Implements IDBConnection.DataSQL
+        If Data.TimeOfDay.Ticks <> 0 Then Return "TIMESTAMP '" & Data.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
         Return "'" & Data.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) & "'"
     End Function
 

@@ -37,7 +37,7 @@ Public Class clsMS_ORACLE
     End Function
 
     Public Overrides Function DataSQL(ByVal Data As Date) As String
-        Return "DATE " & MyBase.DataSQL(Data)
+        Return If(Data.TimeOfDay.Ticks <> 0, "", "DATE ") & MyBase.DataSQL(Data)
     End Function
 
 End Class

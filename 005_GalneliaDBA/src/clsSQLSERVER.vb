@@ -28,7 +28,7 @@ Public Class clsSQLSERVER
     End Function
 
     Public Overrides Function DataSQL(ByVal Data As Date) As String
-        Return "'" & Data.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "'"
+        Return "'" & Data.ToString(If(Data.TimeOfDay.Ticks <> 0, "yyyyMMdd HH:mm:ss", "yyyyMMdd"), Globalization.CultureInfo.InvariantCulture) & "'"
     End Function
 
 End Class

@@ -106,6 +106,23 @@ Public Class ConfiguradorTests
     End Sub
 
     <Fact>
+    Public Sub Atualizacao_como_no_menos_s_nao_cria_o_banco_que_nao_existe()
+        Dim cfg As New ConexaoBancoDeDados.stuCONFIG_BANCO With {.TipoBancoDados = TiposBancoDeDados.FirebirdServer,
+            .NomeServidor = "localhost", .Usuario = "SYSDBA", .Senha = "masterkey", .NomeBanco = "/tmp/conf_" & Guid.NewGuid().ToString("N") & ".fdb"}
+        NaTela(Sub()
+                   IniciaSessao()
+                   Sessao.TipoBancoDeDados = cfg.TipoBancoDados
+                   Sessao.ConexaoBancoDeDados = New ConexaoBancoDeDados(Sessao).RetornaStringConexao(cfg, False)
+                   Using frm As New frmEXEC_SCRIPT
+                       frm.InformaAcao(Sessao, frmEXEC_SCRIPT.TAcao.AtualizarBanco, cfg)
+                       frm.cmdEXECUTA(Nothing, Nothing, True)
+                       Assert.False(frm.CriouBancoComSucesso)
+                   End Using
+               End Sub)
+        Assert.False(File.Exists(cfg.NomeBanco))
+    End Sub
+
+    <Fact>
     Public Sub Config_salva_recarrega_e_testa_a_conexao()
         NaTela(Sub()
                    IniciaSessao(True)

@@ -65,13 +65,21 @@ Public Class FirebirdTests
         Insere(1, "Ana", New Date(2024, 3, 5))
         Insere(2, "Bia", New Date(2024, 3, 5))
         Assert.Single(db.RetornaTabela("select distinct id from t where id < 3", 1).Rows)
-        Assert.True(db.TemRegistros("select id from t where b = " & db.BooleanSQL(True) & " and d = " & db.DataSQL(New Date(2024, 3, 5, 8, 0, 0)), 1))
+        Assert.True(db.TemRegistros("select id from t where b = " & db.BooleanSQL(True) & " and d = " & db.DataSQL(New Date(2024, 3, 5)), 1))
         Dim r As DataRow = db.RetornaTabela("select ucase(txt) u, len(txt) l, day(d) + (100 * month(d)) dm from t where txt = 'Ana'").Rows(0)
         Assert.Equal({"ANA", "3", "305"}, {r("u"), r("l").ToString, r("dm").ToString})
 
         db.PreparaSelectComando("select id from t where ucase(txt) = @nome and txt <> '@nome'", TiposComando.Texto)
         db.Insere_Parametro("@nome", "BIA", TiposCampos.Texto)
         Assert.Equal(2, db.RetornaSelectComando().Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DataSQL_com_hora_mantem_a_hora_em_cada_motor()
+        Insere(1, "Ana", New Date(2024, 3, 5))
+        Dim dia As New Date(2024, 3, 5), fim As Date = dia.AddMinutes(1439)
+        Assert.True(db.TemRegistros("select id from t where dh between " & db.DataSQL(dia) & " and " & db.DataSQL(fim)))
+        Assert.Equal({"'20240305 23:59:00'", "TIMESTAMP '2024-03-05 23:59:00'"}, {New clsSQLSERVER("").DataSQL(fim), New clsMS_ORACLE("").DataSQL(fim)})
     End Sub
 
     <Fact>

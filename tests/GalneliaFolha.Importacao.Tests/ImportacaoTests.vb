@@ -175,6 +175,14 @@ Public Class ImportacaoTests
         Assert.Equal({"60.701.190/0001-04;1", "11.222.333/0001-81;1"}, Consulta(s, "select cnpj, tributacao_id from empresas order by id desc").Select(Function(l) l(0) & ";" & l(1)))
     End Sub
 
+    <Fact>
+    Public Sub IntegracaoExternaMarcaComoLidoONFolhaComApostrofo()
+        Dim s As Sessao = NovaSessao()
+        InsereIntegracao(Cria_Database(s), "77'A", "Ana", "11.222.333/0001-81")
+        Call New IntegracaoExterna(s).TestaIntegracaoExterna()
+        Assert.True(CBool(Assert.Single(Consulta(s, "select leitura_status from integracao_externa"))(0)))
+    End Sub
+
     ''' <summary>
     ''' Banco de origem: a cópia feita pelo backup do próprio sistema (nbackup -L, cópia), que só abre
     ''' depois do nbackup -F que a importação roda.

@@ -66,6 +66,15 @@ Public Class AvisosTests
     End Sub
 
     <Fact>
+    Public Sub AvisoDeFeriasContaQuemTemPeriodoAVencer()
+        Dim c As New Cenario(False)
+        Call New AvisosSistema(c.S).SalvarAvisos(New AvisosSistema.DadosConfigAvisos With {.AvisarFerias = True, .AvisarFeriasDiasAntecedencias = 10})
+        Call New FuncionariosFerias(c.S).IncluirFerias(New FuncionariosFerias.DadosFerias With {.FuncionarioID = c.Ana,
+            .TipoLancamento = FuncionariosFerias.TipoLancamentoFerias.Aquisicao, .Data1 = Now.Date.AddDays(-360), .Data2 = Now.Date.AddDays(5), .Dias = 30})
+        Assert.Equal(1, New AvisosSistema(c.S).VerificarFerias().QuantidadePessoas)
+    End Sub
+
+    <Fact>
     Public Sub AvisoDeTarefaSoDasNaoLidasQueFalharamAntesDeHoje()
         Dim s As Sessao = NovaSessao()
         Dim ag As New AgendaTarefas(s), ontem As Date = Now.AddDays(-1)

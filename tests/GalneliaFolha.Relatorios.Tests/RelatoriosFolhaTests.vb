@@ -57,6 +57,18 @@ Public Class RelatoriosFolhaTests
     End Sub
 
     <Fact>
+    Public Sub EventosPorEstruturaSemEmpresaTrazOLogoDaEmpresaDaPrimeiraLinha()
+        Dim c As New Cenario
+        Dim emp As New Empresas(c.S), d As New Empresas.stuEMPRESA
+        emp.LocalizarEmpresa(c.Beta, d)
+        d.Logo = New Drawing.Bitmap(4, 3)
+        emp.AlterarEmpresa(c.Beta, d)
+        Dim rel = New RelatorioEventosPorFolhaEstrutura(c.S).RetornaDadosRelatorio(c.Folha, {"4"}, 0, Nothing, 0, 0, 0, 0, 0, 0, 0, True)
+        Assert.Equal("Diretoria", rel.DT.Rows(0)("estrutura_descricao"))
+        Assert.Equal(4, rel.Logo.Width)
+    End Sub
+
+    <Fact>
     Public Sub EventosPorEstruturaSomaNasSuperioresEOmiteOQuintoEvento()
         Dim c As New Cenario
         Dim e As New RelatorioEventosPorFolhaEstrutura(c.S)

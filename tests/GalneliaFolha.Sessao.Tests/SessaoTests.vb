@@ -178,6 +178,13 @@ Public Class SessaoTests
     End Sub
 
     <Fact>
+    Public Sub RegistroSemEmpresaNaoPassaEContaOAcesso()
+        Dim s As Sessao = NovaSessao()
+        Assert.False(s.TestaRegistroSistema())
+        Assert.Equal("1 ", CStr(Cria_Database(s).RetornaTabela("select acessos from registro_sistema_config").Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub RegistroContaAcessosEListaPendentes()
         Dim s As Sessao = NovaSessao()
         Dim db As IDBConnection = Cria_Database(s)
