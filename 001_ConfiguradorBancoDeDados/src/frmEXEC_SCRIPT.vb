@@ -140,7 +140,6 @@ proximo:
 
       parametros(0) = stSql.ReadToEnd()
       ' For these two types the script gets the user name; for the rest it gets the database name.
-      ' They come from the connection data, not the labels, whose "#" only Load removes.
       If conexao.TipoBancoDados = CType(3, TiposBancoDeDados) Or conexao.TipoBancoDados = CType(2, TiposBancoDeDados) Then
         parametros(1) = conexao.Usuario
       Else
@@ -231,10 +230,9 @@ proximo:
 
     If Me.IniciarExecucaoAutomatica Then
       ' PerformClick runs the whole execution before returning, so the form closes only after the
-      ' run ends.
+      ' run ends, and only when it succeeded; after a failure it stays open.
       btnINICIAR.PerformClick()
       Thread.Sleep(1000)
-      ' After a failure the form stays open, so the error and its results can be seen.
       If CriouBancoComSucesso Then Me.Close()
     End If
   End Sub

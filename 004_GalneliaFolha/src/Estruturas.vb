@@ -74,15 +74,15 @@ Public Class Estruturas
             Else
 
                 xDB.Inicia_Insert("estruturas")
-                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.Texto)
-                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.Texto)
-                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.Texto)
+                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.texto)
+                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.texto)
+                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.texto)
                 If DadosEstrutura.ResponsavelID = 0 Then
                     xDB.Insere_Campo("responsavel_id", DBNull.Value, TiposCampos.Inteiro)
                 Else
                     xDB.Insere_Campo("responsavel_id", DadosEstrutura.ResponsavelID, TiposCampos.Inteiro)
                 End If
-                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.Data)
+                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.data)
                 xDB.Atualiza()
                 xSaida = ResultadoGravacaoEstrutura.OK
 
@@ -139,15 +139,15 @@ Public Class Estruturas
             If xSaida = ResultadoGravacaoEstrutura.OK Then
 
                 xDB.Inicia_Update("estruturas")
-                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.Texto)
-                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.Texto)
-                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.Texto)
+                xDB.Insere_Campo("codigo", DadosEstrutura.Codigo, TiposCampos.texto)
+                xDB.Insere_Campo("descricao", DadosEstrutura.Descricao, TiposCampos.texto)
+                xDB.Insere_Campo("cod_estrutura", DadosEstrutura.CodEstrutura, TiposCampos.texto)
                 If DadosEstrutura.ResponsavelID = 0 Then
                     xDB.Insere_Campo("responsavel_id", DBNull.Value, TiposCampos.Inteiro)
                 Else
                     xDB.Insere_Campo("responsavel_id", DadosEstrutura.ResponsavelID, TiposCampos.Inteiro)
                 End If
-                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.Data)
+                xDB.Insere_Campo("data_desativado", DadosEstrutura.DataDesativado, TiposCampos.data)
                 xDB.Insere_Where("id", EstruturaID, TiposCampos.Inteiro)
                 xDB.Atualiza()
 

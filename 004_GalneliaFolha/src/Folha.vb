@@ -54,7 +54,7 @@ Public Class Folha
 
         DB.Inicia_Update("folha")
         ' Reopening only clears encerrado_em. It returns True when a row was updated.
-        DB.Insere_Campo("encerrado_em", DBNull.Value, TiposCampos.Data)
+        DB.Insere_Campo("encerrado_em", DBNull.Value, TiposCampos.data)
         DB.Insere_Where("id", FolhaID, TiposCampos.Inteiro, "=")
 
         Return DB.Atualiza > 0
@@ -397,7 +397,7 @@ Public Class Folha
         DB.Inicia_Update("folha")
         ' No closed check is made, so closing an already closed sheet replaces its closing time
         ' with Now.
-        DB.Insere_Campo("encerrado_em", Now, TiposCampos.Data)
+        DB.Insere_Campo("encerrado_em", Now, TiposCampos.data)
         DB.Insere_Where("id", FolhaID, TiposCampos.Inteiro, "=")
         DB.Atualiza()
     End Sub
@@ -689,31 +689,31 @@ Public Class Folha
                 DB.Inicia_Insert("folha")
             End If
 
-            DB.Insere_Campo("periodo_inicio", Dados.PeriodoInicio, TiposCampos.Data)
-            DB.Insere_Campo("periodo_fim", Dados.PeriodoFim, TiposCampos.Data)
+            DB.Insere_Campo("periodo_inicio", Dados.PeriodoInicio, TiposCampos.data)
+            DB.Insere_Campo("periodo_fim", Dados.PeriodoFim, TiposCampos.data)
             DB.Insere_Campo("descricao", Dados.Descricao, TiposCampos.Texto)
             DB.Insere_Campo("decimo_terceiro", Dados.DecimoTerceiro, TiposCampos.Booleano)
 
             ' EncerradoEm is written as supplied, so an insert or an update of an open sheet can
             ' also set or clear the closing time.
             If Dados.EncerradoEm Is Nothing Then
-                DB.Insere_Campo("encerrado_em", Nothing, TiposCampos.Data)
+                DB.Insere_Campo("encerrado_em", Nothing, TiposCampos.data)
             Else
-                DB.Insere_Campo("encerrado_em", Dados.EncerradoEm, TiposCampos.Data)
+                DB.Insere_Campo("encerrado_em", Dados.EncerradoEm, TiposCampos.data)
             End If
 
             If Dados.DataPagamento Is Nothing Then
-                DB.Insere_Campo("data_pagamento", Nothing, TiposCampos.Data)
+                DB.Insere_Campo("data_pagamento", Nothing, TiposCampos.data)
             Else
-                DB.Insere_Campo("data_pagamento", Dados.DataPagamento, TiposCampos.Data)
+                DB.Insere_Campo("data_pagamento", Dados.DataPagamento, TiposCampos.data)
             End If
 
             If Dados.ID > 0 Then
                 DB.Insere_Campo("alteracao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
-                DB.Insere_Campo("alteracao_data", Now, TiposCampos.Data)
+                DB.Insere_Campo("alteracao_data", Now, TiposCampos.data)
             Else
                 DB.Insere_Campo("criacao_usu_id", _sessao.DadosUsuario.ID, TiposCampos.Inteiro)
-                DB.Insere_Campo("criacao_data", Now, TiposCampos.Data)
+                DB.Insere_Campo("criacao_data", Now, TiposCampos.data)
             End If
 
             'Executa a gravação da folha

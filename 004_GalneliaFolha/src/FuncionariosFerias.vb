@@ -376,7 +376,7 @@ Public Class FuncionariosFerias
             sql.Append(_banco.DataSQL(dadosFerias.Data1))
             sql.Append(" and ")
             sql.Append(_banco.DataSQL(dadosFerias.Data2))
-            sql.Append(" ) or " & _banco.DataSQL(dadosFerias.Data1) & " between data1 and data2)")
+            sql.Append(" ) or @data1 between data1 and data2)")
 
             sql.Append(" and tipo = ")
             sql.Append(CType(TipoLancamentoFerias.Gozo, Byte))
@@ -391,9 +391,11 @@ Public Class FuncionariosFerias
 
         End If
 
-        ' True means no conflict was found, which is the opposite of what TemRegistros
-        ' returns.
-        If _banco.TemRegistros(sql.ToString(), 0) Then
+        ' True means no conflict was found, which is the opposite of whether the query returns
+        ' rows.
+        _banco.PreparaSelectComando(sql.ToString(), 0)
+        _banco.Insere_Parametro("@data1", dadosFerias.Data1, TiposCampos.Data)
+        If _banco.RetornaSelectComando().Rows.Count > 0 Then
             Return False
         Else
             Return True

@@ -1430,7 +1430,6 @@ Public Class ImportacaoBanco
         If linhaFuncionario("departamento_id") IsNot DBNull.Value Then
             dadosFuncionario.DepartamentoID = BuscarDepartamentoExterno(linhaFuncionario("departamento_id"))
         End If
-        ' Filter ids are mapped by description like the other links (they were copied as the source's ids).
         dadosFuncionario.Filtro1ID = Integer.MinValue
         If linhaFuncionario("filtro1_id") IsNot DBNull.Value Then dadosFuncionario.Filtro1ID = BuscarFiltro1Externo(linhaFuncionario("filtro1_id"))
         dadosFuncionario.Filtro2ID = Integer.MinValue
@@ -1739,7 +1738,6 @@ Public Class ImportacaoBanco
                 dadosFuncionarioEvento.FuncionarioID = funcionarioIdInterno
                 dadosFuncionarioEvento.Lancamento = rw("lancamento")
 
-                ' Dia and Valor are Byte? and Double?: the SMALLINT and NUMERIC columns are converted, not unboxed.
                 If rw("dia") IsNot DBNull.Value Then dadosFuncionarioEvento.Dia = CByte(rw("dia"))
                 If rw("valor") IsNot DBNull.Value Then dadosFuncionarioEvento.Valor = CDbl(rw("valor"))
                 funcionarioEventos.IncluirFuncionariosEventos(dadosFuncionarioEvento)
@@ -1885,7 +1883,6 @@ Public Class ImportacaoBanco
                 dadosPerguntas.NaoImprimir = rw("nao_imprimir")
 
                 'verifica se a ordem já existe, se existir incrementa uma unidade
-                ' (no banco interno, como nos tipos de fotos; o externo sempre tem a própria pergunta)
                 Do While _consultas.TemRegistros("select id from perguntas_adicionais where ordem = " + dadosPerguntas.Ordem.ToString, 0)
                     dadosPerguntas.Ordem += 1
                 Loop

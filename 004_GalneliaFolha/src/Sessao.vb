@@ -406,8 +406,8 @@ Public Class Sessao
                     proc.WaitForExit()
 
                     ' nbackup -L freezes the Firebird main file so it can be copied as it is. A
-                    ' failed copy is only recorded, so the -N unlock below always runs (-U is the
-                    ' user switch). Keep the copy between the lock and the unlock.
+                    ' failed copy is only recorded, so the -N unlock below always runs. Keep the
+                    ' copy between the lock and the unlock.
                     Try
                         FileCopy(ConfigBanco.NomeBanco, Caminho)
                     Catch ex As Exception
