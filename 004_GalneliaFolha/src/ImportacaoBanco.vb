@@ -1244,7 +1244,7 @@ Public Class ImportacaoBanco
         dadosEvento.ImportarColunaEmDias = linhaEvento("coluna_p4_dias")
         If linhaEvento("percentual_desc_salario_base") IsNot DBNull.Value Then dadosEvento.PercentualMaximoDesconto = linhaEvento("percentual_desc_salario_base")
         If linhaEvento("import_modo_calculo") IsNot DBNull.Value Then dadosEvento.ImportModoCalculo = linhaEvento("import_modo_calculo")
-        If linhaEvento("import_multiplicador") IsNot DBNull.Value Then dadosEvento.ImportMultiplicador = CInt(linhaEvento("import_multiplicador"))
+        If linhaEvento("import_multiplicador") IsNot DBNull.Value Then dadosEvento.ImportMultiplicador = linhaEvento("import_multiplicador")
     End Sub
 
     Private Sub ImportarEventosEquivalenciaFaixas(eventoIdInterno As Integer, eventoIdExterno As Integer)

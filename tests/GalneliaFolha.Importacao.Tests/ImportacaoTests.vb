@@ -196,6 +196,11 @@ Public Class ImportacaoTests
         est.IncluirEstrutura(New Estruturas.stuESTRUTURA With {.Codigo = "A", .Descricao = "Matriz", .CodEstrutura = "001", .ResponsavelID = Integer.MinValue})
         est.IncluirEstrutura(New Estruturas.stuESTRUTURA With {.Codigo = "B", .Descricao = "Obra 1", .CodEstrutura = "001001", .ResponsavelID = Integer.MinValue})
         Call New Filtro1(o).IncluirFiltro1(New Filtro1.stuFILTRO1 With {.Descricao = "Noite"})
+        Dim ev As New Eventos(o), dadosEvento As New Eventos.stEvento, eventoID As Integer = ev.RetornaID("Horas Normais")
+        Assert.True(ev.LocalizarEvento(eventoID, dadosEvento))
+        dadosEvento.UsaImportMultiplicador = True
+        dadosEvento.ImportMultiplicador = 1.5
+        Assert.Equal(Eventos.ResultadoGravacaoEvento.OK, ev.AlterarEvento(eventoID, dadosEvento))
         Call New PerguntasAdicionais(o).IncluirPergunta(New PerguntasAdicionais.stuPERGUNTA With {.Descricao = "Time?", .Ordem = 1, .Tamanho = 20})
         Call New Usuarios(o).IncluirUsuario(New Usuarios.stuUSUARIOS With {.Nome = "Carla", .SenhaEntrada = "abc123"})
         Dim f As New Funcionarios(o)
@@ -236,7 +241,7 @@ Public Class ImportacaoTests
         Assert.Equal({"7", "Construtora Sul", "001001", "Noite"}, f.ItemArray.Skip(1).Select(Function(x) CStr(x)))
         Dim ev As DataRow = Assert.Single(Consulta(s, "select e.descricao, fe.valor, fe.dia from funcionarios_eventos fe join eventos e on e.id = fe.evento_id where fe.lancamento = 1"))
         Assert.Equal({"Comissões", "50,5", "5"}, ev.ItemArray.Select(Function(x) CStr(x)))
-        Assert.Equal("0", CStr(Assert.Single(Consulta(s, "select import_modo_calculo from eventos where descricao = 'Horas Normais'"))(0))) ' ValorExato, como na origem
+        Assert.Equal("0;1,5", Assert.Single(Consulta(s, "select import_modo_calculo, import_multiplicador from eventos where descricao = 'Horas Normais'")).ItemArray.Aggregate(Function(x, y) x & ";" & y)) ' ValorExato e 1,5, como na origem
         Assert.Equal("Time?;1", Assert.Single(Consulta(s, "select descricao, ordem from perguntas_adicionais")).ItemArray.Aggregate(Function(x, y) x & ";" & y))
         Assert.Equal("True", s.LerConfig("SalvarImagensNoBancoDeDados"))
         Assert.NotNull(New Funcionarios(s).AbreFoto(CInt(f("id")), 1))
