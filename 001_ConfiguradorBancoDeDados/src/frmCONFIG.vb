@@ -370,16 +370,7 @@ Public Class frmCONFIG
     End Sub
 
     Private Sub btnPROCURAR_BANCO_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPROCURAR_BANCO.Click
-        Dim frm As New OpenFileDialog
-        If cboTIPO_DB.SelectedIndex = 3 Then
-            frm.Filter = Sessao.TraduzPalavra("Banco de dados SQL Server CE") & "|*.sdf|" & Sessao.TraduzPalavra("Todos os arquivos") & "|*.*"
-        Else
-            frm.Filter = Sessao.TraduzPalavra("Banco de dados Firebird") & "|*.fdb|" & Sessao.TraduzPalavra("Todos os arquivos") & "|*.*"
-        End If
-        ' A path to a file that does not exist yet is allowed, so a new database file can be
-        ' named.
-        frm.CheckFileExists = False
-        If frm.ShowDialog = Windows.Forms.DialogResult.OK Then txtNOME_BANCO.Text = frm.FileName
+        ProcuraArquivoBanco(cboTIPO_DB, txtNOME_BANCO)
     End Sub
 
     Private Sub lnkTESTAR_CONEXAO_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkTESTAR_CONEXAO.LinkClicked

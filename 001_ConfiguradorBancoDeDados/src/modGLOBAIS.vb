@@ -28,6 +28,20 @@ Public Module modGLOBAIS
         Return String.Equals(ConfigurationManager.AppSettings("SistemaPersonalizado"), "True", StringComparison.OrdinalIgnoreCase)
     End Function
 
+    ''' <summary>Botão de procurar o arquivo do banco (Firebird ou CE, pelo tipo escolhido) das telas de configuração.</summary>
+    Public Sub ProcuraArquivoBanco(ByVal cboTIPO_DB As ComboBox, ByVal txtNOME_BANCO As TextBox)
+        Dim frm As New OpenFileDialog
+        If cboTIPO_DB.SelectedIndex = 3 Then
+            frm.Filter = Sessao.TraduzPalavra("Banco de dados SQL Server CE") & "|*.sdf|" & Sessao.TraduzPalavra("Todos os arquivos") & "|*.*"
+        Else
+            frm.Filter = Sessao.TraduzPalavra("Banco de dados Firebird") & "|*.fdb|" & Sessao.TraduzPalavra("Todos os arquivos") & "|*.*"
+        End If
+        ' A path to a file that does not exist yet is allowed, so a new database file can be
+        ' named.
+        frm.CheckFileExists = False
+        If frm.ShowDialog = Windows.Forms.DialogResult.OK Then txtNOME_BANCO.Text = frm.FileName
+    End Sub
+
     Public Sub CentralizaObjeto(ByVal obj As Control, ByVal container As Control)
         obj.Location = New Point((container.ClientSize.Width - obj.Width) \ 2, (container.ClientSize.Height - obj.Height) \ 2)
     End Sub
