@@ -42,6 +42,7 @@ Public Class frmASSISTENTE
                     SalvaDados()
                 End If
 
+                frmEXEC_SCRIPT.Dispose()
                 frmEXEC_SCRIPT = Nothing
 
                 Me.Close()
@@ -269,6 +270,7 @@ Public Class frmASSISTENTE
                 frmEXEC_SCRIPT.Close()
             End If
 
+            frmEXEC_SCRIPT.Dispose()
             frmEXEC_SCRIPT = Nothing
 
         Else
