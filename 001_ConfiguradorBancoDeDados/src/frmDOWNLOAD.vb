@@ -99,6 +99,12 @@ Public Class frmDOWNLOAD
             ' TerminouTodoDownload calls FecharForm.
             Me.btnCANCELAR_Click(Nothing, Nothing)
             e.Cancel = True
+        ElseIf (Me._resultadoDownload = Nothing) Then
+            ' Closing before the first progress event: stop the download and detach from it.
+            Me._timerProgresso.Enabled = False
+            Me._download.Cancelar()
+            RemoveHandler Me._download.Progresso, AddressOf Me._download_Progresso
+            RemoveHandler Me._download.TerminouTodoDownload, AddressOf Me._download_TerminouTodoDownload
         End If
     End Sub
 
