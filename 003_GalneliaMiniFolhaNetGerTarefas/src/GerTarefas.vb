@@ -11,6 +11,7 @@ Public Class GerTarefas
     Private fechando As Boolean
     Private WithEvents objDOWNLOAD As New Download
     Private _tarefaAgendadaID As Integer
+    Private ReadOnly travaLog As New Object
 
     Private servico_online As ServicosOnline
     Private servico_id_download As Integer
@@ -189,19 +190,24 @@ Public Class GerTarefas
         texto.AppendLine(ex.Source)
         texto.AppendLine(ex.StackTrace)
 
-        Dim stWriter As New System.IO.StreamWriter(My.Application.Info.DirectoryPath & "\Log-" & DLLSessao.TraduzPalavra("Erros") & ".txt", True)
-        stWriter.WriteLine(texto)
-        stWriter.Close()
-        stWriter.Dispose()
+        Dim sessao As Sessao = DLLSessao
+        SyncLock travaLog
+            Dim stWriter As New System.IO.StreamWriter(My.Application.Info.DirectoryPath & "\Log-" & If(sessao Is Nothing, "Erros", sessao.TraduzPalavra("Erros")) & ".txt", True)
+            stWriter.WriteLine(texto)
+            stWriter.Close()
+            stWriter.Dispose()
+        End SyncLock
     End Sub
 
     Private Sub GravaLog(ByVal texto As String)
-        Dim stWriter As New System.IO.StreamWriter(My.Application.Info.DirectoryPath & "\Log-" & DLLSessao.TraduzPalavra("Tarefas") & ".txt", True)
-        stWriter.Write((Now).ToString())
-        stWriter.Write(" - ")
-        stWriter.WriteLine(texto)
-        stWriter.Close()
-        stWriter.Dispose()
+        SyncLock travaLog
+            Dim stWriter As New System.IO.StreamWriter(My.Application.Info.DirectoryPath & "\Log-" & DLLSessao.TraduzPalavra("Tarefas") & ".txt", True)
+            stWriter.Write((Now).ToString())
+            stWriter.Write(" - ")
+            stWriter.WriteLine(texto)
+            stWriter.Close()
+            stWriter.Dispose()
+        End SyncLock
     End Sub
 
     Private Sub TestaConexaoBanco()
@@ -263,6 +269,7 @@ Public Class GerTarefas
                     If executar Then
                         stAVISO.ID = CType(tabela.Rows(c).Item("ID"), Integer)
                         stAVISO.ResultadoExecucao = "OK" ' Se não tiver possibilidade de verificação, mostra essa mensagem no aviso...
+                        executadaCorretamente = True
                         _tarefaAgendadaID = stAVISO.ID
                         stAVISO.UltimaAtualizacao = Now
                         GravaLog(DLLSessao.TraduzPalavra("Iniciando tarefa"))
@@ -399,13 +406,7 @@ Public Class GerTarefas
 
                                 GravaLog(DLLSessao.TraduzPalavra("Fim atualização automática."))
                             End If
-                        End If
-
-                        If Not CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 4 Then
-                            GravaLog(DLLSessao.TraduzPalavra("Fim da tarefa"))
-                        End If
-                    Else
-                        If CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 0 Then
+                        ElseIf CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 0 Then
                             ' Importar Pessoas
                             Dim importacao As New ImportacaoFuncionarios(DLLSessao)
                             Dim funcao As New Funcionarios(DLLSessao)
@@ -427,6 +428,10 @@ Public Class GerTarefas
 
                             GravaLog(DLLSessao.TraduzPalavra("Importar pessoas") & ": " & texto_erro)
                         End If
+
+                        If Not CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 4 Then
+                            GravaLog(DLLSessao.TraduzPalavra("Fim da tarefa"))
+                        End If
                     End If
 
                     ' Agendando a data da próxima execução da tarefa
@@ -439,11 +444,18 @@ Public Class GerTarefas
                     If fechando Then Exit Sub
                 Next
             Catch ex As Exception
-                stAVISO.ResultadoExecucao = DLLSessao.TraduzPalavra("Houve um erro inesperado") & ": " & ex.Message
-                agenda_tarefas.AtualizaUltimaExecucao(stAVISO)
-                GravaLog(DLLSessao.TraduzPalavra("Houve um erro inesperado"))
-                GravaLog("Fim da tarefa")
+                Try
+                    stAVISO.ResultadoExecucao = DLLSessao.TraduzPalavra("Houve um erro inesperado") & ": " & ex.Message
+                    agenda_tarefas.AtualizaUltimaExecucao(stAVISO)
+                    GravaLog(DLLSessao.TraduzPalavra("Houve um erro inesperado"))
+                    GravaLog("Fim da tarefa")
+                Catch
+                End Try
                 GravaErro(ex)
+                For i As Integer = 1 To 30
+                    Thread.Sleep(1000)
+                    If fechando Then Exit Sub
+                Next
             End Try
         Loop
     End Sub

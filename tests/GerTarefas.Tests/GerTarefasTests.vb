@@ -27,7 +27,7 @@ Public Class GerTarefasTests
     End Sub
 
     <Fact>
-    Public Sub ImportaPessoasForaDaHoraEBackupsNaoDevidosNaoRodam()
+    Public Sub ImportaPessoasNaHoraEBackupsNaoDevidosNaoRodam()
         Dim svc As New ServicoDeTeste
         Dim layout As New ImportacaoFuncionariosLayout(svc.Sessao)
         layout.IncluirLayout(New DadosImportacaoLayout With {.Campo = ImportacaoFuncionariosLayout.CampoImportacao.NumeroFolha, .Posicao = 1, .Tamanho = 5})
@@ -39,7 +39,7 @@ Public Class GerTarefasTests
 
         Dim copia = ServicoDeTeste.NovaPasta() & "\copia.fbk"
         Dim agora = ServicoDeTeste.Agora()
-        svc.Agendar(Tarefa.ImportarPessoas, Momento.Diaria, Today, Now.AddHours(1).ToString("HH:mm"))
+        svc.Agendar(Tarefa.ImportarPessoas, Momento.Diaria, Today, agora)
         svc.Agendar(Tarefa.Backup, Momento.Diaria, Today, Now.AddHours(1).ToString("HH:mm"), copia)
         svc.Agendar(Tarefa.Backup, Momento.Semanal, Today.AddDays(-1), agora, copia)
         svc.Agendar(Tarefa.Backup, Momento.Mensal, Today.AddDays(-1), agora, copia)
@@ -50,7 +50,9 @@ Public Class GerTarefasTests
         Assert.Contains("Importar pessoas: Importação concluída com êxito", svc.LogTarefas())
         Assert.Equal("Maria da Silva", svc.Tabela("select nome from funcionarios").Rows(0)(0))
         Assert.False(File.Exists(copia.Replace("\", "/")))
-        Assert.Equal(0, CInt(svc.Tabela("select count(*) from agenda_tarefas where resultado_execucao is not null and resultado_execucao <> ''").Rows(0)(0)))
+        Dim executadas = svc.Tabela("select tipo_tarefa from agenda_tarefas where resultado_execucao is not null and resultado_execucao <> ''")
+        Assert.Equal(1, executadas.Rows.Count)
+        Assert.Equal(0, CInt(executadas.Rows(0)(0)))
     End Sub
 
 End Class
