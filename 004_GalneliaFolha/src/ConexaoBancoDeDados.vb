@@ -101,6 +101,7 @@ Public Class ConexaoBancoDeDados
                 End Using
 
             Catch ex As Exception
+                GravaErro(_sessao, ex)
             End Try
         End If
 
@@ -317,6 +318,7 @@ Public Class ConexaoBancoDeDados
         Try
             doc.Save(_sessao.CaminhoApp & arquivo)
         Catch ex As Exception
+            GravaErro(_sessao, ex)
         End Try
     End Sub
 
