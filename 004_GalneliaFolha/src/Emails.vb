@@ -13,6 +13,7 @@ Public Class Emails
         Dim Origem, Servidor, User, Senha As String
 
         Dim mensagem As New System.Net.Mail.MailMessage
+        Dim Smtp As SmtpClient = Nothing
         Try
             Origem = minhaSESSAO.LerConfig("Email_Endereco_Origem")
             Servidor = minhaSESSAO.LerConfig("Email_Servidor_SMTP")
@@ -20,7 +21,7 @@ Public Class Emails
             Senha = minhaSESSAO.LerConfig("Email_Credencial_Senha")
 
             mensagem = New System.Net.Mail.MailMessage(Origem, Endereco)
-            Dim Smtp As New SmtpClient(Servidor)
+            Smtp = New SmtpClient(Servidor)
 
             If ArquivosAnexos IsNot Nothing Then
                 Dim cont As Integer
@@ -42,8 +43,8 @@ Public Class Emails
                     End If
                 Next
 
-                If TypeOf ArquivosAnexos(0) Is String Then
-                    Dim LISTA As String() = ArquivosAnexos
+                If ArquivosAnexos.Length > 0 AndAlso TypeOf ArquivosAnexos(0) Is String Then
+                    Dim LISTA As String() = Array.ConvertAll(ArquivosAnexos, Function(o) TryCast(o, String))
                 End If
             End If
 
@@ -70,6 +71,7 @@ Public Class Emails
             ' Disposing the attachments also closes the caller's streams.
             mensagem.Attachments.Dispose()
             mensagem.Dispose()
+            If Smtp IsNot Nothing Then Smtp.Dispose()
 
             mensagem = Nothing
         End Try
