@@ -482,7 +482,7 @@ Public Class Empresas
                 End If
 
             Catch ex As Exception
-
+                GravaErro(minhaSESSAO, ex)
             End Try
 
         End If

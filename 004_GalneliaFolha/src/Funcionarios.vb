@@ -730,7 +730,7 @@ Public Class Funcionarios
             End If
 
         Catch ex As Exception
-
+            GravaErro(_sessao, ex)
         End Try
 
     End Sub
