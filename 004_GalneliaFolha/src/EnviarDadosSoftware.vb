@@ -29,8 +29,8 @@ Public Class EnviarDadosSoftware
     End Sub
 
     Public Sub EnviarDadosRegistro()
-        ' Only the company record is posted here, unless the survey was already built on this
-        ' same instance.
+        ' Only the company record is posted here, unless a survey built on this same instance
+        ' is still unsent because its company post failed.
         MontarDadosPadroes()
 
         EnviarDados()
@@ -148,11 +148,12 @@ Public Class EnviarDadosSoftware
     End Sub
 
     ''' <summary>
-    ''' Does nothing when RetornarDocumentoPaisEmpresaPrincipal returns Nothing. The survey then
-    ''' stays unset and is skipped.
+    ''' When RetornarDocumentoPaisEmpresaPrincipal returns Nothing, the survey is cleared and
+    ''' skipped.
     ''' </summary>
     Public Sub MontarDadosPesquisaSatisfacao(respostaPesquisa As DadosPesquisaSatisfacao)
         Dim documentoEmpresa = RetornarDocumentoPaisEmpresaPrincipal()
+        _dadosPesquisa = Nothing
 
         If documentoEmpresa IsNot Nothing Then
             _dadosPesquisa = New DadosPesquisaSatisfacao()
@@ -173,6 +174,7 @@ Public Class EnviarDadosSoftware
         ' results are otherwise discarded.
         If enviouEmpresa AndAlso _dadosPesquisa IsNot Nothing Then
             EnviarDadosPesquisaSatisfacao()
+            _dadosPesquisa = Nothing
         End If
     End Sub
 
