@@ -130,7 +130,7 @@ Public Class Estruturas
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(DadosEstrutura.Codigo) Then
+            If xSaida = ResultadoGravacaoEstrutura.OK AndAlso Not String.IsNullOrEmpty(DadosEstrutura.Codigo) Then
                 If xDB.TemRegistros("SELECT ID FROM estruturas WHERE ID <> " & EstruturaID & " AND ucase(codigo) = '" & DadosEstrutura.Codigo.ToUpper() & "'") Then
                     xSaida = ResultadoGravacaoEstrutura.CodigoJaExistente
                 End If
