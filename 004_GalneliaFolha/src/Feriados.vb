@@ -287,7 +287,7 @@ Public Class Feriados
         xDB.Insere_Campo("feriado_id", FeriadoID, Galnelia.DBA.TiposCampos.Inteiro)
         xDB.Insere_Campo("empresa_id", EmpresaID, Galnelia.DBA.TiposCampos.Inteiro)
 
-        If xDB.Atualiza() = 0 Then Return True Else Return False
+        If xDB.Atualiza() = 0 Then Return False Else Return True
 
     End Function
 
@@ -299,7 +299,7 @@ Public Class Feriados
         xDB.Insere_Where("feriado_id", FeriadoID, Galnelia.DBA.TiposCampos.Inteiro, "=")
         xDB.Insere_Where("empresa_id", EmpresaID, Galnelia.DBA.TiposCampos.Inteiro, "=")
 
-        If xDB.Atualiza() = 0 Then Return True Else Return False
+        If xDB.Atualiza() = 0 Then Return False Else Return True
 
     End Function
 
@@ -310,7 +310,7 @@ Public Class Feriados
         xDB.Inicia_Delete("feriados_empresas")
         xDB.Insere_Where("feriado_id", FeriadoID, Galnelia.DBA.TiposCampos.Inteiro, "=")
 
-        If xDB.Atualiza() = 0 Then Return True Else Return False
+        If xDB.Atualiza() = 0 Then Return False Else Return True
 
     End Function
 

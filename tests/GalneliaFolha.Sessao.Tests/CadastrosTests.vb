@@ -238,14 +238,14 @@ Public Class CadastrosTests
 
         ' Sem ligação vale para todas; com ligação, só para as ligadas.
         Assert.True(f.EFeriado(dia, 7))
-        Assert.False(f.IncluiFeriadosEmpresas(id, 1))
+        Assert.True(f.IncluiFeriadosEmpresas(id, 1))
         f.IncluiFeriadosEmpresas(id, 3)
         Assert.Equal("(1, 3)", f.RetornaLigacoesEmpresas(id))
         Assert.True(f.EFeriado(dia, 3))
         Assert.False(f.EFeriado(dia, 7))
         Assert.False(f.EFeriado(dia.AddDays(1)))
-        Assert.False(f.ApagaFeriadosEmpresas(id, 3))
-        Assert.False(f.ApagaFeriadosEmpresas(id))
+        Assert.True(f.ApagaFeriadosEmpresas(id, 3))
+        Assert.True(f.ApagaFeriadosEmpresas(id))
         Assert.Equal("", f.RetornaLigacoesEmpresas(id))
 
         f.IncluirFeriadosPadroes(2026)
