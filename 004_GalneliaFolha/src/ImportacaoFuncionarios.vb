@@ -108,6 +108,7 @@ Public Class ImportacaoFuncionarios
                         RaiseEvent Processo(0, 1, _sessao.TraduzPalavra("Cancelado", False, False))
                         resposta.Resposta = TipoResposta.ImportacaoCancelada
                         _cancelar = False
+                        _arquivo.Close()
                         Return resposta
                     End If
 
@@ -187,7 +188,9 @@ Public Class ImportacaoFuncionarios
                             ' File.Exists returns False for an empty or Nothing path, so lines
                             ' without a photo path skip this step.
                             If File.Exists(_caminhoFoto) Then
-                                _funcionarios.SalvaFoto(dadosFuncionario.ID, 1, Image.FromFile(_caminhoFoto))
+                                Using foto As Image = Image.FromFile(_caminhoFoto)
+                                    _funcionarios.SalvaFoto(dadosFuncionario.ID, 1, foto)
+                                End Using
                             End If
                         End If
 
@@ -198,6 +201,7 @@ Public Class ImportacaoFuncionarios
                 ' Any exception ends the whole import. Lines saved before it remain in the
                 ' database, and the rejected-lines table is not returned.
                 GravaErro(_sessao, ex)
+                _arquivo.Close()
                 resposta.Resposta = TipoResposta.ErroInesperado
                 Return resposta
             End Try
@@ -611,8 +615,9 @@ Public Class ImportacaoFuncionarios
         Dim sql As String
 
         If nomeDepartamento = String.Empty Then
-            sql = "select id from departamentos where descricao = '(Desconhecida)'"
-            Using tabela As DataTable = _bancoDeDados.RetornaTabela(sql, 0)
+            _bancoDeDados.PreparaSelectComando("select id from departamentos where descricao = @descricao", 0)
+            _bancoDeDados.Insere_Parametro("@descricao", "(" & _sessao.TraduzPalavra("Desconhecida", False, False) & ")", TiposCampos.Texto)
+            Using tabela As DataTable = _bancoDeDados.RetornaSelectComando()
                 If tabela.Rows.Count > 0 Then
                     resultado = tabela.Rows(0)("id")
                     Return resultado
@@ -651,8 +656,9 @@ Public Class ImportacaoFuncionarios
         Dim funcaoStru As New Funcoes.stuFuncao
 
         If nomeFuncao = String.Empty Then
-            sql = "select id from funcoes where descricao = '(Desconhecida)'"
-            Using tabela As DataTable = _bancoDeDados.RetornaTabela(sql, 0)
+            _bancoDeDados.PreparaSelectComando("select id from funcoes where descricao = @descricao", 0)
+            _bancoDeDados.Insere_Parametro("@descricao", "(" & _sessao.TraduzPalavra("Desconhecida", False, False) & ")", TiposCampos.Texto)
+            Using tabela As DataTable = _bancoDeDados.RetornaSelectComando()
                 If tabela.Rows.Count > 0 Then
                     resultado = tabela.Rows(0)("id")
                     Return resultado
