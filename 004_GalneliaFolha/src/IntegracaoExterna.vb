@@ -443,7 +443,9 @@ Public Class IntegracaoExterna
                 ' with no message.
                 If Not dr("foto") Is DBNull.Value Then
                     If File.Exists(dr("foto").ToString()) Then
-                        integra.SalvaFoto(integraFunc.ID, 1, System.Drawing.Image.FromFile(dr("foto").ToString()))
+                        Using foto As System.Drawing.Image = System.Drawing.Image.FromFile(dr("foto").ToString())
+                            integra.SalvaFoto(integraFunc.ID, 1, foto)
+                        End Using
                     End If
 
                 End If
