@@ -135,17 +135,20 @@ Partial Public Class IntegracaoSistemas
                 'Para aparecer a classe clsP4_PRINCIPAL tem que adicionar no projeto o Interop
                 Ponto4.CaminhoAplicacao = stConfigP4.Caminho
                 Dim varOK As Boolean = False
-                If Ponto4.Inicializar(varOK) Then
-                    Dim RetornoColuna As String = New Ponto4DLL.clsCALCULOS().RetornaColunasMiniFolhaNet
-                    If Not String.IsNullOrEmpty(RetornoColuna) Then
-                        ' Example: "A|B||C|" gives {"A","B","C"}; empty entries are dropped.
-                        Dim listColunas() As String = RetornoColuna.Split("|")
-                        Retorno = Array.FindAll(Of String)(listColunas, New Predicate(Of String)(Function(x) (Not String.IsNullOrEmpty(x))))
+                Try
+                    If Ponto4.Inicializar(varOK) Then
+                        Dim RetornoColuna As String = New Ponto4DLL.clsCALCULOS().RetornaColunasMiniFolhaNet
+                        If Not String.IsNullOrEmpty(RetornoColuna) Then
+                            ' Example: "A|B||C|" gives {"A","B","C"}; empty entries are dropped.
+                            Dim listColunas() As String = RetornoColuna.Split("|")
+                            Retorno = Array.FindAll(Of String)(listColunas, New Predicate(Of String)(Function(x) (Not String.IsNullOrEmpty(x))))
+                        End If
                     End If
-                End If
-                ' Finalizar runs whether or not Inicializar succeeded, but only when integration
-                ' is active.
-                Ponto4.Finalizar()
+                Finally
+                    ' Finalizar runs whether or not Inicializar succeeded, but only when integration
+                    ' is active.
+                    Ponto4.Finalizar()
+                End Try
             End If
             Ponto4 = Nothing
             ' Dropping the reference and forcing a collection lets the COM object's wrapper be
@@ -167,14 +170,17 @@ Partial Public Class IntegracaoSistemas
                 'Para aparecer a classe clsP4_PRINCIPAL tem que adicionar no projeto o Interop
                 Ponto4.CaminhoAplicacao = stConfigP4.Caminho
                 Dim varOK As Boolean = False
-                If Ponto4.Inicializar(varOK) Then
-                    Dim RetornoEvento As String = New Ponto4DLL.clsCALCULOS().RetornaEventosMiniFolhaNet
-                    If Not String.IsNullOrEmpty(RetornoEvento) Then
-                        Dim listEventos() As String = RetornoEvento.Split("|")
-                        Retorno = Array.FindAll(Of String)(listEventos, New Predicate(Of String)(Function(x) (Not String.IsNullOrEmpty(x))))
+                Try
+                    If Ponto4.Inicializar(varOK) Then
+                        Dim RetornoEvento As String = New Ponto4DLL.clsCALCULOS().RetornaEventosMiniFolhaNet
+                        If Not String.IsNullOrEmpty(RetornoEvento) Then
+                            Dim listEventos() As String = RetornoEvento.Split("|")
+                            Retorno = Array.FindAll(Of String)(listEventos, New Predicate(Of String)(Function(x) (Not String.IsNullOrEmpty(x))))
+                        End If
                     End If
-                End If
-                Ponto4.Finalizar()
+                Finally
+                    Ponto4.Finalizar()
+                End Try
             End If
         Catch Exp As Exception
             GravaErro(minhaSessao, Exp)
@@ -243,12 +249,15 @@ Partial Public Class IntegracaoSistemas
                 'Para aparecer a classe clsP4_PRINCIPAL tem que adicionar no projeto o Interop
                 Ponto4.CaminhoAplicacao = stConfigP4.Caminho
                 Dim varOK As Boolean = False
-                If Ponto4.Inicializar(varOK) Then
-                    ' Stays Nothing when integration is inactive or initialisation fails, so
-                    ' Nothing means unknown, not False.
-                    Retorno = New Ponto4DLL.clsCALCULOS().TotaisDecimaisMiniFolha
-                End If
-                Ponto4.Finalizar()
+                Try
+                    If Ponto4.Inicializar(varOK) Then
+                        ' Stays Nothing when integration is inactive or initialisation fails, so
+                        ' Nothing means unknown, not False.
+                        Retorno = New Ponto4DLL.clsCALCULOS().TotaisDecimaisMiniFolha
+                    End If
+                Finally
+                    Ponto4.Finalizar()
+                End Try
             End If
             Ponto4 = Nothing
             GC.Collect()
