@@ -726,6 +726,10 @@ Public Class PagamentosLayouts
         Dim arquivoExportacaoPagamento As New Text.StringBuilder
         Dim tabela As DataTable
 
+        cancelou = False
+        contadorGeral = 0
+        resultado = RespostaGeracaoExportacaoPagamento.OK
+
         ' The layout is linked to the company account by name, not by id. A missing account
         ' returns LayoutNaoExiste. An account with an unknown layout name finds no fields and
         ' produces only empty detail lines.
@@ -1087,8 +1091,8 @@ Public Class PagamentosLayouts
                         Retorno = Retorno & " "
                     End If
                 Next
-                Return Retorno
             End If
+            Return Retorno
 
         ElseIf Comando = CampoLayout.GeralTextoFixo Then
             If Maiusculo Then

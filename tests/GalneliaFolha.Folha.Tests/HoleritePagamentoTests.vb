@@ -125,8 +125,13 @@ Public Class HoleritePagamentoTests
         Assert.Equal({"004    3517  86"}, linhas.Skip(3))
 
         Assert.Equal(PagamentosLayouts.RespostaGeracaoExportacaoPagamento.LayoutNaoExiste, pl.ExportarPagamentos(id, 99999, saida))
-        pl.CancelaGeracao()
+        ' Cancelada no meio, a próxima geração da mesma instância sai inteira e com os mesmos contadores.
+        Dim cancelar = True
+        AddHandler pl.Progresso, Sub(total, passo) If cancelar Then pl.CancelaGeracao()
         Assert.Equal(PagamentosLayouts.RespostaGeracaoExportacaoPagamento.CanceladoPeloUsuario, pl.ExportarPagamentos(id, conta, saida))
+        cancelar = False
+        Assert.Equal(PagamentosLayouts.RespostaGeracaoExportacaoPagamento.OK, pl.ExportarPagamentos(id, conta, saida))
+        Assert.Equal(linhas, File.ReadAllLines(saida, Text.Encoding.Default))
     End Sub
 
     <Fact>
