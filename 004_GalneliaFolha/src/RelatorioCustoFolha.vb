@@ -142,6 +142,9 @@ Public Class RelatorioCustoFolha
         Using dtOutrosEventos = _consultas.RetornaTabela(CriarSelectOutrosEventos(filtros.FolhaID, where), 0, False)
             For Each eventoDataRow As DataRow In dtOutrosEventos.Rows
                 Dim eventoColId As Integer = ProcurarIdColuna(tabelaColunas, eventoDataRow("evento").ToString, TipoColuna.Evento)
+                If tabelaLinhas.Rows.Find(eventoDataRow("id")) Is Nothing Then
+                    tabelaLinhas.Rows.Add(eventoDataRow("id"), eventoDataRow("n_folha"), eventoDataRow("nome"))
+                End If
 
                 If Not eventoDataRow("total") Is DBNull.Value Then
                     ' The relation added at the end requires this employee id to also exist in
@@ -470,7 +473,7 @@ Public Class RelatorioCustoFolha
 
     Private Function CriarSelectOutrosEventos(folhaId As Integer, where As String) As String
         Dim sb As New StringBuilder
-        sb.Append("select f.id, e.nome_reduzido as evento, e.tipo, t.total")
+        sb.Append("select f.id, f.n_folha, f.nome, e.nome_reduzido as evento, e.tipo, t.total")
         sb.Append(" from (select fi.funcionario_id, fi.evento_id, sum(fi.total) as total from folha_itens fi where fi.folha_id = ")
         sb.Append(folhaId.ToString)
         sb.Append(" group by fi.funcionario_id, fi.evento_id) t")

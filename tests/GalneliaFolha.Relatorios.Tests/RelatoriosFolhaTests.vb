@@ -50,6 +50,11 @@ Public Class RelatoriosFolhaTests
         Assert.Equal(0D, Custo(d, c.Carla, "FGTS"))
         Assert.Equal(0D, Custo(d, c.Carla, "Geral"))
 
+        ' Quem só tem benefício na folha ganha a sua linha.
+        c.Item(c.Fevereiro, c.Carla, 5, 40, 1)
+        d = rel.RetornarDados(New RelatorioCustoFolha.Filtros With {.FolhaID = c.Fevereiro})
+        Assert.Equal(40D, Custo(d, c.Carla, "V. Trans."))
+
         c.Restringe({c.Alfa}, {c.Vendas})
         Assert.Equal("Ana,", Linhas(rel.RetornarDados(New RelatorioCustoFolha.Filtros With {.FolhaID = c.Folha})))
         Assert.Equal("Bruno,", Linhas(rel.RetornarDados(New RelatorioCustoFolha.Filtros With {.FolhaID = c.Folha, .DepartamentoID = c.Fabrica})))
