@@ -558,7 +558,7 @@ Public Class RelatorioEventosPorFolhaEstrutura
 
     Private Sub AdicionaEventoOmitido(ByVal evento As String)
         'Necessário para pode acrescentar os valores a cada novo evento na lista, pois até aqui os eventos só podem ser acrescidos 
-        If quantEventosOmitidos <= QUANT_MAXIMA_EVENTOS_OMITIDOS AndAlso Not lstEventosOmitidos.ToString.Contains(evento) Then
+        If quantEventosOmitidos <= QUANT_MAXIMA_EVENTOS_OMITIDOS AndAlso Array.IndexOf(lstEventosOmitidos.ToString.Split(New String() {vbCrLf}, StringSplitOptions.None), evento) < 0 Then
 
             If lstEventosOmitidos.Length > 0 Then
                 'Apenas adiciona a quebra de linha se já existe algum evento (Evita começar com uma quebra
