@@ -315,7 +315,7 @@ Public Class Relatorios
                     SQL &= DR("EmpEndereco").ToString
                 End If
                 If DR("EmpBairro") IsNot DBNull.Value Then
-                    If Not SQL.EndsWith(" - ") Then SQL &= " - "
+                    If SQL.Length > 0 AndAlso Not SQL.EndsWith(" - ") Then SQL &= " - "
                     SQL &= DR("EmpBairro").ToString
                 End If
                 If DR("EmpCidade") IsNot DBNull.Value Then
@@ -1039,7 +1039,7 @@ Public Class Relatorios
         sql.Append("inner join funcionarios f on ff.funcionario_id = f.id")
         sql.Append(" where ff.tipo = ")
         sql.Append(CByte(1))
-        sql.Append("and ff.data2 <= ")
+        sql.Append(" and ff.data2 <= ")
         sql.Append(cons.DataSQL(dadosPessoas.Vencimento))
         sql.Append(" and f.invisivel = ")
         sql.Append(cons.BooleanSQL(False))
@@ -1075,7 +1075,7 @@ Public Class Relatorios
                 sql.Append("inner join departamentos d on d.id = f.departamento_id ")
                 sql.Append("where ff.funcionario_id = ")
                 sql.Append(dr("funcionario_id"))
-                sql.Append("order by ff.data2 desc")
+                sql.Append(" order by ff.data2 desc")
 
                 Using dt2 As DataTable = cons.RetornaTabela(sql.ToString, 1, False)
                     Dim D As DataRow = REL.DT.NewRow
