@@ -171,6 +171,8 @@ Public Class ServicosOnline
             Return ResultadoVerificacaoAtualizacaoAutomatica.EmpresaNaoEncontrada
         End If
 
+        Return ResultadoVerificacaoAtualizacaoAutomatica.ErroRede
+
     End Function
 
     Public Function VerificaVersaoAtual(ByVal Versao As String) As Boolean
@@ -212,7 +214,7 @@ Public Class ServicosOnline
         Dim chave As String = Now.ToString(FORMATO_CHAVE)
 
         Try
-            resultado_ws = wc.DownloadString("http://www.servicos-online.example/ws_so/GravaServicoLog.aspx?Chave=" & chave & "&ServicoID=" & ServicoID & "&Inicio=" & inicio.ToString("ddMMyyyyHHmmss") & "&Fim=" & Fim.ToString("ddMMyyyyHHmmss") & "&Obs=" & obs)
+            resultado_ws = wc.DownloadString("http://www.servicos-online.example/ws_so/GravaServicoLog.aspx?Chave=" & chave & "&ServicoID=" & ServicoID & "&Inicio=" & inicio.ToString("ddMMyyyyHHmmss") & "&Fim=" & Fim.ToString("ddMMyyyyHHmmss") & "&Obs=" & Uri.EscapeDataString(If(obs, "")))
         Catch ex As Exception
             resultado_ws = ""
 
@@ -310,6 +312,8 @@ Public Class ServicosOnline
         ElseIf partes(1) = "2" Then
             Return ResultadoVerificacaoBackupRemoto.EmpresaNaoEncontrada
         End If
+
+        Return ResultadoVerificacaoBackupRemoto.ErroRede
 
     End Function
 
