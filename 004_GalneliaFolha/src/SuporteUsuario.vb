@@ -37,7 +37,7 @@ Public Class SuporteUsuario
         sb.Append("https://www.fornecedor.example/como-obter-suporte")
         sb.Append("?")
         sb.Append("revenda=")
-        sb.Append(ObterParametrosUrlCriptografados())
+        sb.Append(System.Uri.EscapeDataString(ObterParametrosUrlCriptografados()))
 
         System.Diagnostics.Process.Start(sb.ToString)
     End Sub
