@@ -270,7 +270,7 @@ Public Class AvisosSistema
             sql.Append("inner join funcionarios p on f.funcionario_id = p.id")
             sql.Append(" where f.tipo =")
             sql.Append(CByte(FuncionariosFerias.TipoLancamentoFerias.Aquisicao))
-            sql.Append("and f.data2 <= ")
+            sql.Append(" and f.data2 <= ")
             sql.Append(cs.DataSQL(Now.AddDays(dadosAvisos.AvisarFeriasDiasAntecedencias)))
             sql.Append(" and p.invisivel = ")
             sql.Append(cs.BooleanSQL(False))
