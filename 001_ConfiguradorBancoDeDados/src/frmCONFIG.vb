@@ -422,6 +422,7 @@ Public Class frmCONFIG
         ' Settings are saved only when the database was created; after a failure the file is left
         ' as it was.
         If frm.CriouBancoComSucesso Then Me.SalvarDados()
+        frm.Dispose()
         frm = Nothing
     End Sub
 
@@ -430,6 +431,7 @@ Public Class frmCONFIG
         CarregaVariavelConexao(False)
         frm.InformaAcao(Sessao, frmEXEC_SCRIPT.TAcao.AtualizarBanco, dadosArquivo)
         frm.ShowDialog()
+        frm.Dispose()
         frm = Nothing
     End Sub
 
