@@ -250,13 +250,13 @@ Public Class GerTarefas
                 For c = 0 To tabela.Rows.Count - 1
                     Dim executar As Boolean = False
                     Select Case CType(tabela.Rows(c).Item("tipo_momento"), Integer)
-                        Case 0 ' Diaria
+                        Case AgendaTarefas.TipoMomento.Diaria
                             executar = Now.ToString("HH:mm") = CType(tabela.Rows(c).Item("hora"), String)
-                        Case 1 ' Semanal
+                        Case AgendaTarefas.TipoMomento.Semanal
                             If Now.DayOfWeek = CType(tabela.Rows(c).Item("data"), Date).DayOfWeek Then
                                 executar = Now.ToString("HH:mm") = CType(tabela.Rows(c).Item("hora"), String)
                             End If
-                        Case 2 ' Mensal
+                        Case AgendaTarefas.TipoMomento.Mensal
                             If Now.Day = CType(tabela.Rows(c).Item("data"), Date).Day Then
                                 executar = Now.ToString("HH:mm") = CType(tabela.Rows(c).Item("hora"), String)
                             End If
@@ -274,7 +274,7 @@ Public Class GerTarefas
                         stAVISO.UltimaAtualizacao = Now
                         GravaLog(DLLSessao.TraduzPalavra("Iniciando tarefa"))
 
-                        If CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 1 Then
+                        If CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = AgendaTarefas.TipoTarefa.Backup Then
                             'BACKUP
                             If tabela.Rows(c).Item("obs") IsNot DBNull.Value Then
                                 texto_erro = tabela.Rows(c).Item("obs").ToString
@@ -350,7 +350,7 @@ Public Class GerTarefas
                             End If
                             If erro.Length > 0 Then DLLSessao.SalvarConfig("BackupErro", "True")
 
-                        ElseIf CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 4 Then
+                        ElseIf CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = AgendaTarefas.TipoTarefa.AtualizacaoAutomatica Then
                             ' ATUALIZAÇÃO AUTOMÁTICA
                             If DLLSessao.LerConfig("HabilitaAtAuto") = "True" Then
                                 GravaLog(DLLSessao.TraduzPalavra("Inicia atualização automática"))
@@ -406,7 +406,7 @@ Public Class GerTarefas
 
                                 GravaLog(DLLSessao.TraduzPalavra("Fim atualização automática."))
                             End If
-                        ElseIf CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 0 Then
+                        ElseIf CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = AgendaTarefas.TipoTarefa.ImportarPessoas Then
                             ' Importar Pessoas
                             Dim importacao As New ImportacaoFuncionarios(DLLSessao)
                             Dim funcao As New Funcionarios(DLLSessao)
@@ -416,20 +416,20 @@ Public Class GerTarefas
                             texto_erro = ""
                             resposta = importacao.ImportarArquivo(DLLSessao.LerConfig("ImpPesArquivo"))
                             Select Case resposta.Resposta
-                                Case 0
+                                Case ImportacaoFuncionarios.TipoResposta.OK
                                     texto_erro = DLLSessao.TraduzPalavra("Importação concluída com êxito")
-                                Case 1
+                                Case ImportacaoFuncionarios.TipoResposta.ArquivoNaoEncontrado
                                     texto_erro = DLLSessao.TraduzPalavra("Arquivo de importação não encontrado.")
-                                Case 2
+                                Case ImportacaoFuncionarios.TipoResposta.ErroAoAbrirArquivo
                                     texto_erro = DLLSessao.TraduzPalavra("Erro ao abrir arquivo de importação. Verifique se o usuário tem permissão de leitura  ou se o arquivo está sendo usado por outro usuário")
-                                Case 4
+                                Case ImportacaoFuncionarios.TipoResposta.ImportacaoCancelada
                                     texto_erro = DLLSessao.TraduzPalavra("Importação foi cancelada")
                             End Select
 
                             GravaLog(DLLSessao.TraduzPalavra("Importar pessoas") & ": " & texto_erro)
                         End If
 
-                        If Not CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = 4 Then
+                        If Not CType(tabela.Rows(c).Item("tipo_tarefa"), Integer) = AgendaTarefas.TipoTarefa.AtualizacaoAutomatica Then
                             GravaLog(DLLSessao.TraduzPalavra("Fim da tarefa"))
                         End If
                     End If
