@@ -42,10 +42,6 @@ Public Class Emails
                         mensagem.Attachments.Add(New System.Net.Mail.Attachment(Stream, String.Empty))
                     End If
                 Next
-
-                If ArquivosAnexos.Length > 0 AndAlso TypeOf ArquivosAnexos(0) Is String Then
-                    Dim LISTA As String() = Array.ConvertAll(ArquivosAnexos, Function(o) TryCast(o, String))
-                End If
             End If
 
             mensagem.Subject = Assunto

@@ -580,7 +580,7 @@ Public Class RelatorioEventosPorFolhaEstrutura
 
                 'Pega os eventos até a ultima possição permitida
             Else
-                lstEventosOmitidos.Append(CType(evento, String))
+                lstEventosOmitidos.Append(evento)
             End If
 
         End If
