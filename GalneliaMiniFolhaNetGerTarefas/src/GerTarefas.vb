@@ -293,7 +293,7 @@ Public Class GerTarefas
                                 GravaLog(DLLSessao.TraduzPalavra("Inicia backup remoto"))
 
                                 Dim cnpj_codigo As String = String.Empty
-                                Dim id_servidor_ftp As Integer = 0
+                                Dim limite_mb_contrato As Integer = 0
                                 Dim host_contrato As String = String.Empty
                                 Dim usuario_contrato As String = String.Empty
                                 Dim senha_contrato As String = String.Empty
@@ -304,7 +304,7 @@ Public Class GerTarefas
                                     End If
                                 End Using
 
-                                Select Case servico_online.VerificaBackupRemoto(cnpj_codigo, servico_id_upload, id_servidor_ftp, host_contrato, usuario_contrato, senha_contrato)
+                                Select Case servico_online.VerificaBackupRemoto(cnpj_codigo, servico_id_upload, limite_mb_contrato, host_contrato, usuario_contrato, senha_contrato)
                                     Case ServicosOnline.ResultadoVerificacaoBackupRemoto.ErroAutenticacao
                                         erro = DLLSessao.TraduzPalavra("Houve uma falha na autenticação com o servidor.")
                                     Case ServicosOnline.ResultadoVerificacaoBackupRemoto.EmpresaNaoEncontrada
@@ -339,7 +339,7 @@ Public Class GerTarefas
                                         End If
 
                                         objDOWNLOAD.InformaCredenciais = New System.Net.NetworkCredential(usuario_contrato, senha_contrato)
-                                        objDOWNLOAD.IniciaUpload(host_contrato, texto_erro, id_servidor_ftp, acao_limite_esgotado_upload, acao_arquivo_existe_upload)
+                                        objDOWNLOAD.IniciaUpload(host_contrato, texto_erro, limite_mb_contrato, acao_limite_esgotado_upload, acao_arquivo_existe_upload)
                                 End Select
 
                                 'Uso a mesma variavel de erro
