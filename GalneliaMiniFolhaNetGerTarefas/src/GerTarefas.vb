@@ -438,11 +438,6 @@ Public Class GerTarefas
                     If executadaCorretamente Then agenda_tarefas.AtualizaUltimaExecucao(stAVISO)
                 Next
                 tabela.Dispose()
-
-                For i As Integer = 1 To 30
-                    Thread.Sleep(1000)
-                    If fechando Then Exit Sub
-                Next
             Catch ex As Exception
                 Try
                     stAVISO.ResultadoExecucao = DLLSessao.TraduzPalavra("Houve um erro inesperado") & ": " & ex.Message
@@ -452,11 +447,12 @@ Public Class GerTarefas
                 Catch
                 End Try
                 GravaErro(ex)
-                For i As Integer = 1 To 30
-                    Thread.Sleep(1000)
-                    If fechando Then Exit Sub
-                Next
             End Try
+
+            For i As Integer = 1 To 30
+                Thread.Sleep(1000)
+                If fechando Then Exit Sub
+            Next
         Loop
     End Sub
 
