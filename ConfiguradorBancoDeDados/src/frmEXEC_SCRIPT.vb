@@ -160,13 +160,14 @@ proximo:
 
       ' A creation pass with no errors runs the update script straight away.
       ' primeira_acao_silenciosa keeps the results list from being cleared and holds the success
-      ' message until the outer call, so it appears once, after both passes.
+      ' message until the outer call, so it appears once, after both passes, and only when they
+      ' did not fail.
       If oper = TAcao.CriarBanco And ocorreu_erro = False Then
         oper = TAcao.AtualizarBanco
         FazExecucao()
       End If
 
-      If primeira_acao_silenciosa = False And silencioso = False And Me.IniciarExecucaoAutomatica = False Then
+      If primeira_acao_silenciosa = False And silencioso = False And Me.IniciarExecucaoAutomatica = False And ocorreu_erro_criacao = False Then
         MsgBox(mSessao.TraduzPalavra("Processo concluído com êxito", False, False), MsgBoxStyle.Information)
       Else
         primeira_acao_silenciosa = False

@@ -14,6 +14,7 @@ Public Class frmINSTALADOR_SQL
     Private _conexao As ConexaoBancoDeDados.stuCONFIG_BANCO
     Private _criandoOBanco As Boolean = False
     Private _ocorreuErro As Boolean = False
+    Private _falhouExecucao As Boolean = False
 
     Private Sub AjustarTela()
         Sessao.TraduzTela(Me)
@@ -98,7 +99,7 @@ Public Class frmINSTALADOR_SQL
         End If
 
         ' Processo finalizado com exito
-        If Not _criandoOBanco Then
+        If Not _criandoOBanco And Not _falhouExecucao Then
             ' Processo de atualização finalizado com exito
 
             _conexao.NomeBanco = NomeBanco
@@ -123,6 +124,7 @@ Public Class frmINSTALADOR_SQL
             If ((_operacao = Acao.AtualizarBanco) And (Descricao.ToLower.Contains(Sessao.TraduzPalavra("falha ao conectar")))) Or
                  _operacao = Acao.CriarBanco Or btnCANCELAR.Enabled = False Then
 
+                _falhouExecucao = True
                 ' This runs on the script worker; the button belongs to the UI thread.
                 Invoke(New CallFunction(Sub() btnVER_RESULTADOS.Image = My.Resources.erro))
             End If
@@ -155,7 +157,7 @@ Public Class frmINSTALADOR_SQL
         btnVER_RESULTADOS.Enabled = False
         btnCANCELAR.Enabled = True
         btnINICIAR.Enabled = False
-        _ocorreuErro = False : _criandoOBanco = False
+        _ocorreuErro = False : _criandoOBanco = False : _falhouExecucao = False
         _telaResultados.LimparResultados()
 
         prbPROGRESSO.Style = ProgressBarStyle.Marquee

@@ -117,9 +117,12 @@ Public Class ConfiguradorTests
                        frm.InformaAcao(Sessao, frmEXEC_SCRIPT.TAcao.AtualizarBanco, cfg)
                        frm.cmdEXECUTA(Nothing, Nothing, True)
                        Assert.False(frm.CriouBancoComSucesso)
+                       ' Pelo botão Iniciar, a falha não é anunciada como êxito.
+                       frm.cmdEXECUTA(Nothing, Nothing)
                    End Using
                End Sub)
         Assert.False(File.Exists(cfg.NomeBanco))
+        Assert.Empty(mensagens)
     End Sub
 
     <Fact>
