@@ -143,6 +143,10 @@ Public Class Bancos
             Return ResultadoExclusaoBanco.UsuarioNaoEncontrado
         End If
 
+        db.PreparaSelectComando("select id from contas_correntes where banco_id = @id", 1)
+        db.Insere_Parametro("@id", xID, TiposCampos.Inteiro)
+        If db.RetornaSelectComando().Rows.Count <> 0 Then Return ResultadoExclusaoBanco.RegistrosEmContasCorrentes
+
         db.Inicia_Delete("bancos")
         db.Insere_Where("id", xID, TiposCampos.Inteiro, "=")
 

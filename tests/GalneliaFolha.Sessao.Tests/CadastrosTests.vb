@@ -214,10 +214,11 @@ Public Class CadastrosTests
         Assert.Equal("Ana", pessoa("nome"))
         Assert.Equal(100.0, CDbl(pessoa("total")))
         Assert.Equal(ContasCorrentes.ResultadoExclusaoContaCorrente.RegistrosEmFuncionarios, c.ExcluirContaCorrente(idConta))
+        Assert.Equal(Bancos.ResultadoExclusaoBanco.RegistrosEmContasCorrentes, b.ExcluirBanco(idBanco))
         db.ExecutarComando("update funcionarios set conta_empresa_id = null")
         Assert.Equal(ContasCorrentes.ResultadoExclusaoContaCorrente.OK, c.ExcluirContaCorrente(idConta))
         Assert.Equal(ContasCorrentes.ResultadoExclusaoContaCorrente.RegistroNaoEncontrado, c.ExcluirContaCorrente(idConta))
-        ' Bancos não verificam uso ao excluir.
+        ' Sem contas correntes, o banco sai.
         Assert.Equal(Bancos.ResultadoExclusaoBanco.OK, b.ExcluirBanco(idBanco))
         Assert.Equal(Bancos.ResultadoExclusaoBanco.RegistroNaoEncontrado, b.ExcluirBanco(idBanco))
         Assert.Equal(6, Conta(s, "select distinct acao_id from logs where acao_id between 51 and 53 or acao_id between 75 and 77"))
