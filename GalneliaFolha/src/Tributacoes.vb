@@ -223,7 +223,7 @@ Public Class Tributacoes
             If RetornoChecagem <> ResultadoGravacaoTributacao.OK Then Return RetornoChecagem
 
             'Checa a existencia de um cadastro com o mesmo nome.   
-            If ID <= 0 AndAlso xDB.TemRegistros("SELECT ID FROM tributacao WHERE ucase(descricao) = '" & DadosTributacao.Descricao.Trim().ToUpper & "'", 0) Then
+            If xDB.TemRegistros("SELECT ID FROM tributacao WHERE ID <> " & ID & " AND ucase(descricao) = '" & DadosTributacao.Descricao.Trim().ToUpper & "'", 0) Then
                 Return ResultadoGravacaoTributacao.DescricaoJaExistente
 
             End If

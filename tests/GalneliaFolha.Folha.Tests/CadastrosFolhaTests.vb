@@ -92,6 +92,8 @@ Public Class CadastrosFolhaTests
         Assert.Equal(Tributacoes.ResultadoGravacaoTributacao.OK, t.IncluiTributacao(New Tributacoes.stuTRIBUTACAO With {.Descricao = "MEI"}))
         Assert.Equal(Tributacoes.ResultadoGravacaoTributacao.DescricaoJaExistente, t.IncluiTributacao(New Tributacoes.stuTRIBUTACAO With {.Descricao = " mei "}))
         Dim id = t.RetornaID("MEI")
+        Assert.Equal(Tributacoes.ResultadoGravacaoTributacao.DescricaoJaExistente, t.AlteraTributacao(New Tributacoes.stuTRIBUTACAO With {.Descricao = "simples nacional"}, id))
+        Assert.Equal(Tributacoes.ResultadoGravacaoTributacao.OK, t.AlteraTributacao(New Tributacoes.stuTRIBUTACAO With {.Descricao = "Mei"}, id))
         Assert.Equal(TributacoesItens.ResultadoGravacaoTributacaoItens.OK, it.IncluiItemTributacao(New TributacoesItens.stuTRIBUTACAO_ITENS With {.TributacaoID = id, .Nome = "INSS", .Base = 100, .Aliquota = 5}))
         Assert.Equal(TributacoesItens.ResultadoGravacaoTributacaoItens.ItemJaExistente, it.IncluiItemTributacao(New TributacoesItens.stuTRIBUTACAO_ITENS With {.TributacaoID = id, .Nome = "inss"}))
         Assert.Equal(TributacoesItens.ResultadoGravacaoTributacaoItens.NomeVazio, it.IncluiItemTributacao(New TributacoesItens.stuTRIBUTACAO_ITENS With {.TributacaoID = id, .Nome = " "}))
