@@ -200,6 +200,7 @@ Public Class ExamesMedicos
             End If
         Catch ex As Exception
             GravaErro(Me._sessao, ex)
+            Throw
         End Try
 
         Return ResultadoGravacaoExame.OK

@@ -86,6 +86,7 @@ Public Class FuncionariosFerias
 
         Catch ex As Exception
             GravaErro(_sessao, ex)
+            Throw
         End Try
 
         Return ResultadoGravacaoFerias.OK
@@ -127,6 +128,7 @@ Public Class FuncionariosFerias
 
         Catch ex As Exception
             GravaErro(_sessao, ex)
+            Throw
         End Try
 
         Return ResultadoGravacaoFerias.OK
@@ -157,6 +159,7 @@ Public Class FuncionariosFerias
 
         Catch ex As Exception
             GravaErro(_sessao, ex)
+            Throw
         End Try
 
         Return ResultadoExclusaoFerias.OK

@@ -194,6 +194,8 @@ Public Class LigadosAoFuncionarioTests
         Assert.Equal(("Hospital", s.DadosUsuario.ID), (em.LocalizarExameMedico(primeiro).Local, em.LocalizarExameMedico(primeiro).ControleRegistroUsuario.AlteracaoIDUsuario))
         Assert.Equal(2, em.RetornarExamesMedicos(id).Rows.Count)
         Assert.Equal(EM.ResultadoGravacaoExame.LocalCaracteresInvalidos, em.IncluirExameMedico(exame("10:00", "x; drop table y")))
+        ' Um local maior que a coluna não é gravado, e a falha chega a quem chamou.
+        Assert.ThrowsAny(Of Exception)(Function() em.IncluirExameMedico(exame("10:00", New String("x"c, 101))))
         Dim obs = exame("10:00", "") : obs.Observacao = "/* */"
         Assert.Equal(EM.ResultadoGravacaoExame.ObservacaoCaracteresInvalidos, em.IncluirExameMedico(obs))
         ' Exclusão de um exame só do próprio funcionário; sem exame, todos.
