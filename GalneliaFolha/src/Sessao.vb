@@ -1199,9 +1199,9 @@ Public Class Sessao
     End Sub
 
     Public Sub LerArquivoIdioma()
-        ' The language file and the DBA message translations are loaded only when the language is
-        ' Portuguese. For any other language this method does nothing.
-        If Me.Idioma <> Idiomas.Portugues Then
+        ' The texts are written in Portuguese, so the language file and the DBA message
+        ' translations are loaded only for the other languages.
+        If Me.Idioma = Idiomas.Portugues Then
             Exit Sub
         End If
         meuTradutor.LerArquivoIdioma()

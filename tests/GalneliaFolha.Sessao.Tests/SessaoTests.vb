@@ -82,6 +82,16 @@ Public Class SessaoTests
     End Sub
 
     <Fact>
+    Public Sub IdiomaEstrangeiroLeOArquivoDeTraducao()
+        Dim pasta As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & "/"
+        Directory.CreateDirectory(pasta)
+        File.WriteAllLines(pasta & "Idioma.txt", {"Sim=Sim|Yes|Sí"}, Text.Encoding.UTF8)
+        Dim s As New Sessao With {.CaminhoApp = pasta, .Idioma = Galnelia.Traducao.Idiomas.Ingles}
+        s.LerArquivoIdioma()
+        Assert.Equal("Yes", s.TraduzPalavra("Sim"))
+    End Sub
+
+    <Fact>
     Public Sub LogoutGravaLog2()
         Dim s As Sessao = NovaSessao()
         s.NomeSistema = "Teste"
